@@ -1,0 +1,146 @@
+Imports System.Configuration
+Imports System.Data.OleDb
+Imports CyvaNex
+
+Public Class clsDBConnect
+    Protected DB_Connectoin As OleDbConnection
+    Public Sub New()
+        'create new database connection
+        DB_Connectoin = New System.Data.OleDb.OleDbConnection
+    End Sub
+
+
+    Public Shared Function CheckLicense(ByVal oServer As System.Web.HttpServerUtility, ByVal UserName As String, Optional ByVal p As String = "") As Long
+        Return 0
+    End Function
+    Public Shared Function ValidatLicense(ByVal UserName As String) As Boolean
+        Return True
+    End Function
+    Public Shared Sub DeactivateUser(ByVal UserName As String)
+        Dim aUserList As ArrayList
+
+        aUserList = New ArrayList
+
+        If UserName <> Nothing Then
+
+        End If
+
+    End Sub
+
+
+    Property DBConnection() As OleDbConnection
+
+        Get
+            Return DB_Connectoin
+        End Get
+        Set(ByVal value As System.Data.OleDb.OleDbConnection)
+            DB_Connectoin = value
+        End Set
+    End Property
+
+    Private IsActive_Transaction As Boolean
+    Property IsActiveTransaction() As Boolean
+        Get
+            Return IsActive_Transaction
+        End Get
+        Set(ByVal value As Boolean)
+            IsActive_Transaction = value
+        End Set
+    End Property
+    Public Function Connect() As OleDbConnection
+        DB_Connectoin.ConnectionString = Me.GetDSN()
+        DB_Connectoin.Open()
+        Return DB_Connectoin
+    End Function
+
+    Public Sub DisConnect()
+        'close opened connection
+        DB_Connectoin.Close()
+        DB_Connectoin = Nothing
+    End Sub
+
+    Public Function BeginTran() As OleDbTransaction
+
+        BeginTran = DB_Connectoin.BeginTransaction
+
+    End Function
+
+    Public Sub Commit(ByVal myTrans As OleDbTransaction)
+        myTrans.Commit()
+    End Sub
+    Public Sub RollBack(ByVal myTrans As OleDbTransaction)
+        myTrans.Rollback()
+    End Sub
+
+    Public Function ExecQuery(ByVal strSql As String, ByVal strTable As String) As DataSet
+        'execute specific sql statement and return a dataset
+
+        Dim oDataset As DataSet
+        Dim oDataadapter As OleDb.OleDbDataAdapter
+
+        oDataset = New DataSet
+        oDataadapter = New OleDb.OleDbDataAdapter(strSql, Me.GetDSN)
+        oDataadapter.Fill(oDataset, strTable)
+
+        Return oDataset
+
+    End Function
+
+    Public Function ExecQuery(ByVal strSql As String, ByVal strTable As String, ByVal aParams() As OleDbParameter) As DataSet
+        'execute specific sql statement with parameters and return a dataset
+
+        Dim oDataset As DataSet
+        Dim oDataadapter As OleDb.OleDbDataAdapter
+
+        oDataset = New DataSet
+        oDataadapter = New OleDb.OleDbDataAdapter(strSql, Me.GetDSN)
+        If aParams IsNot Nothing Then
+            oDataadapter.SelectCommand.Parameters.AddRange(aParams)
+        End If
+        oDataadapter.Fill(oDataset, strTable)
+
+        Return oDataset
+
+    End Function
+
+    Public Function ExecQueryReader(ByVal strSql As String) As OleDbDataReader
+
+        Dim oDC As OleDb.OleDbCommand
+        Dim oDR As OleDb.OleDbDataReader
+
+        oDC = DB_Connectoin.CreateCommand()
+        oDC.CommandText = strSql
+        oDR = oDC.ExecuteReader
+
+
+        Return oDR
+
+    End Function
+
+    Public Function ExecUpdate(ByVal strSql As String) As Integer
+        'use specific sql statement to update data
+        'return num. of records updated
+        Dim iRecCount As Integer
+        Dim oCommand As OleDb.OleDbCommand
+
+        If DB_Connectoin.State <> ConnectionState.Open Then
+            DB_Connectoin.Open()
+        End If
+
+        oCommand = New OleDb.OleDbCommand(strSql, DB_Connectoin)
+
+        iRecCount = oCommand.ExecuteNonQuery()
+
+        Return iRecCount
+
+    End Function
+
+
+    Private Function GetDSN() As String
+        Dim sDSN As String
+
+        sDSN = ConfigurationManager.AppSettings("ConnectionString")
+        Return sDSN
+    End Function
+
+End Class

@@ -1,0 +1,64 @@
+Imports LicenceProtector24
+Imports System.Windows.Forms
+
+Public Class clsDBDataAccess
+
+    '<<<<<<<<<<<<<<<<<<<<<<<<ReadRecord>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
+
+    Private Function ReadRecord(ByVal strSql As String) As OleDb.OleDbDataReader
+
+        Dim DBConnection As clsDBConnect = New clsDBConnect
+        Dim DBReader As OleDb.OleDbDataReader
+        DBConnection.Connect()
+        DBReader = DBConnection.ExecQueryReader(strSql)
+        DBConnection.DisConnect()
+        Return DBReader
+
+    End Function
+    '<<<<<<<<<<<<<<<<<<<<<<<<SaveRecord>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
+
+    Private Function SaveRecord(ByVal strSql As String) As Integer
+
+        Dim DBConnection As clsDBConnect = New clsDBConnect
+        Dim records As Integer
+        Dim Tran As OleDb.OleDbTransaction
+
+        DBConnection.Connect()
+        Tran = DBConnection.BeginTran
+        records = DBConnection.ExecUpdate(strSql)
+        DBConnection.Commit(Tran)
+        DBConnection.DisConnect()
+        Return records
+
+    End Function
+    '<<<<<<<<<<<<<<<<<<<<<<<<DeleteRecord>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
+    Private Function DeleteRecord(ByVal Query As String) As Integer
+
+        Dim deletedRecords As Integer
+        Me.SaveRecord(Query)
+        Return deletedRecords
+
+    End Function
+    '<<<<<<<<<<<<<<<<<<<<<<<<IsValids>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
+
+    Private Function IsValid(ByVal strSql As String) As Boolean
+
+        Dim DBConnection As clsDBConnect = New clsDBConnect
+        Dim records As Integer
+        Dim DBReader As OleDb.OleDbDataReader
+        Dim Valid As Boolean = True
+
+        DBConnection.Connect()
+        DBReader = DBConnection.ExecQueryReader(strSql)
+        records = 0
+        While DBReader.Read
+            records = records + 1
+        End While
+        If records = 0 Then
+            Valid = False
+        End If
+        Return Valid
+
+    End Function
+
+End Class

@@ -1,0 +1,37 @@
+Public Class frmStartSession
+    Inherits System.Web.UI.Page
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
+        ' write any page load code here
+        Session("Current_Server") = Request.Form("txtSrv")
+        Session("Current_Database") = Request.Form("txtDb")
+        Session("Current_Cube") = Request.Form("txtCube")
+
+
+        Dim strQuery As String = Server.UrlEncode(Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("srv=" + Session("Current_Server") + "&db=" + Session("Current_Database") + "&cube=" + Session("Current_Cube"))))
+
+        Response.Redirect("frmDisplay.aspx?id=" & strQuery)
+
+    End Sub
+
+End Class
