@@ -1,0 +1,1 @@
+<%@ Application Codebehind="Global.vb" Inherits="DataCompass.Global" Language="vb" %>
