@@ -31,7 +31,7 @@ Public Class SetSession
             ocon.Connect()
 
 
-            Dim orc As System.Data.OleDb.OleDbDataReader = ocon.ExecQueryReader(strQuery)
+            Dim orc As System.Data.Odbc.OdbcDataReader = ocon.ExecQueryReader(strQuery)
             If orc.Read() Then
                 Session("User_Id") = orc("LoginId")
                 Session("User_Name") = orc("LoginName")

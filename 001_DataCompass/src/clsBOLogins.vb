@@ -18,7 +18,7 @@ Public Class clsBOLogins
     Private Function IsAccountLocked(ByVal LoginId As Integer) As Boolean
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
-        Dim DBReader As OleDb.OleDbDataReader
+        Dim DBReader As Odbc.OdbcDataReader
         Dim Con As Boolean = False
 
         Dim strSql As String = "Select IsAccountLocked from ST_logins where LoginId=" & LoginId
@@ -34,7 +34,7 @@ Public Class clsBOLogins
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim records As Integer
-        Dim Tran As OleDb.OleDbTransaction
+        Dim Tran As Odbc.OdbcTransaction
         Dim strSql As String = "Insert into ST_UserAuditLogs(UserName,ErrorString) values (" & _
                                Replace(UserName, "'", "''") & ",'Login Failed')"
         LockAccount(LoginId)
@@ -48,7 +48,7 @@ Public Class clsBOLogins
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim records As Integer
-        Dim Tran As OleDb.OleDbTransaction
+        Dim Tran As Odbc.OdbcTransaction
         Dim strSql As String = "Update ST_Logins set IsAccountLocked = 1 where LoginId=" & LoginId
         DBConnection.Connect()
         Tran = DBConnection.BeginTran
@@ -60,7 +60,7 @@ Public Class clsBOLogins
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim records As Integer
-        Dim Tran As OleDb.OleDbTransaction
+        Dim Tran As Odbc.OdbcTransaction
         Dim strSql As String = "Update ST_Logins set IsAccountLocked = 0 where LoginId=" & LoginId
         DBConnection.Connect()
         Tran = DBConnection.BeginTran
@@ -87,7 +87,7 @@ Public Class clsBOLogins
         Dim DbConnection As New clsDBConnect
         DbConnection.Connect()
         Dim strSql As String = "Select Count(*) from ST_logins where LoginName='" + Replace(UserName, "'", "''") + "' and Password='" & Replace(Password, "'", "''") & "'"
-        Dim DBReader As OleDb.OleDbDataReader
+        Dim DBReader As Odbc.OdbcDataReader
         Dim Records As Integer
 
         Dim result As Boolean

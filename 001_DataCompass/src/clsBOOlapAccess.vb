@@ -1,14 +1,14 @@
 Imports LicenceProtector24
 Imports System.Windows.Forms
 Imports System.Data
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 
 Public Class clsBOOlapAccess
 
 #Region " Public Declaration "
 
     Private DB_Access As clsDBLogins
-    Private Active_Connection As OleDbConnection
+    Private Active_Connection As OdbcConnection
     Private Connection_State As Boolean
     Private Connection_String As String
 
@@ -32,11 +32,11 @@ Public Class clsBOOlapAccess
     End Property
 
 
-    Public Property ActiveConnection() As OleDbConnection
+    Public Property ActiveConnection() As OdbcConnection
         Get
             Return Me.Active_Connection
         End Get
-        Set(ByVal Value As OleDbConnection)
+        Set(ByVal Value As OdbcConnection)
             Me.Active_Connection = Value
         End Set
     End Property

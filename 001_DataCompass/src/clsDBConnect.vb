@@ -1,12 +1,12 @@
 Imports System.Configuration
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 Imports CyvaNex
 
 Public Class clsDBConnect
-    Protected DB_Connectoin As OleDbConnection
+    Protected DB_Connectoin As OdbcConnection
     Public Sub New()
         'create new database connection
-        DB_Connectoin = New System.Data.OleDb.OleDbConnection
+        DB_Connectoin = New System.Data.Odbc.OdbcConnection
     End Sub
 
 
@@ -28,12 +28,12 @@ Public Class clsDBConnect
     End Sub
 
 
-    Property DBConnection() As OleDbConnection
+    Property DBConnection() As OdbcConnection
 
         Get
             Return DB_Connectoin
         End Get
-        Set(ByVal value As System.Data.OleDb.OleDbConnection)
+        Set(ByVal value As System.Data.Odbc.OdbcConnection)
             DB_Connectoin = value
         End Set
     End Property
@@ -47,7 +47,7 @@ Public Class clsDBConnect
             IsActive_Transaction = value
         End Set
     End Property
-    Public Function Connect() As OleDbConnection
+    Public Function Connect() As OdbcConnection
         DB_Connectoin.ConnectionString = Me.GetDSN()
         DB_Connectoin.Open()
         Return DB_Connectoin
@@ -59,16 +59,16 @@ Public Class clsDBConnect
         DB_Connectoin = Nothing
     End Sub
 
-    Public Function BeginTran() As OleDbTransaction
+    Public Function BeginTran() As OdbcTransaction
 
         BeginTran = DB_Connectoin.BeginTransaction
 
     End Function
 
-    Public Sub Commit(ByVal myTrans As OleDbTransaction)
+    Public Sub Commit(ByVal myTrans As OdbcTransaction)
         myTrans.Commit()
     End Sub
-    Public Sub RollBack(ByVal myTrans As OleDbTransaction)
+    Public Sub RollBack(ByVal myTrans As OdbcTransaction)
         myTrans.Rollback()
     End Sub
 
@@ -76,24 +76,24 @@ Public Class clsDBConnect
         'execute specific sql statement and return a dataset
 
         Dim oDataset As DataSet
-        Dim oDataadapter As OleDb.OleDbDataAdapter
+        Dim oDataadapter As Odbc.OdbcDataAdapter
 
         oDataset = New DataSet
-        oDataadapter = New OleDb.OleDbDataAdapter(strSql, Me.GetDSN)
+        oDataadapter = New Odbc.OdbcDataAdapter(strSql, Me.GetDSN)
         oDataadapter.Fill(oDataset, strTable)
 
         Return oDataset
 
     End Function
 
-    Public Function ExecQuery(ByVal strSql As String, ByVal strTable As String, ByVal aParams() As OleDbParameter) As DataSet
+    Public Function ExecQuery(ByVal strSql As String, ByVal strTable As String, ByVal aParams() As OdbcParameter) As DataSet
         'execute specific sql statement with parameters and return a dataset
 
         Dim oDataset As DataSet
-        Dim oDataadapter As OleDb.OleDbDataAdapter
+        Dim oDataadapter As Odbc.OdbcDataAdapter
 
         oDataset = New DataSet
-        oDataadapter = New OleDb.OleDbDataAdapter(strSql, Me.GetDSN)
+        oDataadapter = New Odbc.OdbcDataAdapter(strSql, Me.GetDSN)
         If aParams IsNot Nothing Then
             oDataadapter.SelectCommand.Parameters.AddRange(aParams)
         End If
@@ -103,10 +103,10 @@ Public Class clsDBConnect
 
     End Function
 
-    Public Function ExecQueryReader(ByVal strSql As String) As OleDbDataReader
+    Public Function ExecQueryReader(ByVal strSql As String) As OdbcDataReader
 
-        Dim oDC As OleDb.OleDbCommand
-        Dim oDR As OleDb.OleDbDataReader
+        Dim oDC As Odbc.OdbcCommand
+        Dim oDR As Odbc.OdbcDataReader
 
         oDC = DB_Connectoin.CreateCommand()
         oDC.CommandText = strSql
@@ -121,13 +121,13 @@ Public Class clsDBConnect
         'use specific sql statement to update data
         'return num. of records updated
         Dim iRecCount As Integer
-        Dim oCommand As OleDb.OleDbCommand
+        Dim oCommand As Odbc.OdbcCommand
 
         If DB_Connectoin.State <> ConnectionState.Open Then
             DB_Connectoin.Open()
         End If
 
-        oCommand = New OleDb.OleDbCommand(strSql, DB_Connectoin)
+        oCommand = New Odbc.OdbcCommand(strSql, DB_Connectoin)
 
         iRecCount = oCommand.ExecuteNonQuery()
 

@@ -5,10 +5,10 @@ Public Class clsDBDataAccess
 
     '<<<<<<<<<<<<<<<<<<<<<<<<ReadRecord>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
 
-    Private Function ReadRecord(ByVal strSql As String) As OleDb.OleDbDataReader
+    Private Function ReadRecord(ByVal strSql As String) As Odbc.OdbcDataReader
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
-        Dim DBReader As OleDb.OleDbDataReader
+        Dim DBReader As Odbc.OdbcDataReader
         DBConnection.Connect()
         DBReader = DBConnection.ExecQueryReader(strSql)
         DBConnection.DisConnect()
@@ -21,7 +21,7 @@ Public Class clsDBDataAccess
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim records As Integer
-        Dim Tran As OleDb.OleDbTransaction
+        Dim Tran As Odbc.OdbcTransaction
 
         DBConnection.Connect()
         Tran = DBConnection.BeginTran
@@ -45,7 +45,7 @@ Public Class clsDBDataAccess
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim records As Integer
-        Dim DBReader As OleDb.OleDbDataReader
+        Dim DBReader As Odbc.OdbcDataReader
         Dim Valid As Boolean = True
 
         DBConnection.Connect()

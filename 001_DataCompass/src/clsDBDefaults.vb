@@ -129,7 +129,7 @@ Public Class clsDBDefaults
             Return False
         Else
             strSql = "Select * from ST_Defaults  WHERE DefaultId =" & Me.DefaultId
-            Dim reader As OleDb.OleDbDataReader = dbconnection.ExecQueryReader(strSql)
+            Dim reader As Odbc.OdbcDataReader = dbconnection.ExecQueryReader(strSql)
             If reader.Read Then
                 strSql = "UPDATE ST_Defaults SET DefaultName='" & _
                 Replace(Me.DefaultName, "'", "''") & "',DefaultValue='" & _
@@ -169,7 +169,7 @@ Public Class clsDBDefaults
         Dim dbconnection As New clsDBConnect
         Dim strSql As String = "Select * from ST_Defaults WHERE defaultId=" & CStr(DefaultId)
         dbconnection.Connect()
-        Dim Reader As OleDb.OleDbDataReader = dbconnection.ExecQueryReader(strSql)
+        Dim Reader As Odbc.OdbcDataReader = dbconnection.ExecQueryReader(strSql)
 
         If Reader.Read Then
 

@@ -136,7 +136,7 @@ Public Class clsDBFiles
         '*************Finding FolderId******************
         strSql = "Select FolderId from ST_Folder where FolderName = '" + Replace(Me.FolderName, "'", "''") + "'"
         dbconnection.Connect()
-        Dim reader As OleDb.OleDbDataReader = dbconnection.ExecQueryReader(strSql)
+        Dim reader As Odbc.OdbcDataReader = dbconnection.ExecQueryReader(strSql)
 
         If reader.Read Then
 
@@ -163,7 +163,7 @@ Public Class clsDBFiles
         Else
             'If data type is right
             strSql = "Select * from ST_Files  WHERE FileId= " + CStr(Me.FileId)
-            Dim reader1 As OleDb.OleDbDataReader = dbconnection.ExecQueryReader(strSql)
+            Dim reader1 As Odbc.OdbcDataReader = dbconnection.ExecQueryReader(strSql)
 
             If reader1.Read Then
 
@@ -198,7 +198,7 @@ Public Class clsDBFiles
 
         ' Sets the value of properties from ST_Files
         Dim dbconnection As New clsDBConnect
-        Dim Reader As OleDb.OleDbDataReader
+        Dim Reader As Odbc.OdbcDataReader
         Dim FolderId As Integer
         Dim Str As String
 

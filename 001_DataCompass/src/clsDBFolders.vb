@@ -1,6 +1,6 @@
 Imports DataCompass.clsDBConnect
 Imports System.text
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 Public Class clsDBFolders
     Private Folder_Id As Integer
     Private Folder_Name As String
@@ -116,7 +116,7 @@ Public Class clsDBFolders
     Sub getValues(ByVal F_Id As String)
         Dim objDBConnect As New clsDBConnect
         Dim sQuery As String = "Select * from St_Folders where FolderName='" & Replace(F_Id, "'", "''") & "'"
-        Dim oDataReader As OleDbDataReader
+        Dim oDataReader As OdbcDataReader
         objDBConnect.Connect()
         oDataReader = objDBConnect.ExecQueryReader(sQuery)
         If oDataReader.Read() Then

@@ -1,6 +1,6 @@
 Imports DataCompass.clsDBConnect
 Imports System.text
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 Public Class clsDBLoginAccess
 
     Protected Login_AccessId As Integer
@@ -105,7 +105,7 @@ Public Class clsDBLoginAccess
     Sub getValue(ByVal L_Id As Integer)
         Dim objDBConnect As New clsDBConnect
         Dim sQuery As String = "Select * from ST_LoginAccess where LoginAccessId=" & L_Id
-        Dim oDataReader As OleDbDataReader
+        Dim oDataReader As OdbcDataReader
         objDBConnect.Connect()
         oDataReader = objDBConnect.ExecQueryReader(sQuery)
         If oDataReader.Read() Then

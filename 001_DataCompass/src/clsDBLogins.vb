@@ -1,6 +1,6 @@
 Imports DataCompass.clsDBConnect
 Imports System.text
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 
 Public Class clsDBLogins
     Protected Login_Id As Integer
@@ -201,7 +201,7 @@ Public Class clsDBLogins
     Sub getValues(ByVal L_Id As Integer)
         Dim objDBConnect As New clsDBConnect
         Dim sQuery As String = "Select * from ST_Logins where LoginId=" & L_Id
-        Dim oDataReader As OleDbDataReader
+        Dim oDataReader As OdbcDataReader
         objDBConnect.Connect()
         oDataReader = objDBConnect.ExecQueryReader(sQuery)
         If oDataReader.Read() Then

@@ -1,6 +1,6 @@
 Imports DataCompass.clsDBConnect
 Imports System.text
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 Public Class clsDBOlapAccess
 
     Protected Access_Id As Integer
@@ -125,7 +125,7 @@ Public Class clsDBOlapAccess
     Sub GetValues(ByVal A_Id As Integer)
         Dim objDBConnect As New clsDBConnect
         Dim sQuery As String = "Select * from ST_OlapAccess where AccessId=" & A_Id
-        Dim oDataReader As OleDbDataReader
+        Dim oDataReader As OdbcDataReader
         Dim IsSvrOnInternet As Integer
         Dim IsSqlSvr As Integer
         objDBConnect.Connect()

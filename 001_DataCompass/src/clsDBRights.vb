@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 
 ''' <summary>
 ''' Holds one row of ST_Rights. Every method opens its own clsDBConnect connection and closes it at
@@ -145,7 +145,7 @@ Public Class clsDBRights
     End Function
 
     Public Sub GetValues(ByVal Ri_Id As Integer)
-        Dim dtrLoop As OleDbDataReader
+        Dim dtrLoop As OdbcDataReader
         Dim SQL As String = "Select * from ST_Rights where RightId=" & Ri_Id
         Dim objConn As New clsDBConnect
 

@@ -1,6 +1,6 @@
 Option Explicit On 
 
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 
 ''' <summary>
 ''' Holds one row of ST_Roles, and reads and writes the set of rights a role grants through
@@ -149,7 +149,7 @@ Public Class clsDBRoles
 
     Public Sub GetValue(ByVal R_Id As Integer)
 
-        Dim dtrLoop As OleDbDataReader
+        Dim dtrLoop As OdbcDataReader
         Dim SQL As String = "Select * from ST_Roles where RoleId=" & R_Id
         Dim objConn As New clsDBConnect
 
@@ -384,7 +384,7 @@ Public Class clsDBRoles
                   " WHERE ST_RoleRights.RoleId = " & Role_Id.ToString
 
         objdb.Connect()
-        Dim dtrRole As OleDb.OleDbDataReader
+        Dim dtrRole As Odbc.OdbcDataReader
         dtrRole = objdb.ExecQueryReader(strSQL)
         Dim strRight As String
         With userRight

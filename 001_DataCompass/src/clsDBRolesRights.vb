@@ -1,6 +1,6 @@
 Option Explicit On 
 
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 
 ''' <summary>
 ''' Holds one row of ST_RoleRights, the link between a role and a right. Every method opens its own
@@ -145,7 +145,7 @@ Public Class clsDBRolesRights
     '----------------------------------------------------------------------------
     Public Sub GetValue(ByVal RR_Id As Integer)
 
-        Dim dtrLoop As OleDbDataReader
+        Dim dtrLoop As OdbcDataReader
         Dim SQL As String = "Select * from ST_RoleRights where RightRoleId=" & RR_Id
         Dim objConn As New clsDBConnect
 

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 
 Public Class clsDBServer
     Protected pServerId As Integer
@@ -70,11 +70,11 @@ Public Class clsDBServer
 
         sSQL = "Insert into ST_Servers(ServerName, DisplayName, EveryoneAllowed, CreatedBy) values(?,?,?,?)"
         oDB.Connect()
-        oDB.ExecQuery(sSQL, "ST_Servers", New OleDbParameter() { _
-            New OleDbParameter("ServerName", If(Me.pServerName, "")), _
-            New OleDbParameter("DisplayName", If(Me.pDisplayName, "")), _
-            New OleDbParameter("EveryoneAllowed", Me.pEveryoneAllowed), _
-            New OleDbParameter("CreatedBy", If(Me.pCreatedBy, ""))})
+        oDB.ExecQuery(sSQL, "ST_Servers", New OdbcParameter() { _
+            New OdbcParameter("ServerName", If(Me.pServerName, "")), _
+            New OdbcParameter("DisplayName", If(Me.pDisplayName, "")), _
+            New OdbcParameter("EveryoneAllowed", Me.pEveryoneAllowed), _
+            New OdbcParameter("CreatedBy", If(Me.pCreatedBy, ""))})
         oDB.DisConnect()
 
         oDB = Nothing
@@ -86,8 +86,8 @@ Public Class clsDBServer
         sSQL = "SELECT ServerName, DisplayName, EveryoneAllowed, CreatedBy, ServerID FROM ST_Servers"
         sSQL = sSQL & " WHERE (((EveryoneAllowed)=True)) OR (((CreatedBy)=?))"
         oDB.Connect()
-        GetValue = oDB.ExecQuery(sSQL, "ServerList", New OleDbParameter() { _
-            New OleDbParameter("CreatedBy", If(CreatedByUser, ""))}).Tables(0)
+        GetValue = oDB.ExecQuery(sSQL, "ServerList", New OdbcParameter() { _
+            New OdbcParameter("CreatedBy", If(CreatedByUser, ""))}).Tables(0)
         oDB.DisConnect()
         oDB = Nothing
     End Function

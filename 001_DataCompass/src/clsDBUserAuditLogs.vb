@@ -112,7 +112,7 @@ Public Class clsDBUserAuditLogs
     Public Sub GetValue(ByVal A_Id As Integer)
         Dim S_AuditLog As New clsDBConnect
         Dim strQuery As String
-        Dim smReader As OleDb.OleDbDataReader
+        Dim smReader As Odbc.OdbcDataReader
         ' Loads the entry with the given AuditId. If it is not found, the properties keep their
         ' previous values. A NULL column, such as LoginId, throws on conversion.
         strQuery = "Select * from ST_UserAuditLogs where AuditId=" & A_Id

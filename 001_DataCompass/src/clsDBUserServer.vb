@@ -88,7 +88,7 @@ Public Class clsDBUserServer
     Public Sub GetValue()
         Dim S_Object As New clsDBConnect
         Dim strQuery As String
-        Dim smReader As System.Data.OleDb.OleDbDataReader
+        Dim smReader As System.Data.Odbc.OdbcDataReader
         ' The select has no filter, and only the first row returned is loaded. If there are no
         ' rows, the properties keep their previous values. A NULL column throws when converted to
         ' Integer or Date.
@@ -114,7 +114,7 @@ Public Class clsDBUserServer
     Public Sub Delete(ByVal U_Id As Integer, ByVal Flag As Integer)
         Dim S_Object As New clsDBConnect
         Dim strQuery As String
-        Dim smReader As System.Data.OleDb.OleDbDataReader
+        Dim smReader As System.Data.Odbc.OdbcDataReader
         If Flag = 1 Then
             strQuery = "Delete from ST_UserServer where UserId=" & U_Id
         Else

@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On 
-Imports System.Data.OleDb
+Imports System.Data.Odbc
 Imports System.IO
 
 Public Class frmOpenAnalysis
@@ -121,7 +121,7 @@ Public Class frmOpenAnalysis
 
     Private Sub Get_Files()
         Dim db As New clsDBConnect
-        Dim dr As OleDbDataReader
+        Dim dr As OdbcDataReader
         Try
             strSQL = "SELECT * FROM ST_Files WHERE CreatedBy='" & CType(Session("User_Name"), String).Replace("'", "''") & "' OR IsShared = true Order By IsShared Desc,CreationDate"
             db.Connect()
@@ -240,7 +240,7 @@ Public Class frmOpenAnalysis
 
     Private Function Display_User(ByVal intUserId As Integer) As String
         Dim db As New clsDBConnect
-        Dim dr As OleDbDataReader
+        Dim dr As OdbcDataReader
         Dim strSQL As String
         Try
             strSQL = "SELECT LoginName FROM ST_Logins WHERE LoginId = " & intUserId
