@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="SetSession.aspx.vb" Inherits="DataCompass.SetSession" %>
