@@ -148,3 +148,18 @@ Public Class treeData
 
 
 End Class
+
+Public Class TData
+    ''' <summary>
+    ''' Opens the catalog that the connection string names. Returns Nothing when it cannot connect.
+    ''' </summary>
+    Public Function Init(ByVal strConnection As String) As ADOMD.Catalog
+        Dim oCatalog As New ADOMD.Catalog
+        Try
+            oCatalog.ActiveConnection = strConnection
+        Catch ex As Exception
+            Return Nothing
+        End Try
+        Return oCatalog
+    End Function
+End Class
