@@ -57,7 +57,7 @@ Public Class FileDownload
             ' Always serves the fixed name chart0.jpg, so the image is whatever was last written
             ' there. FileMode.Open throws if the file is absent.
             Dim ifile As New FileStream(Server.MapPath("users\Shared\ChartPreviewExport") & "\chart0.jpg", FileMode.Open)
-            Dim ibyteFile(CInt(ifile.Length)) As Byte
+            Dim ibyteFile(CInt(ifile.Length) - 1) As Byte
             ifile.Read(ibyteFile, 0, Convert.ToInt32(ifile.Length))
             ifile.Close()
 

@@ -282,7 +282,7 @@ Partial Public Class frmExport
             Directory.CreateDirectory(Server.MapPath("users\Shared\ChartPreviewExport"))
         End If
         Dim fs As New FileStream(Server.MapPath("users\Shared\ChartPreviewExport") & "\chart0.jpg", FileMode.Open)
-        Dim imgContent(CType(fs.Length, Integer)) As Byte
+        Dim imgContent(CType(fs.Length, Integer) - 1) As Byte
         fs.Read(imgContent, 0, CType(fs.Length, Int32))
         fs.Close()
 
