@@ -164,6 +164,116 @@ Public Class GridView
     Private arDimRoot() As String
     Private arDimLevels() As String
 
+    Private Function CreateGrid() As String
+        'Writes the cellset as an HTML table: column headers (one cell for each run of a member),
+        'row headers, the cells coloured by the exceptions, and the totals asked for.
+        Dim strGrid As String = ""
+        Dim dblColTotal() As Double
+        Dim dblRowTotal As Double
+        Dim dblGTotal As Double = 0
+        Dim i, j, k, k2, row As Integer
+        Dim iCols, iRows, intRowHeaders, intColHeaders As Integer
+        Dim strBGColor As String
+        Dim strLevels As String = ""
+
+        arDimRoot = hDims.Value.Split(","c)
+        ReDim arDimLevels(arDimRoot.Length - 1)
+        Try
+            intRowHeaders = cstMDX.Axes(0).DimensionCount - 1
+            intColHeaders = cstMDX.Axes(1).DimensionCount - 1
+            iCols = cstMDX.Axes(0).Positions.Count - 1
+            iRows = cstMDX.Axes(1).Positions.Count - 1
+        Catch ex As Exception
+            Return ""
+        End Try
+        If iCols >= 0 Then
+            ReDim dblColTotal(iCols)
+        Else
+            ReDim dblColTotal(0)
+        End If
+        strGrid &= "<Table border=""0"" cellspacing=""1"" cellpadding=""1"" bgcolor=""#666666"">"
+
+        For j = 0 To intRowHeaders
+            strGrid &= "<TR>"
+            For k = 0 To intColHeaders
+                strGrid &= "<TD  bgcolor=""#FFFFFF"">&nbsp;</TD>"
+            Next
+            k2 = 0
+            For k = 0 To iCols
+                k2 += 1
+                If j = intRowHeaders OrElse k = iCols OrElse cstMDX.Axes(0).Positions(k + 1).Members(j).Caption <> cstMDX.Axes(0).Positions(k).Members(j).Caption Then
+                    With cstMDX.Axes(0).Positions(k).Members(j)
+                        strGrid &= "<TH nowrap class=""tblhead"" colspan=" & k2 & ">" & MakeColCaption(.LevelDepth, .Caption, .UniqueName, (.ChildCount > 0), j) & "</TH>"
+                    End With
+                    k2 = 0
+                End If
+            Next
+            If blnRowTotal = True Then strGrid &= "<TH nowrap class=""tblhead"">Total</TH>"
+            strGrid &= "</TR>"
+        Next
+
+        For j = 0 To iRows
+            row = 0
+            strGrid &= "<TR>"
+            For k = 0 To intColHeaders
+                If k < intColHeaders AndAlso j > 0 AndAlso cstMDX.Axes(1).Positions(j).Members(k).Caption = cstMDX.Axes(1).Positions(j - 1).Members(k).Caption Then
+                    row += 1
+                    strGrid &= "<TD bgcolor=""#FFFFFF"">&nbsp;</TD>"
+                Else
+                    MakeRowCaption("&nbsp;&nbsp;&nbsp;", strGrid, cstMDX.Axes(1).Positions(j).Members(k), row)
+                End If
+            Next
+
+            dblRowTotal = 0
+            For i = 0 To iCols
+                Try
+                    If Session("First_Exception") <> "" Then
+                        strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, CInt(Session("Measure_Position")))
+                    Else
+                        strBGColor = Default_Color(j + 1)
+                    End If
+                Catch ex As Exception
+                    strBGColor = Default_Color(j + 1)
+                End Try
+                strGrid &= "<TD align=right bgcolor=" & strBGColor & " class=""tdtext2"" nowrap>&nbsp;&nbsp;&nbsp;"
+                Try
+                    strGrid &= cstMDX.Item(i, j).FormattedValue
+                Catch ex As Exception
+                End Try
+                strGrid &= "&nbsp;&nbsp;&nbsp;</TD>"
+                If IsNumeric(cstMDX.Item(i, j).Value) Then
+                    If blnRowTotal = True Then dblRowTotal += CDbl(cstMDX.Item(i, j).Value)
+                    If blnColTotal = True Then dblColTotal(i) += CDbl(cstMDX.Item(i, j).Value)
+                End If
+            Next
+            If blnRowTotal = True Then
+                strGrid &= "<td align=right class=""tdtext"" nowrap>&nbsp;&nbsp;&nbsp;" & IIf(strGrid.IndexOf("$") > 0, FormatCurrency(dblRowTotal, 2), FormatNumber(dblRowTotal, 2)) & "&nbsp;&nbsp;&nbsp;</td>"
+                dblGTotal += dblRowTotal
+            End If
+            strGrid &= "</TR>"
+        Next
+
+        If blnColTotal = True Then
+            strGrid &= "<tr><td colspan=" & intColHeaders + 1 & " class=""tblhead"" nowrap>&nbsp;&nbsp;&nbsp;Total&nbsp;&nbsp;&nbsp;</td>"
+            For i = 0 To UBound(dblColTotal)
+                strGrid &= "<td align=right class=""tdtext"" nowrap>&nbsp;&nbsp;&nbsp;" & IIf(strGrid.IndexOf("$") > 0, FormatCurrency(dblColTotal(i), 2), FormatNumber(dblColTotal(i), 2)) & "&nbsp;&nbsp;&nbsp;</td>"
+            Next
+            If blnRowTotal = True Then
+                strGrid &= "<td align=right bgcolor=""#FFFFFF"">&nbsp;&nbsp;&nbsp;" & IIf(strGrid.IndexOf("$") > 0, FormatCurrency(dblGTotal, 2), FormatNumber(dblGTotal, 2)) & "&nbsp;&nbsp;&nbsp;</td>"
+            End If
+            strGrid &= "</tr>"
+        End If
+        strGrid &= "</Table>"
+
+        'The members shown on each dimension go back to the tree frame
+        For i = 0 To arDimLevels.Length - 1
+            If arDimLevels(i) <> "" Then strLevels &= "strLevels[" & i & "] = '" & arDimLevels(i).Replace("'", "\'") & "';" & vbCr
+        Next
+        If strLevels <> "" Then lblDrillUp.Text = "<script language=javascript>try { with (parent.frames['fraTree']) {" & vbCr & strLevels & "} } catch (e) { }</script>"
+
+        Return strGrid
+    End Function
+
 
 
 

@@ -26,7 +26,7 @@ Public Class frmCubeBar
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         lblCube.Text = Server.HtmlEncode(Replace(Request.QueryString("cube"), "_", " "))
         lblComp.Text = Session("Company_Name")
-        lblSrv.Text = CStr(Session("ServerName")).Substring(CStr(Session("ServerName")).LastIndexOf("\") + 1)
+        lblSrv.Text = CStr(Session("Current_Server")).Substring(CStr(Session("Current_Server")).LastIndexOf("\") + 1)
         lblDb.Text = Server.HtmlEncode(Replace(Request.QueryString("db"), "_", " "))
 
     End Sub

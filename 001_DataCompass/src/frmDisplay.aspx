@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="frmDisplay.aspx.vb" Inherits="DataCompass.frmDisplay" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="frmSetTree.aspx.vb" Inherits="DataCompass.frmSetTree" %>

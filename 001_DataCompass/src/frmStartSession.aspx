@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="frmStartSession.aspx.vb" Inherits="DataCompass.frmStartSession" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="treeData.aspx.vb" Inherits="DataCompass.treeData" %>
