@@ -367,7 +367,7 @@ Partial Public Class frmMain
             arDims = strselect.Split("{")
             sDimList = Strings.Left(arDims(idrillNum), arDims(idrillNum).IndexOf("}"))
             strQuery = strQuery.ToLower.Replace(sDimList, strRefDim)
-            sDrillAction = "LoadTreeState(0);"
+            scallTree = "LoadTreeState(0);"
         ElseIf sDrillAction = "up" Then
 
             Dim strselect As String = strQuery.ToLower
@@ -403,7 +403,7 @@ Partial Public Class frmMain
             arDims = strselect.Split("{")
             sDimList = Strings.Left(arDims(idrillNum), arDims(idrillNum).IndexOf("}"))
             strQuery = strQuery.ToLower.Replace(sDimList, strRefDim)
-            sDrillAction = "LoadTreeState(0);"
+            scallTree = "LoadTreeState(0);"
         End If
 
         arrData = LoadGrid(sServer, sDB, sCube, strQuery, hDims, txtTotal)
