@@ -74,7 +74,8 @@ Partial Public Class frmChart
                     litFilter.Visible = True
                     lblFilter.Text = CStr(Session("Filter_Criteria"))
                 End If
-                CreateChart(strServer, strDB, strHtml, pnlChart, strFilename)
+                Dim pnlAnthem As New Anthem.Panel : pnlChart.Controls.Add(pnlAnthem)
+                Call New frmMain().CreateChart(strServer, strDB, strHtml, pnlAnthem, strFilename)
                 If strFilename <> "" Then
                     Response.Write(strFilename)
                 End If

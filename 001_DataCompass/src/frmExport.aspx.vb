@@ -46,7 +46,7 @@ Partial Public Class frmExport
                 ltlLabel.Visible = False
                 btnSave.Visible = True
             Else 'Display the pivot table
-                Display_Data()
+                lblGrid.Text = New frmMain().Display_Data(Session("Current_Server"), Replace(Session("Current_Database"), "_", " "), Request.Form("txtQuery"), Request.Form("txtTotal"))
                 btnOk.Visible = True
                 rdbPower.Visible = True
                 rdbExcel.Visible = True

@@ -53,7 +53,7 @@ End Sub
                If (Request.Form("txtQuery") = "Pics") Then
                    lblGrid.Text = lblGrid.Text & "<img src=""users/Shared/ChartPreviewExport/chart" & "0" & ".jpg"">"
                Else
-                   Call Display_Data()
+                   lblGrid.Text = New frmMain().Display_Data(Session("Current_Server"), Replace(Session("Current_Database"), "_", " "), Request.Form("txtQuery"), Request.Form("txtTotal"))
                End If
            End If
            If Not Page.IsPostBack Then
