@@ -12,6 +12,7 @@ Public Class WebClient
     Public Status As Integer
     Public Location As String
     Public Body As String
+    Public Bytes As Byte()
     Public ContentType As String
     Public Headers As WebHeaderCollection
 
@@ -29,6 +30,38 @@ Public Class WebClient
             s.Write(bytes, 0, bytes.Length)
         End Using
         Return Send(req)
+    End Function
+
+    ''' <summary>Posts the fields and one file as multipart/form-data, as a form with a file input does.</summary>
+    Public Function PostFile(ByVal path As String, ByVal fields As IDictionary(Of String, String), ByVal fileField As String, ByVal fileName As String, ByVal content As Byte()) As String
+        Dim req = CreateRequest(path, "POST")
+        Dim b = "----dc" & Guid.NewGuid().ToString("N")
+        req.ContentType = "multipart/form-data; boundary=" & b
+        Dim text As New StringBuilder()
+        For Each f In fields
+            text.Append("--" & b & vbCrLf & "Content-Disposition: form-data; name=""" & f.Key & """" & vbCrLf & vbCrLf & f.Value & vbCrLf)
+        Next
+        text.Append("--" & b & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
+        Dim head = Encoding.UTF8.GetBytes(text.ToString()), tail = Encoding.UTF8.GetBytes(vbCrLf & "--" & b & "--" & vbCrLf)
+        Using s = req.GetRequestStream()
+            s.Write(head, 0, head.Length)
+            s.Write(content, 0, content.Length)
+            s.Write(tail, 0, tail.Length)
+        End Using
+        Return Send(req)
+    End Function
+
+    ''' <summary>Calls a page's Ajax method as its browser proxy does (page: e.g. "DataCompass.frmOpenCube,DataCompass")
+    ''' and gives back the answer: "value", or "error" with "Message".</summary>
+    Public Function Ajax(ByVal page As String, ByVal method As String, ByVal ParamArray args() As Object) As Dictionary(Of String, Object)
+        Dim json As New System.Web.Script.Serialization.JavaScriptSerializer() With {.MaxJsonLength = Integer.MaxValue}
+        Dim req = CreateRequest("ajax/" & page & ".ashx", "POST")
+        req.ContentType = "application/json; charset=utf-8"
+        Dim data = Encoding.UTF8.GetBytes(json.Serialize(New Dictionary(Of String, Object) From {{"m", method}, {"a", args}}))
+        Using s = req.GetRequestStream()
+            s.Write(data, 0, data.Length)
+        End Using
+        Return json.Deserialize(Of Dictionary(Of String, Object))(Send(req))
     End Function
 
     ''' <summary>The value of a hidden or text input in the last page (e.g. __VIEWSTATE).</summary>
@@ -60,9 +93,11 @@ Public Class WebClient
             Location = resp.Headers("Location")
             ContentType = resp.ContentType
             Headers = resp.Headers
-            Using r As New StreamReader(resp.GetResponseStream())
-                Body = r.ReadToEnd()
+            Using m As New MemoryStream()
+                resp.GetResponseStream().CopyTo(m)
+                Bytes = m.ToArray()
             End Using
+            Body = Encoding.UTF8.GetString(Bytes)
         End Using
         Return Body
     End Function
