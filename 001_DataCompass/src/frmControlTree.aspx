@@ -7,7 +7,7 @@ body { font:11px Arial; }
 .branch { display:none; margin-left:16px; }
 </style>
 <script language="javascript">
-var iDim = <%= CInt(Val(Request("dimension"))) %>;
+var iDim = <%= CInt("0" & Request("dimension")) %>;
 function showBranch(id) {
     var b = document.getElementById(id);
     if (b) b.style.display = (b.style.display == 'block') ? 'none' : 'block';
