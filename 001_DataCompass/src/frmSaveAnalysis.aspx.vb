@@ -114,7 +114,7 @@ Public Class frmSaveAnalysis
 
     Private Function IsInFolder(ByVal FileFullPath As String, ByVal Folder As String) As Boolean
         Dim strDir As String = Path.GetDirectoryName(Path.GetFullPath(FileFullPath))
-        Dim strBase As String = Path.GetFullPath(Folder).TrimEnd("\"c)
+        Dim strBase As String = Path.GetFullPath(Folder).TrimEnd("\"c, Path.DirectorySeparatorChar)
 
         Return String.Compare(strDir, strBase, True) = 0
     End Function
