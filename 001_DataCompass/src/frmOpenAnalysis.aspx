@@ -27,8 +27,17 @@ window.onload = function () {
 <body>
 <form id="Form1" method="post" runat="server">
 <p><asp:Label id="lblMessage" runat="server" /></p>
-<asp:DataGrid id="dtgData" runat="server" AllowPaging="True" PageSize="10" AutoGenerateColumns="True" CellPadding="3">
+<asp:DataGrid id="dtgData" runat="server" AllowPaging="True" PageSize="10" AutoGenerateColumns="False" CellPadding="3">
 <PagerStyle Visible="False" />
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><%# Container.DataItem(0) %></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="&lt;center&gt;&lt;img src=&quot;images2/folder-white-border.gif&quot;&gt;&lt;/center&gt;"><ItemTemplate><%# Container.DataItem(1) %></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Name"><ItemTemplate><%# Container.DataItem(2) %></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Type"><ItemTemplate><%# Container.DataItem(3) %></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Creation Date"><ItemTemplate><%# Container.DataItem(4) %></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Created By"><ItemTemplate><%# Container.DataItem(5) %></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Delete"><ItemTemplate><%# Container.DataItem(6) %></ItemTemplate></asp:TemplateColumn>
+</Columns>
 </asp:DataGrid>
 <p><asp:LinkButton id="btnStart" runat="server" Text="&lt;&lt; First" />
 <asp:LinkButton id="btnBack" runat="server" Text="&lt; Back" />
