@@ -93,7 +93,7 @@ Public Class frmLoadCUBFile
                     lblGrid.Text = "<TABLE border=0>"
                     sFiles = Directory.GetFiles(sDir, "*.cub")
                     For iCntr = 0 To sFiles.Length - 1
-                        sFiles(iCntr) = sFiles(iCntr).Substring(sFiles(iCntr).LastIndexOf("\") + 1)
+                        sFiles(iCntr) = sFiles(iCntr).Substring(sFiles(iCntr).LastIndexOf(Path.DirectorySeparatorChar) + 1)
                         lblGrid.Text &= "<TR>" & _
                             "<TD width=15>&nbsp;</TD>" & _
                             "<TD class=contents width=15><img src='images2/databasesingle.gif'></TD>" & _
@@ -175,7 +175,7 @@ Public Class frmLoadCUBFile
 
     Private Function IsInsideFolder(ByVal sBase As String, ByVal sPath As String) As Boolean
         Try
-            Dim sRoot As String = Path.GetFullPath(sBase).TrimEnd("\"c) & "\"
+            Dim sRoot As String = Path.GetFullPath(sBase).TrimEnd("\"c, Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Dim sFull As String = Path.GetFullPath(sPath)
             Return sFull.Length > sRoot.Length AndAlso sFull.ToLower().StartsWith(sRoot.ToLower())
         Catch ex As System.Exception
