@@ -110,7 +110,7 @@ Public Class frmEliminate
                     End If
                 Next
                 If strOnRows.Trim = "" Then
-                    strOnRows = "SELECT FROM " & strMDX.Substring(strMDX.LastIndexOf(" "), strMDX.Length - strMDX.LastIndexOf(" "))
+                    strMDX = "SELECT FROM " & strMDX.Substring(strMDX.LastIndexOf(" "), strMDX.Length - strMDX.LastIndexOf(" "))
                 Else
                     strOnRows = strOnRows & "}" & strDim
                     strMDX = strFirst & strOnRows & strMDX

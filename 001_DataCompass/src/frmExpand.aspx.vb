@@ -56,7 +56,7 @@ Public Class frmExpand
                 txtDimBase.Value = strDim
                 txtCount.Value = CStr(i)
                 txtExpandable.Value = strExpand
-                If str <> "" Or strExpand.IndexOf(",1") < 0 Then
+                If str <> "" And ("," & strExpand).IndexOf(",1") >= 0 Then
                     strRows = str.Split(CChar(","))
                     ary = strValues.Split(CChar(","))
                     strDims = strDim.Split(CChar(","))

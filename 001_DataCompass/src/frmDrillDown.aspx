@@ -1,0 +1,28 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="frmDrillDown.aspx.vb" Inherits="DataCompass.frmDrillDown" %>
+<html>
+<head><title>Drill Down</title>
+<script type="text/javascript">
+// Hands a new query (strMdx) to the grid frame of the window that opened this dialog, then closes.
+function toGrid() {
+  if (typeof strMdx == "undefined" || strMdx == "") return;
+  var o = window.opener || window.dialogArguments || window.parent, g = null;
+  try { g = o.fraGrid || o.parent.fraGrid || o.top.fraGrid; } catch (e) { }
+  (g || o).location.href = "GridView.aspx?srv=" + encodeURIComponent(strSrv) + "&db=" + encodeURIComponent(strDb.replace(/ /g, "_")) +
+    "&cube=" + encodeURIComponent(strCube.replace(/ /g, "_")) + "&mdx=" + encodeURIComponent(strMdx.replace(/&/g, "___"));
+  if (o != window) window.close();
+}
+</script>
+</head>
+<body onload="toGrid()">
+<form id="Form1" method="post" runat="server">
+<h4>Drill Down</h4>
+<asp:ListBox id="lstRows" runat="server" SelectionMode="Multiple" Rows="12" Width="320px"></asp:ListBox><br>
+<asp:Label id="lblMessage" runat="server" ForeColor="Red"></asp:Label><br>
+<asp:ImageButton id="btnOk" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton>
+<input type="button" value="Cancel" onclick="window.close()">
+<input type="hidden" id="txtMDX" runat="server">
+<input type="hidden" id="txtDimLabels" runat="server"><input type="hidden" id="txtDimValues" runat="server">
+<input type="hidden" id="txtDimBase" runat="server"><input type="hidden" id="txtCount" runat="server">
+</form>
+</body>
+</html>

@@ -1,0 +1,27 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="frmSorting.aspx.vb" Inherits="DataCompass.frmSorting" %>
+<html>
+<head><title>Sort</title>
+<script type="text/javascript">
+// Hands a new query (strMdx) to the grid frame of the window that opened this dialog, then closes.
+function toGrid() {
+  if (typeof strMdx == "undefined" || strMdx == "") return;
+  var o = window.opener || window.dialogArguments || window.parent, g = null;
+  try { g = o.fraGrid || o.parent.fraGrid || o.top.fraGrid; } catch (e) { }
+  (g || o).location.href = "GridView.aspx?srv=" + encodeURIComponent(strSrv) + "&db=" + encodeURIComponent(strDb.replace(/ /g, "_")) +
+    "&cube=" + encodeURIComponent(strCube.replace(/ /g, "_")) + "&mdx=" + encodeURIComponent(strMdx.replace(/&/g, "___"));
+  if (o != window) window.close();
+}
+</script>
+</head>
+<body onload="toGrid()">
+<form id="Form1" method="post" runat="server">
+<h4>Sort</h4>
+<asp:DropDownList id="drpRows" runat="server" Width="320px"></asp:DropDownList><br>
+<asp:RadioButton id="rdbAsc" runat="server" GroupName="Order" Text="Ascending" Checked="True"></asp:RadioButton>
+<asp:RadioButton id="rdbDes" runat="server" GroupName="Order" Text="Descending"></asp:RadioButton><br>
+<asp:Label id="lblMessage" runat="server" ForeColor="Red"></asp:Label><br>
+<asp:ImageButton id="btnOk" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton>
+<input type="button" value="Cancel" onclick="window.close()">
+</form>
+</body>
+</html>
