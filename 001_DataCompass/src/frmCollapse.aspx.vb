@@ -71,7 +71,7 @@ Public Class frmCollapse
         If (strMDX.IndexOf(".children") <> -1) Then
             strTemp = strMDX.Substring(0, strMDX.IndexOf(".children") + 9)
             strMDX = strMDX.Substring(strTemp.Length, (strMDX.Length - strTemp.Length))
-            Return AfterChange & "," & Get_Collapsable(strTemp, strMDX)
+            Return IIf(AfterChange.IndexOf("{") = 0, AfterChange.Substring(1), AfterChange) & "," & Get_Collapsable(strTemp, strMDX)
         Else
             Return IIf(AfterChange.IndexOf("{") = 0, AfterChange.Substring(1), AfterChange)
         End If
