@@ -70,16 +70,16 @@ Public Class DialogTests
         cmd.CommandText = sMdx
         Dim cs As CellSet = cmd.ExecuteCellSet()
         c.Close()
-        If cs.Axes.Count < 2 Then Return ""
-        Dim p = cs.Axes(1).Positions
-        cells = Enumerable.Range(0, p.Count).Select(Function(r) CDbl(If(cs(0, r).Value, 0))).ToArray
-        Dim sRows As String = String.Join(",", p.Select(Function(t) String.Join("+", t.Members.Select(Function(m) m.Caption))))
+        Dim sRows As String = ""
+        If cs.Axes.Count > 1 Then
+            Dim p = cs.Axes(1).Positions
+            cells = Enumerable.Range(0, p.Count).Select(Function(r) CDbl(If(cs(0, r).Value, 0))).ToArray
+            sRows = String.Join(",", p.Select(Function(t) String.Join("+", t.Members.Select(Function(m) m.Caption))))
+        End If
         web.GetPage("GridView.aspx?srv=localhost&db=Sales&cube=Sales&mdx=" & Uri.EscapeDataString(sMdx.Replace("&", "___")))
-        If web.Status = 404 Then Return sRows 'TEMP until GridView.aspx
         Assert.Equal(200, web.Status)
-        For Each sRow As String In sRows.Split(","c)
-            Assert.Contains(">" & sRow & "<", web.Body)
-        Next
+        Dim heads = Regex.Matches(web.Body, "<TD class=""tblhead""[^>]*>(.*?)</TD>", RegexOptions.Singleline).Cast(Of Match)
+        Assert.Equal(sRows.Replace("+", ","), String.Join(",", heads.Select(Function(h) Regex.Replace(h.Groups(1).Value, "<[^>]*>", "").Replace("&nbsp;", " ").Trim)))
         Return sRows
     End Function
 
@@ -169,27 +169,30 @@ Public Class DialogTests
 
     <Fact>
     Public Sub ExceptionRulesAreKeptInTheSessionAndColourTheGrid()
-        Dim sQuery As String = Cols & "{[time].[2023].children} on rows from [sales]"
-        Dim sMore As String = "&sel_cols=" & Uri.EscapeDataString("[measures].[revenue]") & "&sel_rows=" & Uri.EscapeDataString("[time].[2023].children")
+        Dim sQuery As String = "select {[measures].[units]} on columns,{[time].[2023].children} on rows from [sales]"
+        Dim v() As Double = Nothing
+        Rows(sQuery, v)
+        Dim sMore As String = "&sel_cols=" & Uri.EscapeDataString("[measures].[units]") & "&sel_rows=" & Uri.EscapeDataString("[time].[2023].children")
         Dim sUrl As String = Open("frmException", sQuery, sMore)
         Assert.Equal({"Revenue", "Units", "Cost"}, Options("drpFMeasure"))
-        Dim rule As New Dictionary(Of String, String) From {{"chkFirst", "on"}, {"drpFMeasure", "Revenue"}, {"drpFCriteria", ">="}, {"txtFNumber1", "1"}, {"txtoColor", "#ff0000"},
-            {"chkSecond", "on"}, {"drpSMeasure", "Revenue"}, {"drpSCriteria", "<"}, {"txtSNumber1", "ten"}, {"txtpColor", "#0000ff"}}
+        ' Rule 1: the largest quarter red; rule 2: those below it blue; a number that is not one is refused.
+        Dim rule As New Dictionary(Of String, String) From {{"chkFirst", "on"}, {"drpFMeasure", "Units"}, {"drpFCriteria", "="}, {"txtFNumber1", CStr(v.Max)}, {"txtoColor", "#ff0000"},
+            {"chkSecond", "on"}, {"drpSMeasure", "Units"}, {"drpSCriteria", "<"}, {"txtSNumber1", "ten"}, {"txtpColor", "#0000ff"}}
         Post(sUrl, {}, rule, "btnSubmit")
         Assert.Matches("id=""lblSValue1""[^>]*>Enter a number.<", web.Body)
         Assert.DoesNotContain("strClose = 'Close'", web.Body)
 
-        Open("frmException", sQuery, sMore)
-        rule("txtSNumber1") = "1"
+        rule("txtSNumber1") = CStr(v.Max)
         Post(sUrl, {}, rule, "btnSubmit")
         Assert.Contains("strClose = 'Close'", web.Body)
+        Rows(sQuery)
+        Assert.Equal(v.Count(Function(x) x = v.Max), Regex.Matches(web.Body, "bgcolor=#ff0000 class=""tdtext2""").Count)
+        Assert.Equal(v.Count(Function(x) x < v.Max), Regex.Matches(web.Body, "bgcolor=#0000ff class=""tdtext2""").Count)
 
-        ' The grid colours every cell of rule 1 (all revenues are >= 1); the page shows the rules again.
-        Dim v() As Double = Nothing
-        Rows(sQuery, v)
-        Assert.Equal(4, Regex.Matches(web.Body, "#ff0000", RegexOptions.IgnoreCase).Count)
+        ' The dialog shows the kept rules again.
         Open("frmException", sQuery, sMore)
-        Assert.Equal(">=", Regex.Match(web.Body, "<option selected=""selected"" value=""([^""]*)"">&gt;=").Groups(1).Value.Replace("&gt;", ">"))
-        Assert.Equal("1", web.InputValue("txtSNumber1"))
+        Assert.Equal(CStr(v.Max), web.InputValue("txtFNumber1"))
+        Assert.Equal("#0000ff", web.InputValue("txtpColor"))
+        Assert.Contains("<option selected=""selected"" value=""&lt;"">", web.Body)
     End Sub
 End Class
