@@ -169,15 +169,15 @@ Public Class DialogTests
 
     <Fact>
     Public Sub ExceptionRulesAreKeptInTheSessionAndColourTheGrid()
-        Dim sQuery As String = "select {[measures].[units]} on columns,{[time].[2023].children} on rows from [sales]"
+        Dim sQuery As String = Cols & "{[time].[2023].children} on rows from [sales]"
         Dim v() As Double = Nothing
         Rows(sQuery, v)
-        Dim sMore As String = "&sel_cols=" & Uri.EscapeDataString("[measures].[units]") & "&sel_rows=" & Uri.EscapeDataString("[time].[2023].children")
+        Dim sMore As String = "&sel_cols=" & Uri.EscapeDataString("[measures].[revenue]") & "&sel_rows=" & Uri.EscapeDataString("[time].[2023].children")
         Dim sUrl As String = Open("frmException", sQuery, sMore)
         Assert.Equal({"Revenue", "Units", "Cost"}, Options("drpFMeasure"))
         ' Rule 1: the largest quarter red; rule 2: those below it blue; a number that is not one is refused.
-        Dim rule As New Dictionary(Of String, String) From {{"chkFirst", "on"}, {"drpFMeasure", "Units"}, {"drpFCriteria", "="}, {"txtFNumber1", CStr(v.Max)}, {"txtoColor", "#ff0000"},
-            {"chkSecond", "on"}, {"drpSMeasure", "Units"}, {"drpSCriteria", "<"}, {"txtSNumber1", "ten"}, {"txtpColor", "#0000ff"}}
+        Dim rule As New Dictionary(Of String, String) From {{"chkFirst", "on"}, {"drpFMeasure", "Revenue"}, {"drpFCriteria", "="}, {"txtFNumber1", CStr(v.Max)}, {"txtoColor", "#ff0000"},
+            {"chkSecond", "on"}, {"drpSMeasure", "Revenue"}, {"drpSCriteria", "<"}, {"txtSNumber1", "ten"}, {"txtpColor", "#0000ff"}}
         Post(sUrl, {}, rule, "btnSubmit")
         Assert.Matches("id=""lblSValue1""[^>]*>Enter a number.<", web.Body)
         Assert.DoesNotContain("strClose = 'Close'", web.Body)
