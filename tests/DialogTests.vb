@@ -52,7 +52,7 @@ Public Class DialogTests
                 f(kv.Key) = kv.Value
             Next
         End If
-        f(sButton & ".x") = "4" : f(sButton & ".y") = "4"
+        If sButton <> "" Then f(sButton & ".x") = "4" : f(sButton & ".y") = "4"
         web.PostForm(sUrl, f)
         Assert.Equal(200, web.Status)
         Dim q = Regex.Matches(web.Body, "strMdx = ""((?:[^""\\]|\\.)*)"";").Cast(Of Match).LastOrDefault
@@ -175,14 +175,17 @@ Public Class DialogTests
         Dim sMore As String = "&sel_cols=" & Uri.EscapeDataString("[measures].[revenue]") & "&sel_rows=" & Uri.EscapeDataString("[time].[2023].children")
         Dim sUrl As String = Open("frmException", sQuery, sMore)
         Assert.Equal({"Revenue", "Units", "Cost"}, Options("drpFMeasure"))
-        ' Rule 1: the largest quarter red; rule 2: those below it blue; a number that is not one is refused.
+        ' Rule 1: the largest quarter red; rule 2: those between the smallest and it blue. Choosing
+        ' "between" shows the second number's box; a number that is not one is refused.
+        Post(sUrl, {}, New Dictionary(Of String, String) From {{"__EVENTTARGET", "drpSCriteria"}, {"drpSCriteria", "Bet"}}, "")
+        Assert.Contains("id=""txtSNumber2""", web.Body)
         Dim rule As New Dictionary(Of String, String) From {{"chkFirst", "on"}, {"drpFMeasure", "Revenue"}, {"drpFCriteria", "="}, {"txtFNumber1", CStr(v.Max)}, {"txtoColor", "#ff0000"},
-            {"chkSecond", "on"}, {"drpSMeasure", "Revenue"}, {"drpSCriteria", "<"}, {"txtSNumber1", "ten"}, {"txtpColor", "#0000ff"}}
+            {"chkSecond", "on"}, {"drpSMeasure", "Revenue"}, {"drpSCriteria", "Bet"}, {"txtSNumber1", CStr(v.Min - 1)}, {"txtSNumber2", "ten"}, {"txtpColor", "#0000ff"}}
         Post(sUrl, {}, rule, "btnSubmit")
-        Assert.Matches("id=""lblSValue1""[^>]*>Enter a number.<", web.Body)
+        Assert.Matches("id=""lblSValue2""[^>]*>Enter a number.<", web.Body)
         Assert.DoesNotContain("strClose = 'Close'", web.Body)
 
-        rule("txtSNumber1") = CStr(v.Max)
+        rule("txtSNumber2") = CStr(v.Max)
         Post(sUrl, {}, rule, "btnSubmit")
         Assert.Contains("strClose = 'Close'", web.Body)
         Rows(sQuery)
@@ -192,7 +195,8 @@ Public Class DialogTests
         ' The dialog shows the kept rules again.
         Open("frmException", sQuery, sMore)
         Assert.Equal(CStr(v.Max), web.InputValue("txtFNumber1"))
+        Assert.Equal(CStr(v.Max), web.InputValue("txtSNumber2"))
         Assert.Equal("#0000ff", web.InputValue("txtpColor"))
-        Assert.Contains("<option selected=""selected"" value=""&lt;"">", web.Body)
+        Assert.Contains("<option selected=""selected"" value=""Bet"">", web.Body)
     End Sub
 End Class
