@@ -1,6 +1,5 @@
 Imports System.Data.Odbc
 Imports System.IO
-Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
@@ -38,21 +37,10 @@ Public Class FramesTests
         Return web
     End Function
 
-    ''' <summary>Calls an Ajax method of a page class as its browser proxy does; gives back the JSON answer.</summary>
-    Private Shared Function Ajax(ByVal web As WebClient, ByVal page As String, ByVal method As String, ParamArray args() As String) As String
-        Dim req = CType(WebRequest.Create(New Uri(New Uri(WebClient.BaseUrl), "ajax/DataCompass." & page & ",DataCompass.ashx")), HttpWebRequest)
-        req.Method = "POST"
-        req.CookieContainer = web.Cookies
-        req.ContentType = "application/json; charset=utf-8"
-        Dim json = "{""m"":""" & method & """,""a"":[" & String.Join(",", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """")) & "]}"
-        Dim bytes = Text.Encoding.UTF8.GetBytes(json)
-        Using s = req.GetRequestStream()
-            s.Write(bytes, 0, bytes.Length)
-        End Using
-        Using resp = req.GetResponse(), r As New StreamReader(resp.GetResponseStream())
-            Return r.ReadToEnd()
-        End Using
-    End Function
+    ''' <summary>Keeps a session value as the header's Ajax SetSession does.</summary>
+    Private Shared Sub SetSession(ByVal web As WebClient, ByVal name As String, ByVal value As String)
+        Assert.Null(web.Ajax("DataCompass.frmGridHeader,DataCompass", "SetSession", name, value)("value"))
+    End Sub
 
     ''' <summary>Posts the grid page back as its script does, with the page's own hidden fields.</summary>
     Private Shared Function PostGrid(ByVal web As WebClient, ByVal url As String, ParamArray fields() As String) As String
@@ -123,8 +111,8 @@ Public Class FramesTests
         Assert.Equal(";Units|East;3,254|West;2,123", Cells(web.Body))
 
         ' Exceptions as frmException keeps them: measure & criterion & colour
-        Ajax(web, "frmGridHeader", "SetSession", "First_Exception", "Units&>_3000&#FF0000")
-        Ajax(web, "frmGridHeader", "SetSession", "Second_Exception", "Units&>2000 AND <2500&#00FF00")
+        SetSession(web, "First_Exception", "Units&>_3000&#FF0000")
+        SetSession(web, "Second_Exception", "Units&>2000 AND <2500&#00FF00")
         web.GetPage(url)
         Assert.Contains("bgcolor=#FF0000 class=""tdtext2"" nowrap>&nbsp;&nbsp;&nbsp;3,254", web.Body)
         Assert.Contains("bgcolor=#00FF00 class=""tdtext2"" nowrap>&nbsp;&nbsp;&nbsp;2,123", web.Body)
@@ -177,11 +165,11 @@ Public Class FramesTests
 
         ' The query and axes that SetSession keeps come back as the way back's frames
         Dim mdx = "select {[Measures].[Units]} on columns, {[Region].[All Regions].children} on rows from [Sales]"
-        Ajax(web, "frmGridHeader", "SetSession", "mdxx", mdx)
-        Ajax(web, "frmGridHeader", "SetSession", "strCols", "Measures")
-        Ajax(web, "frmGridHeader", "SetSession", "strRows", "Region,Product")
-        Ajax(web, "frmGridHeader", "SetSession", "strSlic", "Time")
-        Ajax(web, "frmGridHeader", "SetSession", "back", "1")
+        SetSession(web, "mdxx", mdx)
+        SetSession(web, "strCols", "Measures")
+        SetSession(web, "strRows", "Region,Product")
+        SetSession(web, "strSlic", "Time")
+        SetSession(web, "back", "1")
         web.GetPage("frmDisplay.aspx")
         Dim tree = Regex.Match(web.Body, "src=""(frmSetTree[^""]+)""").Groups(1).Value
         Assert.Equal("frmSetTree.aspx?" & Cube & "&cols=Measures&rows=Region,Product&slic=Time&Active=0", tree)
@@ -201,8 +189,8 @@ Public Class FramesTests
         ' frmDisplay used the way back once; RemoveSession clears one set again
         web.GetPage("frmDisplay.aspx")
         Assert.Contains("src=""frmTree3.aspx?", web.Body)
-        Ajax(web, "frmGridHeader", "SetSession", "back", "1")
-        Ajax(web, "frmTree3", "RemoveSession")
+        SetSession(web, "back", "1")
+        web.Ajax("DataCompass.frmTree3,DataCompass", "RemoveSession")
         web.GetPage("frmDisplay.aspx")
         Assert.Contains("src=""frmTree3.aspx?", web.Body)
         Assert.DoesNotContain("frmSetTree", web.Body)
