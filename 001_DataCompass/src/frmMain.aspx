@@ -6,8 +6,8 @@
 <style>
 body { font: 12px Arial; margin: 4px; }
 .tblhead { background: #dde4ee; font-weight: bold; }
-.tdtext, .tdtext2, .tdalttext { background: #fff; }
-.dlg { display: none; position: absolute; top: 60px; left: 240px; background: #f4f4f4; border: 2px solid #446; padding: 8px; z-index: 10; }
+.tdtext, .tdalttext { background: #fff; }
+.dlg { display: none; position: absolute; top: 70px; left: 640px; background: #f4f4f4; border: 2px solid #446; padding: 8px; z-index: 10; }
 .dims td { padding: 1px 3px; } .dims input { font-size: 9px; padding: 0 2px; }
 #bar input { margin: 1px; }
 </style>
@@ -95,7 +95,7 @@ function printChart() {
 function popup(h) { var w = window.open('', '_blank'); w.document.write('<html><body>' + h + '</body></html>'); w.document.close(); }
 function printView() { frmMain.Display_Data(strSvr, strDB, strMdx, $('txtTotal').value, function (r) { if (ok(r)) popup(r.value); }); }
 function checks(id, labels, values, flags) {
-    var h = ''; labels.split(',').forEach(function (l, x) { h += '<label><input type=checkbox value="' + values.split(',')[x] + '"' + (flags && flags.split(',')[x] != '1' ? ' disabled' : '') + '>' + l + '</label><br>'; });
+    var h = ''; labels.split(',').forEach(function (l, x) { if (l) h += '<label><input type=checkbox value="' + values.split(',')[x] + '"' + (flags && flags.split(',')[x] != '1' ? ' disabled' : '') + '>' + l + '</label><br>'; });
     $(id).innerHTML = h;
 }
 function chosen(id) { var a = [], b = $(id).getElementsByTagName('input'); for (var k = 0; k < b.length; k++) a.push(b[k].checked ? '1' : '0'); return a; }
