@@ -1,5 +1,4 @@
 Imports Xunit
-Imports System.Net
 Imports System.Text
 Imports System.Web.Script.Serialization
 
@@ -24,37 +23,24 @@ Public Class FrmMainTests
         Return Web.GetPage(PageUrl)
     End Function
 
-    Private Function Raw(ByVal url As String, ByVal type As String, ByVal body As String) As String
-        Dim req = CType(WebRequest.Create(New Uri(New Uri(WebClient.BaseUrl), url)), HttpWebRequest)
-        req.Method = "POST" : req.ContentType = type : req.CookieContainer = Web.Cookies : req.Timeout = 120000
-        Dim b = Encoding.UTF8.GetBytes(body)
-        Using s = req.GetRequestStream() : s.Write(b, 0, b.Length) : End Using
-        Dim resp As WebResponse
-        Try
-            resp = req.GetResponse()
-        Catch ex As WebException When ex.Response IsNot Nothing
-            resp = ex.Response
-        End Try
-        Using r As New IO.StreamReader(resp.GetResponseStream())
-            Return r.ReadToEnd()
-        End Using
-    End Function
-
     ' frmMain.Method(args..., callback) of the page's script.
     Private Function Ajax(ByVal m As String, ParamArray args() As Object) As Object
-        Dim answer = CType(Json.DeserializeObject(Raw("ajax/DataCompass.frmMain,DataCompass.ashx", "application/json", Json.Serialize(New With {.m = m, .a = args}))), IDictionary(Of String, Object))
+        Dim answer = Web.Ajax("DataCompass.frmMain,DataCompass", m, args)
         If answer.ContainsKey("error") Then Throw New Exception(Json.Serialize(answer("error")))
         Return answer("value")
     End Function
 
     Private Function Strs(ByVal m As String, ParamArray args() As Object) As String()
-        Return CType(Ajax(m, args), Object()).Select(Function(o) CStr(o)).ToArray()
+        Return CType(Ajax(m, args), IEnumerable).Cast(Of Object).Select(Function(o) CStr(o)).ToArray()
     End Function
 
     ' Anthem_InvokePageMethod(name, args, callback): a post back to the page; the updated panels' HTML.
     Private Function Anthem(ByVal m As String, ParamArray args() As String) As IDictionary(Of String, Object)
-        Dim body = "Anthem_PageMethod=" & m & String.Concat(args.Select(Function(a, i) "&Anthem_Arg" & i & "=" & Uri.EscapeDataString(a)))
-        Dim answer = CType(Json.DeserializeObject(Raw(PageUrl, "application/x-www-form-urlencoded", body)), IDictionary(Of String, Object))
+        Dim fields As New Dictionary(Of String, String) From {{"Anthem_PageMethod", m}}
+        For i = 0 To args.Length - 1
+            fields("Anthem_Arg" & i) = args(i)
+        Next
+        Dim answer = CType(Json.DeserializeObject(Web.PostForm(PageUrl, fields)), IDictionary(Of String, Object))
         Assert.False(answer.ContainsKey("error"), Json.Serialize(answer))
         Return CType(answer("controls"), IDictionary(Of String, Object))
     End Function
@@ -97,7 +83,7 @@ Public Class FrmMainTests
     Public Sub MembersOfTheChosenHierarchyAndTheirChildren()
         Open()
         Dim hier = CType(Ajax("loadHierarchies", "localhost", "Sales", "Sales", "Time"), IDictionary(Of String, Object))
-        Dim h = CStr(CType(CType(hier("Rows"), Object())(0), IDictionary(Of String, Object))("HIERARCHY_UNIQUE_NAME"))
+        Dim h = CStr(CType(CType(hier("Rows"), IList)(0), IDictionary(Of String, Object))("HIERARCHY_UNIQUE_NAME"))
         Assert.Equal("  strLevels[0]='" & h & ".[All Time],';" & vbCr, Ajax("RefreshDIM", "localhost", "Sales", "Sales", "Time", h, "0"))
         Dim top = CStr(Ajax("LoadTopLevel", "localhost", "Sales", "Sales", "Time", h))
         Assert.Contains("fetchMembers(this,0,'[Time].[(All)]','[Time].[All Time]','Time','All Time')", top)
