@@ -20,7 +20,10 @@ window.onload = function () {
   document.getElementById('txtMdx').value = strMdx;
   var f = document.forms[0];
   f.action = 'frmStartSession.aspx';
+  // opened as a dialog from the frames: the analysis opens in the main window
+  if (window.opener && !window.opener.closed) { window.opener.top.name = 'dcMain'; f.target = 'dcMain'; }
   f.submit();
+  if (f.target == 'dcMain') window.close();
 };
 </script>
 </head>
