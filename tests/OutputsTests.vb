@@ -133,6 +133,7 @@ Public Class OutputsTests
         Assert.Equal("Analysis saved successfully", Save(web, name, False))
         Assert.Equal("File '" & name & "' already exist", Save(web, name, False))
         Assert.Equal("Analysis saved successfully", Save(web, name & "s", True))
+        Assert.Equal("File name '..\" & name & "' is not valid", Save(web, "..\" & name, False))
 
         Assert.Equal("frmOpenAnalysis.aspx?file=users\Shared\" & name & "s.max", Find(web, "Open", name & "s.max"))
         Dim file = Find(web, "Open", name & ".max")
@@ -209,6 +210,11 @@ Public Class OutputsTests
         web.GetPage(web.Location)
         web.GetPage("frmTree3.aspx?srv=" & Uri.EscapeDataString(opened.Substring(4, opened.IndexOf("&db=") - 4)) & "&db=" & name & "&cube=Sales")
         Assert.Contains("strDims[0]='Time';", web.Body)
+
+        ' A file outside the user's folder is not opened.
+        web.GetPage("frmLoadCUBFile.aspx")
+        PostBack(web, "frmLoadCUBFile.aspx", "drpServers", "xCUBFILES", "htxtFile", "..\..\..\stubs\olap\localhost\Sales\Sales.cub")
+        Assert.Equal(200, web.Status)
 
         ' Choosing a registered source (the demo cube) goes to the cube page.
         web.GetPage("frmLoadCUBFile.aspx")
