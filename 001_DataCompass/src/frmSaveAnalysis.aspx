@@ -20,7 +20,7 @@ function ValidateForm() {
 </table>
 </asp:Panel>
 <asp:ImageButton id="btnSave" runat="server" ImageUrl="images2/b_save.gif" AlternateText="Save" />
-<asp:ImageButton id="btnCancel" runat="server" ImageUrl="images2/b_close.gif" AlternateText="Cancel" />
+<asp:ImageButton id="btnCancel" runat="server" ImageUrl="images2/b_close.gif" AlternateText="Cancel" /><label for="btnCancel">Cancel</label>
 <div><%= sVersion %></div>
 </form>
 </body>
