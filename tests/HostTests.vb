@@ -1,5 +1,8 @@
 Imports Xunit
 
+' One host and one anonymous user for all: its preferences and the chart image are shared.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class HostTests
     <Fact>
     Public Sub DefaultGivesASessionAndGoesToTheCubePage()
