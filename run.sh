@@ -24,7 +24,7 @@ database() {
 
 start() {
   stop >/dev/null 2>&1 || true
-  mkdir -p "$RUN/tmp"
+  mkdir -p "$RUN/tmp" "$WEB/users/xls"   # the program's export folder, which it expects to exist
   database
   cat > "$RUN/nginx.conf" <<CONF
 user root;

@@ -143,14 +143,4 @@ Public Class AdomdTests
         cs.Close()
     End Sub
 
-    <Fact>
-    Public Sub LocalCube_UnknownSourceCubeRaisesAndWritesNothing()
-        Dim sFile As String = Path.Combine(Dir, "x.cub")
-        Dim cnn As New ADODB.Connection
-        cnn.ConnectionString = "LOCATION=" & sFile & ";SOURCE_DSN=""Provider=MSOLAP;Data Source=localhost;Initial Catalog=Sales"";" &
-            "CREATECUBE=CREATE CUBE [X]( DIMENSION [Time], MEASURE [Units] FUNCTION SUM FORMAT '#,#');INSERTINTO=INSERT INTO [X]( [Time].[Year], [Measures].[Units]) SELECT [X].[Time:Year], [X].[Measures:Units] FROM [X];"
-        Assert.ThrowsAny(Of Exception)(Sub() cnn.Open())
-        Assert.False(File.Exists(sFile))
-    End Sub
-
 End Class

@@ -61,7 +61,6 @@ End Sub
                Dim strPath As String
                Dim strArrPath() As String
                strPath = Server.MapPath("users\xls")
-               If Not Directory.Exists(strPath) Then Directory.CreateDirectory(strPath)
 
                strArrPath = Directory.GetFiles(strPath)
 
