@@ -18,7 +18,7 @@ function toGrid() {
 <h4>Drill Down</h4>
 <asp:ListBox id="lstRows" runat="server" SelectionMode="Multiple" Rows="12" Width="320px"></asp:ListBox><br>
 <asp:Label id="lblMessage" runat="server" ForeColor="Red"></asp:Label><br>
-<asp:ImageButton id="btnOk" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton>
+<asp:ImageButton id="btnOk" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton><% If btnOk.Visible Then %><label for="btnOk">OK</label><% End If %>
 <input type="button" value="Cancel" onclick="window.close()">
 <input type="hidden" id="txtMDX" runat="server">
 <input type="hidden" id="txtDimLabels" runat="server"><input type="hidden" id="txtDimValues" runat="server">

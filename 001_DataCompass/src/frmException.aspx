@@ -4,7 +4,7 @@
 <script type="text/javascript">
 // A rule's colour: kept in its hidden input and shown on its button.
 function pickColor(p) {
-  var t = document.getElementById("txt" + p + "Color"), c = prompt("Colour (name or #RRGGBB)", t.value || "#FF0000");
+  var t = document.getElementById("txt" + p + "Color"), c = prompt("Colour (#RRGGBB)", t.value || "#FF0000");
   if (c) { t.value = c; document.getElementById(p + "Color").style.backgroundColor = c; }
 }
 // Rules saved (strClose): the grid frame runs its query again with them, and the dialog closes.
@@ -27,8 +27,8 @@ function done() {
 <tr><td><asp:CheckBox id="chkFirst" runat="server" Text="Rule 1"></asp:CheckBox></td>
 <td><asp:DropDownList id="drpFMeasure" runat="server"></asp:DropDownList></td>
 <td><asp:DropDownList id="drpFCriteria" runat="server" AutoPostBack="True">
-<asp:ListItem Value="=">=</asp:ListItem><asp:ListItem Value="&lt;&gt;">&lt;&gt;</asp:ListItem><asp:ListItem Value="&gt;">&gt;</asp:ListItem>
-<asp:ListItem Value="&gt;=">&gt;=</asp:ListItem><asp:ListItem Value="&lt;">&lt;</asp:ListItem><asp:ListItem Value="&lt;=">&lt;=</asp:ListItem>
+<asp:ListItem Value="=">=</asp:ListItem><asp:ListItem Value="&lt;&gt;" /><asp:ListItem Value="&gt;" />
+<asp:ListItem Value="&gt;=" /><asp:ListItem Value="&lt;" /><asp:ListItem Value="&lt;=" />
 <asp:ListItem Value="Bet">between</asp:ListItem><asp:ListItem Value="NBet">not between</asp:ListItem></asp:DropDownList></td>
 <td><asp:TextBox id="txtFNumber1" runat="server" Width="70px"></asp:TextBox>
 <asp:Label id="lblFValue1" runat="server" ForeColor="Red" Visible="False">Enter a number.</asp:Label>
@@ -40,8 +40,8 @@ function done() {
 <tr><td><asp:CheckBox id="chkSecond" runat="server" Text="Rule 2"></asp:CheckBox></td>
 <td><asp:DropDownList id="drpSMeasure" runat="server"></asp:DropDownList></td>
 <td><asp:DropDownList id="drpSCriteria" runat="server" AutoPostBack="True">
-<asp:ListItem Value="=">=</asp:ListItem><asp:ListItem Value="&lt;&gt;">&lt;&gt;</asp:ListItem><asp:ListItem Value="&gt;">&gt;</asp:ListItem>
-<asp:ListItem Value="&gt;=">&gt;=</asp:ListItem><asp:ListItem Value="&lt;">&lt;</asp:ListItem><asp:ListItem Value="&lt;=">&lt;=</asp:ListItem>
+<asp:ListItem Value="=">=</asp:ListItem><asp:ListItem Value="&lt;&gt;" /><asp:ListItem Value="&gt;" />
+<asp:ListItem Value="&gt;=" /><asp:ListItem Value="&lt;" /><asp:ListItem Value="&lt;=" />
 <asp:ListItem Value="Bet">between</asp:ListItem><asp:ListItem Value="NBet">not between</asp:ListItem></asp:DropDownList></td>
 <td><asp:TextBox id="txtSNumber1" runat="server" Width="70px"></asp:TextBox>
 <asp:Label id="lblSValue1" runat="server" ForeColor="Red" Visible="False">Enter a number.</asp:Label>
@@ -53,8 +53,8 @@ function done() {
 <tr><td><asp:CheckBox id="ChkThird" runat="server" Text="Rule 3"></asp:CheckBox></td>
 <td><asp:DropDownList id="drpTMeasure" runat="server"></asp:DropDownList></td>
 <td><asp:DropDownList id="drpTCriteria" runat="server" AutoPostBack="True">
-<asp:ListItem Value="=">=</asp:ListItem><asp:ListItem Value="&lt;&gt;">&lt;&gt;</asp:ListItem><asp:ListItem Value="&gt;">&gt;</asp:ListItem>
-<asp:ListItem Value="&gt;=">&gt;=</asp:ListItem><asp:ListItem Value="&lt;">&lt;</asp:ListItem><asp:ListItem Value="&lt;=">&lt;=</asp:ListItem>
+<asp:ListItem Value="=">=</asp:ListItem><asp:ListItem Value="&lt;&gt;" /><asp:ListItem Value="&gt;" />
+<asp:ListItem Value="&gt;=" /><asp:ListItem Value="&lt;" /><asp:ListItem Value="&lt;=" />
 <asp:ListItem Value="Bet">between</asp:ListItem><asp:ListItem Value="NBet">not between</asp:ListItem></asp:DropDownList></td>
 <td><asp:TextBox id="txtTNumber1" runat="server" Width="70px"></asp:TextBox>
 <asp:Label id="lblTValue1" runat="server" ForeColor="Red" Visible="False">Enter a number.</asp:Label>
@@ -65,7 +65,7 @@ function done() {
 <input type="hidden" id="txtqColor" runat="server"></td></tr>
 </table>
 <asp:Label id="lblMessage" runat="server" ForeColor="Red"></asp:Label><br>
-<asp:ImageButton id="btnSubmit" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton>
+<asp:ImageButton id="btnSubmit" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton><label for="btnSubmit">OK</label>
 <input type="button" value="Cancel" onclick="window.close()">
 </form>
 </body>

@@ -20,7 +20,7 @@ function toGrid() {
 <asp:RadioButton id="rdbAsc" runat="server" GroupName="Order" Text="Ascending" Checked="True"></asp:RadioButton>
 <asp:RadioButton id="rdbDes" runat="server" GroupName="Order" Text="Descending"></asp:RadioButton><br>
 <asp:Label id="lblMessage" runat="server" ForeColor="Red"></asp:Label><br>
-<asp:ImageButton id="btnOk" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton>
+<asp:ImageButton id="btnOk" runat="server" ImageUrl="images2/b_continue.gif" AlternateText="OK"></asp:ImageButton><% If btnOk.Visible Then %><label for="btnOk">OK</label><% End If %>
 <input type="button" value="Cancel" onclick="window.close()">
 </form>
 </body>
