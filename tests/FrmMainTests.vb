@@ -75,8 +75,11 @@ Public Class FrmMainTests
         Dim js = CStr(Ajax("LoadPreference"))
         Assert.Contains("document.getElementById('chkEmptyRow').checked = true;", js)
         Assert.Contains("document.getElementById('txtDecimal').value = 3;", js)
-        Assert.Contains("setPreferences(true, false, 3);", Open())
-        Ajax("PreferenceOK", False, False, "2")
+        ' The saved preferences' script runs after the fields that it sets.
+        Dim page = Open()
+        Assert.True(page.IndexOf("setPreferences(true, false, 3);") > page.IndexOf("id=""txtDecimal"""))
+        ' Decimals that are not a whole number are stored, and answered, as 2.
+        Assert.Equal("setPreferences(false,false,2);", Ajax("PreferenceOK", False, False, "x"))
     End Sub
 
     <Fact>

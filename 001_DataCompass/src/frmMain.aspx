@@ -80,9 +80,10 @@ function showResult(id, html) {
 }
 function boxes() { return $('dvTree').getElementsByTagName('input'); }
 function cbChecked(e) {
-    var i = sTDimension, a = [], b = boxes();
-    for (var k = 0; k < b.length; k++) if (b[k].checked) a.push(b[k].getAttribute('tag').replace(/!/g, "'"));
+    var i = sTDimension, b = e.target, m = b.getAttribute('tag').replace(/!/g, "'"), a = strLevels[i].split(',').filter(function (x) { return x && x != m; });
+    if (b.checked) a.push(m);
     strLevels[i] = a.length ? a.join(',') + ',' : strResetLevels[i];
+    LoadTreeState(0);
 }
 function LoadTreeState(n) { var b = boxes(); for (var k = 0; k < b.length; k++) b[k].checked = (',' + strLevels[sTDimension]).indexOf(',' + b[k].getAttribute('tag').replace(/!/g, "'") + ',') >= 0; }
 function ob_wk(id, x) { var d = $('Div' + id), o = d.style.display != 'none'; d.style.display = o ? 'none' : 'block'; $('Img' + id).src = 'images2/' + (o ? 'addsymbol.gif' : 'subtractsymbol.gif'); }
@@ -107,7 +108,7 @@ function expandOK() {
 }
 function showCollapse() { frmMain.showCollapse(strSvr, strDB, strMdx, function (r) { if (ok(r)) { checks('lstCollapse', r.value, r.value); show('dlgCollapse'); } }); }
 function collapseOK() {
-    var q = strMdx, b = $('lstCollapse').getElementsByTagName('input');
+    var q = strMdx.toLowerCase(), b = $('lstCollapse').getElementsByTagName('input');
     for (var k = 0; k < b.length; k++) if (b[k].checked) { var c = b[k].value; q = q.indexOf(',' + c) >= 0 ? q.replace(',' + c, '') : q.indexOf(c + ',') >= 0 ? q.replace(c + ',', '') : q.replace(c, c.replace('.children', '')); }
     hide('dlgCollapse'); run(q);
 }
@@ -190,7 +191,6 @@ window.onload = function () {
 </head>
 <body>
 <form id="form11" method="post" runat="server">
-<asp:Label id="lblScript" runat="server"></asp:Label>
 <input type="hidden" id="hDims" runat="server">
 <input type="hidden" id="txtoColor" runat="server"><input type="hidden" id="txtpColor" runat="server"><input type="hidden" id="txtqColor" runat="server">
 <input type="hidden" id="txtCols"><input type="hidden" id="txtRows"><input type="hidden" id="txtSlic"><input type="hidden" id="txtActiveDimension">
@@ -244,6 +244,7 @@ Totals <select id="txtTotal" onchange="run(strMdx)"><option value="0">None</opti
 <div class="dlg" id="dlgCube"><b>Local cube with the measures</b><div id="lstCubeMeasures"></div><input type="button" value="Create and download" onclick="createCubeOK()"><input type="button" value="Cancel" onclick="hide('dlgCube')"></div>
 <div class="dlg" id="dlgPref"><b>Preferences</b><br><label><input type="checkbox" id="chkEmptyRow">No empty rows</label><br><label><input type="checkbox" id="chkEmptyCol">No empty columns</label><br>Decimals <input id="txtDecimal" size="3" value="2"><br>
 <input type="button" value="OK" onclick="preferenceOK()"><input type="button" value="Cancel" onclick="hide('dlgPref')"></div>
+<asp:Label id="lblScript" runat="server"></asp:Label>
 </form>
 <form name="frmDownload" method="post" action="FileDownload.aspx" target="_blank"><input type="hidden" name="hdnPath"><input type="hidden" name="hdnFlag" value="3"></form>
 </body>

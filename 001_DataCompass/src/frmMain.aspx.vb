@@ -2474,7 +2474,7 @@ Partial Public Class frmMain
         objConn.ExecUpdate(strSQL)
         objConn.DisConnect()
         strRtn = "setPreferences(" & IIf(bRow = True, "true", "false") & "," & _
-        IIf(bCol = True, "true", "false") & "," & txtDecimal & ");"
+        IIf(bCol = True, "true", "false") & "," & iDecimal & ");"
         Return strRtn
     End Function
 
