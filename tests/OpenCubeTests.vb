@@ -6,7 +6,7 @@ Imports Xunit
 Public Class OpenCubeTests
     Const OpenCube As String = "DataCompass.frmOpenCube,DataCompass"
 
-    Private Shared Function WebRoot() As String
+    Friend Shared Function WebRoot() As String
         Dim d As New DirectoryInfo(Path.GetDirectoryName(New Uri(GetType(OpenCubeTests).Assembly.CodeBase).LocalPath))
         Do Until Directory.Exists(Path.Combine(d.FullName, "001_DataCompass", "src"))
             d = d.Parent

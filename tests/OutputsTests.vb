@@ -197,6 +197,10 @@ Public Class OutputsTests
         PostBack(web, "frmCreateCube2.aspx?" & Cube, "DropDown0", "Standard", "DropDown1", "Standard", "DropDown2", "#,#.00", "ctl00.x", "1", "ctl00.y", "1")
         Assert.EndsWith(".cub", web.Headers("content-disposition"))
         Assert.Contains("measure | Cost | sum | #,#.00", web.Body)
+        ' The download is the written cube file, after the licence notice, and nothing of the page follows it.
+        Dim written = IO.File.ReadAllBytes(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", "LocalCubes", web.Headers("content-disposition").Split("="c)(1)))
+        Assert.Equal(written, web.Bytes.Skip(web.Bytes.Length - written.Length))
+        Assert.EndsWith("</DIV>", Encoding.UTF8.GetString(web.Bytes, 0, web.Bytes.Length - written.Length))
 
         ' The downloaded cube, uploaded to the user's folder, is listed and opens in the frames.
         Dim name = "Up" & Guid.NewGuid().ToString("N").Substring(0, 8)

@@ -163,7 +163,7 @@ Public Class frmCreateCube2
             Response.WriteFile("users\LocalCubes\" & strFile)
             Response.Flush()
             Response.End()
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
             lblMessage.Text = ex.Message
             strFile = ""
         End Try

@@ -47,7 +47,7 @@ function runQuery() {
     var c = axis('lstColumns', bEmptyCol), r = axis('lstRows', bEmptyRow), o = lst('lstSlice').options, w = [], i;
     if (c == '' || r == '') { alert('Put a dimension on the columns and one on the rows.'); return; }
     for (i = 0; i < o.length; i++) w.push(strLevels[o[i].value].split(',')[0]);
-    var q = 'select ' + c + ' on columns, ' + r + ' on rows from [' + strCube + ']' + (w.length ? ' where (' + w.join(',') + ')' : '');
+    var q = 'select ' + c + ' on columns,' + r + ' on rows from [' + strCube + ']' + (w.length ? ' where (' + w.join(',') + ')' : '');
     var g = parent.frames['fraGrid'].document.forms[0], h = parent.frames['fraLogo'].frmGridHeader, cb = function (r) { };
     h.SetSession('mdxx', q, cb);
     h.SetSession('strCols', names('lstColumns'), cb);
