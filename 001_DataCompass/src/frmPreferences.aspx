@@ -14,8 +14,8 @@ function checkInput(e) {
 <tr><td><asp:CheckBox id="chkEmptyRow" runat="server" Text="Hide empty rows" /></td></tr>
 <tr><td><asp:CheckBox id="chkEmptyCol" runat="server" Text="Hide empty columns" /></td></tr>
 <tr><td>Round to decimals: <asp:TextBox id="txtDecimal" runat="server" MaxLength="2" Columns="3" /></td></tr>
-<tr><td><asp:ImageButton id="btnSave" runat="server" ImageUrl="images2/b_save.gif" AlternateText="Save" />
-<asp:ImageButton id="btnCancel" runat="server" ImageUrl="images2/b_close.gif" AlternateText="Cancel" /></td></tr>
+<tr><td><asp:ImageButton id="btnSave" runat="server" ImageUrl="images2/b_save.gif" AlternateText="Save" /><label for="btnSave">Save</label>
+<asp:ImageButton id="btnCancel" runat="server" ImageUrl="images2/b_close.gif" AlternateText="Cancel" /><label for="btnCancel">Cancel</label></td></tr>
 </table>
 <input type="hidden" id="Hidden1" runat="server" />
 <input type="hidden" id="txtQuery" runat="server" />

@@ -19,7 +19,7 @@ function ValidateForm() {
 <tr><td></td><td><asp:CheckBox id="chkShared" runat="server" Text="Shared with every user" /></td></tr>
 </table>
 </asp:Panel>
-<asp:ImageButton id="btnSave" runat="server" ImageUrl="images2/b_save.gif" AlternateText="Save" />
+<asp:ImageButton id="btnSave" runat="server" ImageUrl="images2/b_save.gif" AlternateText="Save" /><label for="btnSave">Save</label>
 <asp:ImageButton id="btnCancel" runat="server" ImageUrl="images2/b_close.gif" AlternateText="Cancel" /><label for="btnCancel">Cancel</label>
 <div><%= sVersion %></div>
 </form>
