@@ -7,15 +7,7 @@ Imports Xunit
 ''' tests make their rows directly in the host's database file (App_Data/MDC.db under the web root).
 ''' </summary>
 Public Class DbTests
-    Private Shared ReadOnly ConnStr As String = "Driver=SQLite3;Database=" & DbPath()
-
-    Private Shared Function DbPath() As String
-        Dim d = Path.GetDirectoryName(GetType(DbTests).Assembly.Location)
-        Do Until File.Exists(Path.Combine(d, "DataCompass.slnx"))
-            d = Path.GetDirectoryName(d)
-        Loop
-        Return Path.Combine(d, "001_DataCompass", "src", "App_Data", "MDC.db")
-    End Function
+    Private Shared ReadOnly ConnStr As String = "Driver=SQLite3;Database=" & Path.Combine(OpenCubeTests.WebRoot(), "App_Data", "MDC.db")
 
     ''' <summary>Runs one statement with ? parameters; gives back the first value, or the new row's id.</summary>
     Private Shared Function Sql(ByVal text As String, ParamArray args() As Object) As Object

@@ -11,16 +11,8 @@ Imports Xunit
 Public Class FramesTests
     Private Const Cube As String = "srv=localhost&db=Sales&cube=Sales"
 
-    Private Shared Function Root() As String
-        Dim d = Path.GetDirectoryName(GetType(FramesTests).Assembly.Location)
-        Do Until File.Exists(Path.Combine(d, "DataCompass.slnx"))
-            d = Path.GetDirectoryName(d)
-        Loop
-        Return d
-    End Function
-
     Private Shared Function Sql(ByVal text As String, ParamArray args() As Object) As Long
-        Using cn As New OdbcConnection("Driver=SQLite3;Database=" & Path.Combine(Root(), "001_DataCompass", "src", "App_Data", "MDC.db"))
+        Using cn As New OdbcConnection("Driver=SQLite3;Database=" & Path.Combine(OpenCubeTests.WebRoot(), "App_Data", "MDC.db"))
             cn.Open()
             Dim cmd As New OdbcCommand(text, cn)
             For Each a In args
