@@ -473,11 +473,6 @@ Public Class GridView
 
     End Sub
 
-    Private Function QuoteConnValue(ByVal sValue As String) As String
-        If sValue Is Nothing Then sValue = ""
-        Return """" & sValue.Replace("""", """""") & """"
-    End Function
-
     Private Function getDimsFromMDX(ByVal sMDX As String) As String
         sMDX = sMDX.ToLower
         sMDX = Left(sMDX, sMDX.IndexOf("from"))

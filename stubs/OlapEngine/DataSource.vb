@@ -24,15 +24,14 @@ Namespace OlapEngine
             CubeFile = sFile
         End Sub
 
-        ' Keys are lower case and without spaces ("datasource", "initialcatalog"); quotes are removed.
+        ' Keys are lower case and without spaces ("datasource", "initialcatalog"); a value may be
+        ' quoted ("..." or '...', the quote doubled inside), and then holds semicolons too.
         Public Shared Function ParseConnectionString(ByVal s As String) As Dictionary(Of String, String)
             Dim d As New Dictionary(Of String, String)
-            For Each sPart As String In If(s, "").Split(";"c)
-                Dim iEq As Integer = sPart.IndexOf("="c)
-                If iEq < 0 Then Continue For
-                Dim sValue As String = sPart.Substring(iEq + 1).Trim
-                If sValue.Length >= 2 AndAlso sValue.StartsWith("""") AndAlso sValue.EndsWith("""") Then sValue = sValue.Substring(1, sValue.Length - 2)
-                d(sPart.Substring(0, iEq).Replace(" ", "").Trim.ToLowerInvariant) = sValue
+            Dim b As New System.Data.Common.DbConnectionStringBuilder()
+            b.ConnectionString = If(s, "")
+            For Each sKey As String In b.Keys
+                d(sKey.Replace(" ", "").ToLowerInvariant) = CStr(b(sKey))
             Next
             Return d
         End Function
