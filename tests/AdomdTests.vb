@@ -64,6 +64,18 @@ Public Class AdomdTests
         g.parseDim_DrillDown(sRows, s1)
         g.parseDim_DrillDown(sRows, s2)
         Assert.Equal("[time].[2023]|[region].[east],[region].[west]|", s1 & "|" & s2 & "|" & sRows)
+        ' A set written without braces is taken whole.
+        sRows = "[time].[2023].children"
+        g.parseDim_DrillDown(sRows, s1)
+        Assert.Equal("[time].[2023].children|", s1 & "|" & sRows)
+        ' A parent listed after its child is listed too.
+        Const ParentLast As String = "select {[time].[2024].[q1],[time].[2024]} on columns, {[region].[east].[riverton],[region].[east]} on rows from [sales]"
+        sL = "" : sV = "" : sB = ""
+        g.parseMDX4Dims_Eliminate(ParentLast, sL, sV, sB, Conn)
+        Assert.Equal("Riverton,East", sL)
+        sL = "" : sV = "" : sB = ""
+        g.parseMDX4Dims_Sort(ParentLast, sL, sV, sB, Conn)
+        Assert.Equal("Q1,2024", sL)
     End Sub
 
     <Fact>

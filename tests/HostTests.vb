@@ -12,4 +12,12 @@ Public Class HostTests
         Assert.EndsWith("frmOpenCube.aspx", web.Location)
         Assert.Contains("ASP.NET_SessionId", web.Headers("Set-Cookie"))
     End Sub
+
+    <Fact>
+    Public Sub FolderWithoutDefaultPageIsNotFound()
+        ' Served by a handler without session state.
+        Dim web As New WebClient()
+        web.GetPage("image/")
+        Assert.Equal(404, web.Status)
+    End Sub
 End Class

@@ -78,6 +78,9 @@ Public Class OlapTests
         Dim quarters As DataTable = db.getMembers("Sales", "Sales", "[Time]", 1, "[Time].[Year]", "[Time].[2024]", "1", Nothing)
         Assert.Equal("[Time].[2024].[Q1],[Time].[2024].[Q2],[Time].[2024].[Q3],[Time].[2024].[Q4]", String.Join(",", quarters.Rows.Cast(Of DataRow).Select(Function(r) r("MEMBER_UNIQUE_NAME"))))
         Assert.Equal(2, quarters.Rows(0)("LEVEL_NUMBER"))
+        ' A level's members, with the level number left at its default.
+        Dim years2 As DataTable = db.getMembers("Sales", "Sales", "[Time]", levelUniqueName:="[Time].[Year]")
+        Assert.Equal("2023,2024", String.Join(",", years2.Rows.Cast(Of DataRow).Select(Function(r) r("MEMBER_CAPTION"))))
         Dim measures As DataTable = db.getMembers("Sales", "Sales", "[Measures]", 0, Nothing, Nothing, Nothing, Nothing)
         Assert.Equal("[Measures].[Revenue],[Measures].[Units],[Measures].[Cost]", String.Join(",", measures.Rows.Cast(Of DataRow).Select(Function(r) r("MEMBER_UNIQUE_NAME"))))
         db.CloseConn()
@@ -115,6 +118,14 @@ Public Class OlapTests
         sLabels = "" : sValues = "" : sBase = ""
         f.parseMDX4Dims_Sort(TwoDimRows, sLabels, sValues, sBase, "Datasource=localhost; Provider=msolap; Initial Catalog=Sales;")
         Assert.Equal("Revenue,Units|[Measures].[Revenue],[Measures].[Units]|0,0", sLabels & "|" & sValues & "|" & sBase)
+        ' A parent listed after its child is listed too.
+        Const ParentLast As String = "select {[time].[2024].[q1],[time].[2024]} on columns, {[product].[tools].[saw],[product].[tools]} on rows from [sales]"
+        sLabels = "" : sValues = "" : sBase = ""
+        f.parseMDX4Dims_Eliminate(ParentLast, sLabels, sValues, sBase, Conn)
+        Assert.Equal("Saw,Tools", sLabels)
+        sLabels = "" : sValues = "" : sBase = ""
+        f.parseMDX4Dims_Sort(ParentLast, sLabels, sValues, sBase, Conn)
+        Assert.Equal("Q1,2024", sLabels)
     End Sub
 
     <Fact>
@@ -125,6 +136,10 @@ Public Class OlapTests
         f.parseDim_DrillDown(sMdx, s1)
         f.parseDim_DrillDown(sMdx, s2)
         Assert.Equal("[time].[2023]|[product].[tools],[product].[garden]|", s1 & "|" & s2 & "|" & sMdx)
+        ' A set written without braces is taken whole.
+        sMdx = "[time].[2023].children"
+        f.parseDim_DrillDown(sMdx, s1)
+        Assert.Equal("[time].[2023].children|", s1 & "|" & sMdx)
     End Sub
 
     ' ---------------------------------------------------------------- local cubes

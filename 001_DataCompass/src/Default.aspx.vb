@@ -75,7 +75,8 @@ Partial Public Class _Default
 
 
 
-        If Convert.ToInt32(strServerVersion.Replace(".", "")) > Convert.ToInt32(sCurrentVersion.Replace(".", "")) Then
+        Dim vServer As System.Version = Nothing
+        If System.Version.TryParse(strServerVersion, vServer) AndAlso vServer > New System.Version(sCurrentVersion) Then
             clsCommonLib.bNewVersionAvailable = True
         Else
             clsCommonLib.bNewVersionAvailable = False

@@ -69,7 +69,7 @@ Public Class [Global]
         Dim strID As String
         Dim strCon As String
 
-        If Session("Credentials") <> Nothing Then
+        If Context.Session IsNot Nothing AndAlso Session("Credentials") <> Nothing Then
             strID = Session("Credentials")
             strCon = Context.Current.Cache(strID)
         End If

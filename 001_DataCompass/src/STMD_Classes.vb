@@ -494,6 +494,7 @@ Public Class ClsSTMDCube
             Me.mobjDimensions.Add(objDCollection)
             objDCollection = Nothing
         Next
+        oConn = Nothing
     End Sub
 
     Public Sub GetDefaultCommand()

@@ -29,7 +29,7 @@ Public Class clsFunctions
                     Else
                         sExpandable(iQ) += ",0"
                     End If
-                ElseIf sUniq(iQ).IndexOf("," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName) < 0 Then
+                ElseIf (sUniq(iQ) + ",").IndexOf("," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName + ",") < 0 Then
                     s(iQ) += "," + oCellset.Axes(1).Positions(iM).Members(iQ).Caption
                     sUniq(iQ) += "," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName
                     sBase(iQ) += "," & iQ
@@ -61,7 +61,7 @@ Public Class clsFunctions
     Public Sub parseDim_DrillDown(ByRef strMDX As String, ByRef strDim As String)
 
         Dim i1 As Integer = strMDX.IndexOf("{")
-        Dim i2 As Integer = strMDX.IndexOf("}", i1)
+        Dim i2 As Integer = If(i1 < 0, -1, strMDX.IndexOf("}", i1))
         If i2 < 0 Then
             strDim = strMDX
             strMDX = ""
@@ -101,7 +101,7 @@ Public Class clsFunctions
                     s(iQ) += "," + oCellset.Axes(1).Positions(iM).Members(iQ).Caption
                     sUniq(iQ) += "," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName
                     sLevel(iQ) += "," & iQ
-                ElseIf sUniq(iQ).IndexOf("," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName) < 0 Then
+                ElseIf (sUniq(iQ) + ",").IndexOf("," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName + ",") < 0 Then
                     s(iQ) += "," + oCellset.Axes(1).Positions(iM).Members(iQ).Caption
                     sUniq(iQ) += "," + oCellset.Axes(1).Positions(iM).Members(iQ).UniqueName
                     sLevel(iQ) += "," & iQ
@@ -142,7 +142,7 @@ Public Class clsFunctions
                     s(iQ) += "," + oCellset.Axes(0).Positions(iM).Members(iQ).Caption
                     sUniq(iQ) += "," + oCellset.Axes(0).Positions(iM).Members(iQ).UniqueName
                     sLevel(iQ) += "," & iQ
-                ElseIf sUniq(iQ).IndexOf("," + oCellset.Axes(0).Positions(iM).Members(iQ).UniqueName) < 0 Then
+                ElseIf (sUniq(iQ) + ",").IndexOf("," + oCellset.Axes(0).Positions(iM).Members(iQ).UniqueName + ",") < 0 Then
                     s(iQ) += "," + oCellset.Axes(0).Positions(iM).Members(iQ).Caption
                     sUniq(iQ) += "," + oCellset.Axes(0).Positions(iM).Members(iQ).UniqueName
                     sLevel(iQ) += "," & iQ

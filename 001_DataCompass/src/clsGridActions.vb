@@ -15,11 +15,10 @@ Public Class clsGridActions
     ''' order.
     ''' </summary>
     Public Sub parseDim_DrillDown(ByRef strMDX As String, ByRef strDim As String)
-        ' strMDX must contain "{". With a start of -1, the following IndexOf throws.
         Dim iStart As Integer = strMDX.IndexOf("{")
-        Dim iEnd As Integer = strMDX.IndexOf("}", iStart)
-        ' With no closing brace, the whole input becomes the dimension and nothing is left to
-        ' parse.
+        Dim iEnd As Integer = If(iStart < 0, -1, strMDX.IndexOf("}", iStart))
+        ' With no opening or closing brace, the whole input becomes the dimension and nothing is
+        ' left to parse.
         If iEnd < 0 Then
             strDim = strMDX
             strMDX = ""
@@ -94,10 +93,10 @@ Public Class clsGridActions
                         ' tell which nested dimension each label came from.
                         MemberBase(iColIndex) &= "," & CStr(iColIndex)
                     Else
-                        ' This duplicate check searches the accumulated value list for
-                        ' ",UniqueName", so each member appears once per column even when it
-                        ' repeats across many rows.
-                        If MemberValues(iColIndex).IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName) < 0 Then
+                        ' This duplicate check searches the accumulated value list, closed by a
+                        ' comma, for ",UniqueName,", so each member appears once per column even
+                        ' when it repeats across many rows.
+                        If (MemberValues(iColIndex) & ",").IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName & ",") < 0 Then
                             MemberLabels(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).Caption
                             MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                             MemberBase(iColIndex) &= "," & CStr(iColIndex)
@@ -152,7 +151,7 @@ Public Class clsGridActions
                     MemberValues(iColIndex) &= "," & csOrg.Axes.Item(0).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                     MemberBase(iColIndex) &= "," & CStr(iColIndex)
                 Else
-                    If MemberValues(iColIndex).IndexOf("," & csOrg.Axes.Item(0).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName) < 0 Then
+                    If (MemberValues(iColIndex) & ",").IndexOf("," & csOrg.Axes.Item(0).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName & ",") < 0 Then
                         MemberLabels(iColIndex) &= "," & csOrg.Axes.Item(0).Positions.Item(iRowIndex).Members.Item(iColIndex).Caption
                         MemberValues(iColIndex) &= "," & csOrg.Axes.Item(0).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                         MemberBase(iColIndex) &= "," & CStr(iColIndex)
@@ -197,7 +196,7 @@ Public Class clsGridActions
                     MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                     MemberBase(iColIndex) &= "," & CStr(iColIndex)
                 Else
-                    If MemberValues(iColIndex).IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName) < 0 Then
+                    If (MemberValues(iColIndex) & ",").IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName & ",") < 0 Then
                         MemberLabels(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).Caption
                         MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                         MemberBase(iColIndex) &= "," & CStr(iColIndex)
@@ -252,7 +251,7 @@ Public Class clsGridActions
                         MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                         MemberBase(iColIndex) &= "," & CStr(iColIndex)
                     Else
-                        If MemberValues(iColIndex).IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName) < 0 Then
+                        If (MemberValues(iColIndex) & ",").IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName & ",") < 0 Then
                             MemberLabels(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).Caption
                             MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                             MemberBase(iColIndex) &= "," & CStr(iColIndex)
@@ -310,7 +309,7 @@ Public Class clsGridActions
                         MemberExpandable(iColIndex) &= ",0"
                     End If
                 Else
-                    If MemberValues(iColIndex).IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName) < 0 Then
+                    If (MemberValues(iColIndex) & ",").IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName & ",") < 0 Then
                         MemberLabels(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).Caption
                         MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                         MemberBase(iColIndex) &= "," & CStr(iColIndex)
@@ -371,7 +370,7 @@ Public Class clsGridActions
                         MemberExpandable(iColIndex) &= ",0"
                     End If
                 Else
-                    If MemberValues(iColIndex).IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName) < 0 Then
+                    If (MemberValues(iColIndex) & ",").IndexOf("," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName & ",") < 0 Then
                         MemberLabels(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).Caption
                         MemberValues(iColIndex) &= "," & csOrg.Axes.Item(1).Positions.Item(iRowIndex).Members.Item(iColIndex).UniqueName
                         MemberBase(iColIndex) &= "," & CStr(iColIndex)

@@ -114,7 +114,7 @@ Public Class clsDBConnection
 
     End Function
 
-    Public Function getMembers(ByVal sDB As String, ByVal sCube As String, ByVal sDimension As String, Optional ByVal iLevel As Integer = 0, Optional ByVal levelUniqueName As String = Nothing, Optional ByVal memberUniqueName As String = Nothing, Optional ByVal treeOp As String = Nothing, Optional ByVal hierarchyUniqueName As String = Nothing) As DataTable
+    Public Function getMembers(ByVal sDB As String, ByVal sCube As String, ByVal sDimension As String, Optional ByVal iLevel As Integer = -1, Optional ByVal levelUniqueName As String = Nothing, Optional ByVal memberUniqueName As String = Nothing, Optional ByVal treeOp As String = Nothing, Optional ByVal hierarchyUniqueName As String = Nothing) As DataTable
 
         If objConnection.State = ConnectionState.Closed Then OpenConn()
         Dim dtbMembers As Object
@@ -125,9 +125,8 @@ Public Class clsDBConnection
         restrictions(3) = sDimension            '4
         restrictions(4) = hierarchyUniqueName   '5
         restrictions(5) = levelUniqueName       '6    LEVEL_UNIQUE_NAME
-        ' The Integer becomes a string, so with the default iLevel 0 the rows are always limited
-        ' to level number "0".
-        restrictions(6) = iLevel                '7    LEVEL_NUMBER
+        ' The default iLevel -1 leaves the level number free.
+        restrictions(6) = If(iLevel < 0, Nothing, CStr(iLevel)) '7    LEVEL_NUMBER
         restrictions(7) = Nothing               '8
         restrictions(8) = memberUniqueName      '9    MEMBER_UNIQUE_NAME
         restrictions(9) = Nothing               '10
