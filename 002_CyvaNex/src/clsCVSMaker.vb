@@ -10,7 +10,7 @@ Public Class clsCVSMaker
         Dim iStartTagStart As Integer = sHTML.IndexOf("<")
 
         While iStartTagStart >= 0
-            Dim iStartTagEnd As Integer = sHTML.IndexOf(">")
+            Dim iStartTagEnd As Integer = sHTML.IndexOf(">", iStartTagStart)
             Dim sStartTag As String = sHTML.Substring(iStartTagStart, iStartTagEnd - iStartTagStart + 1)
             sHTML = sHTML.Replace(sStartTag, "")
             iStartTagStart = sHTML.IndexOf("<")

@@ -2,22 +2,21 @@ Imports DotNetNuke.Security.Roles
 
 Public Class clsCommon
 
-    Shared strUID, strPortalID As String
-
+    ' Kept per request, so concurrent users' requests do not overwrite each other's ids.
     Public Shared Property UID()
         Get
-            Return strUID
+            Return System.Web.HttpContext.Current.Items("clsCommon.UID")
         End Get
         Set(ByVal Value)
-            strUID = Value
+            System.Web.HttpContext.Current.Items("clsCommon.UID") = Value
         End Set
     End Property
     Public Shared Property PID()
         Get
-            Return strPortalID
+            Return System.Web.HttpContext.Current.Items("clsCommon.PID")
         End Get
         Set(ByVal Value)
-            strPortalID = Value
+            System.Web.HttpContext.Current.Items("clsCommon.PID") = Value
         End Set
     End Property
 

@@ -84,7 +84,7 @@ Public Class clsExcel
                 For i = 0 To dt.Columns.Count - 1
                     strTemp = chkNull(dt.Rows(j).Item(i))
                     If arAttributes(2, (i + iStart)) > 0 Then
-                        If CInt(strTemp) > 0 Then
+                        If strTemp <> "" AndAlso CInt(strTemp) > 0 Then
                             FinalHTML &= "<TD class=ELLEDORGridD>YES</TD>"
                         Else
                             FinalHTML &= "<TD class=ELLEDORGridD>NO</TD>"
@@ -93,7 +93,7 @@ Public Class clsExcel
                         FinalHTML &= "<TD class=ELLEDORGridD>" & strTemp & "</TD>"
                     End If
 
-                    If arAttributes(1, (i + iStart)) > 0 Then
+                    If arAttributes(1, (i + iStart)) > 0 AndAlso strTemp <> "" Then
                         dTotal(i) = dTotal(i) + CDbl(strTemp)
                     End If
                 Next

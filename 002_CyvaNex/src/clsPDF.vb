@@ -177,7 +177,7 @@ Public Class clsPDF
         Next
 
         ' Response.End raises ThreadAbortException; this Catch swallows it, but the runtime raises
-        ' it again at the end of the block.
+        ' it again at the end of the block. Any other failure goes on to the caller.
         Try
 
             Dim strFileName As String = "PDFReport.pdf"
@@ -204,7 +204,7 @@ Public Class clsPDF
             End If
 
 
-        Catch ex As Exception
+        Catch ex As System.Threading.ThreadAbortException
 
 
         End Try
@@ -337,9 +337,9 @@ Public Class clsPDF
                 strTemp = chkNull(dt.Rows(i)(c))
 
                 If arAttributes(2, c + iAttributeCount) > 0 Then
-                    ' Checkbox cells must hold a number; a null becomes "" and cannot be
-                    ' converted. Values above zero draw a ticked box.
-                    If CInt(strTemp) > 0 Then
+                    ' Checkbox cells hold a number; a null becomes "" and draws an empty box.
+                    ' Values above zero draw a ticked box.
+                    If strTemp <> "" AndAlso CInt(strTemp) > 0 Then
                         myRow(c).addImage(myDoc.getImageReference("chk"), 13, 13)
                     Else
                         myRow(c).addImage(myDoc.getImageReference("uchk"), 13, 13)
@@ -350,8 +350,8 @@ Public Class clsPDF
 
 
                 ' arTotal is the caller's array, so sums build up across page chunks and are
-                ' printed once, in the totals row.
-                If arAttributes(1, c + iAttributeCount) > 0 Then arTotal(c) += CDbl(strTemp)
+                ' printed once, in the totals row. A null adds nothing.
+                If arAttributes(1, c + iAttributeCount) > 0 AndAlso strTemp <> "" Then arTotal(c) += CDbl(strTemp)
 
             Next
             myTable.addRow(myRow)
