@@ -21,8 +21,8 @@ Public Class DialogTests
     End Sub
 
     ' Opens a dialog with the grid's query (& as ___); gives back its url, for the post.
-    Private Function Open(ByVal sPage As String, ByVal sMdx As String, Optional ByVal sMore As String = "") As String
-        Dim sUrl As String = sPage & ".aspx?srv=localhost&db=Sales&cube=Sales&mdx=" & Uri.EscapeDataString(sMdx.Replace("&", "___")) & sMore
+    Private Function Open(ByVal sPage As String, ByVal sMdx As String, Optional ByVal sMore As String = "", Optional ByVal sSource As String = "srv=localhost&db=Sales") As String
+        Dim sUrl As String = sPage & ".aspx?" & sSource & "&cube=Sales&mdx=" & Uri.EscapeDataString(sMdx.Replace("&", "___")) & sMore
         web.GetPage(sUrl)
         Assert.Equal(200, web.Status)
         Return sUrl
@@ -55,9 +55,14 @@ Public Class DialogTests
         If sButton <> "" Then f(sButton & ".x") = "4" : f(sButton & ".y") = "4"
         web.PostForm(sUrl, f)
         Assert.Equal(200, web.Status)
-        Dim q = Regex.Matches(web.Body, "strMdx = ""((?:[^""\\]|\\.)*)"";").Cast(Of Match).LastOrDefault
-        If q Is Nothing Then Return ""
-        Dim s As String = Regex.Replace(q.Groups(1).Value, "\\u([0-9a-fA-F]{4})", Function(u) ChrW(Convert.ToInt32(u.Groups(1).Value, 16)))
+        Return If(JsVar("strMdx"), "")
+    End Function
+
+    ' The value of a script string that the page writes (name = '...' or "..."), or Nothing.
+    Private Function JsVar(ByVal sName As String) As String
+        Dim q = Regex.Matches(web.Body, "\b" & sName & " ?= ?(['""])((?:\\.|(?!\1)[^\\])*)\1;").Cast(Of Match).LastOrDefault
+        If q Is Nothing Then Return Nothing
+        Dim s As String = Regex.Replace(q.Groups(2).Value, "\\u([0-9a-fA-F]{4})", Function(u) ChrW(Convert.ToInt32(u.Groups(1).Value, 16)))
         Return Regex.Replace(s, "\\(.)", "$1")
     End Function
 
@@ -198,5 +203,35 @@ Public Class DialogTests
         Assert.Equal(CStr(v.Max), web.InputValue("txtSNumber2"))
         Assert.Equal("#0000ff", web.InputValue("txtpColor"))
         Assert.Contains("<option selected=""selected"" value=""Bet"">", web.Body)
+
+        ' Measures on rows: the rules still choose among the measures.
+        Open("frmException", sQuery, "&sel_cols=Time&sel_rows=Measures")
+        Assert.Equal({"Revenue", "Units", "Cost"}, Options("drpFMeasure"))
+    End Sub
+
+    <Fact>
+    Public Sub DialogsOpenACubeWhoseNamesHoldQuotesApostrophesAndSemicolons()
+        ' A local cube "O'Neil; Sales.cub" (catalog "O'Neil; Sales") whose item Saw is "Saw 24"".
+        Dim sDir As String = Path.Combine(Path.GetTempPath, "dialogtests_" & Guid.NewGuid.ToString("N"))
+        Dim sFile As String = Path.Combine(sDir, "O'Neil; Sales.cub"), sDb As String = "O'Neil; Sales"
+        Dim sSource As String = "srv=" & Uri.EscapeDataString(sFile) & "&db=" & Uri.EscapeDataString(sDb)
+        Dim sQuery As String = Cols & "{[product].[tools],[product].[tools].[saw 24""]} on rows from [sales]"
+        Directory.CreateDirectory(sDir)
+        Try
+            File.WriteAllText(sFile, File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("DC_OLAP_ROOT"), "localhost", "Sales", "Sales.cub")).Replace("Tools/Saw", "Tools/Saw 24"""))
+            For Each sPage As String In {"frmDrillDown", "frmDrillUp", "frmExpand", "frmEliminate", "frmIsolate", "frmException", "frmSorting"}
+                Open(sPage, sQuery, "&sel_cols=Measures&sel_rows=Product", sSource)
+                Assert.Equal({sFile, sDb}, {JsVar("strSrv"), JsVar("strDb")})
+                Assert.NotEmpty(Options(If(sPage = "frmSorting", "drpRows", If(sPage = "frmException", "drpFMeasure", "lstRows"))))
+            Next
+            Assert.Equal(sQuery, JsVar("strMdxx")) ' frmSorting's copy of the query
+            Dim sUrl As String = Open("frmIsolate", sQuery, "", sSource)
+            Assert.Equal(Cols & "{[product].[tools].[saw 24""]} on rows from [sales]", Post(sUrl, {"[Product].[Tools].[Saw 24""]"}))
+            sUrl = Open("frmSorting", sQuery, "", sSource)
+            Assert.Equal(Cols & "order({[product].[tools],[product].[tools].[saw 24""]},[Measures].[Revenue], ASC) on rows from [sales]",
+                Post(sUrl, {}, New Dictionary(Of String, String) From {{"drpRows", "[Measures].[Revenue]"}, {"Order", "rdbAsc"}}))
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
     End Sub
 End Class

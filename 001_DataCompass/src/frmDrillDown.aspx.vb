@@ -45,7 +45,7 @@ Public Class frmDrillDown
         Dim intCount As Integer
         Dim strConn As String
         If Not Page.IsPostBack Then
-            strConn = "Datasource=" & strSrv & "; Provider=msolap; Initial Catalog=" & strDb & ";"
+            strConn = "Datasource=" & QuoteConnValue(strSrv) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDb) & ";"
             Dim strDimLabels As String, strDimBase As String, strDimValues As String
             Dim arrLabels As String(), arrValues As String(), item_count As Integer, i As Integer
             Response.Write("<script language=""javascript"">" & vbCrLf)

@@ -40,7 +40,7 @@ Public Class frmDrillUp
         Response.Write("var strDb='" & ToJsString(strDb) & "';" & vbCrLf)
         Response.Write("var strCube='" & ToJsString(strCube) & "';" & vbCrLf & "</script>")
         If Not Page.IsPostBack Then
-            Dim strConn As String = "Datasource=" & strSrv & "; Provider=msolap; Initial Catalog=" & strDb & ";"
+            Dim strConn As String = "Datasource=" & QuoteConnValue(strSrv) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDb) & ";"
             Dim DimLabels() As String, DimValues() As String
 
             Response.Write("<script language=""javascript"">" & vbCrLf)

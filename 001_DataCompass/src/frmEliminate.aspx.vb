@@ -29,7 +29,7 @@ Public Class frmEliminate
         Dim strMDX As String, strConn As String, strSrv As String, strDb As String, strCube As String
         Dim strDimLabels As String, strDimValues As String
         Dim DimLabels() As String, DimValues() As String
-        strSrv = Request.QueryString("srv").Replace("\", "\\")
+        strSrv = Request.QueryString("srv")
         strDb = Replace(Request.QueryString("db"), "_", " ")
         txtMDX.Value = Replace(Request.QueryString("mdx"), "___", "&")
         strCube = Request.QueryString("cube")
@@ -37,7 +37,7 @@ Public Class frmEliminate
         Response.Write("var strDb='" & ToJsString(strDb) & "';" & vbCrLf)
         Response.Write("var strCube='" & ToJsString(strCube) & "';" & vbCrLf & "</script>")
         If Not Page.IsPostBack Then
-            strConn = "Datasource=" & strSrv & "; Provider=msolap; Initial Catalog=" & strDb & ";"
+            strConn = "Datasource=" & QuoteConnValue(strSrv) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDb) & ";"
 
             Response.Write("<script language=""javascript"">" & vbCrLf)
             Response.Write("strMdx = '';" & vbCrLf)

@@ -57,7 +57,7 @@ Public Class frmException
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim strSrv, strCube, strDb, strMdx, strConn As String
         Dim catalog As ADOMD.Catalog
-        strSrv = Request.QueryString("srv").Replace("\", "\\")
+        strSrv = Request.QueryString("srv")
         strDb = Replace(Request.QueryString("db"), "_", " ")
         strCube = Replace(Request.QueryString("cube"), "_", " ")
         strMdx = Replace(Request.QueryString("mdx"), "_", " ")
@@ -70,14 +70,14 @@ Public Class frmException
             Dim bMeasure As Boolean = False
             Response.Write("<script language=""javascript"">" & vbCrLf & "strClose = '';" & vbCrLf & "</script>")
             catalog = New ADOMD.Catalog
-            If Request.QueryString("sel_cols").ToLower.IndexOf("measures") <> -1 Then
+            If Request.QueryString("sel_cols").ToLower.IndexOf("measures") <> -1 Or Request.QueryString("sel_rows").ToLower.IndexOf("measures") <> -1 Then
                 bMeasure = True
             End If
             If bMeasure Then
 
                 Dim i, j, k As Integer
                 Dim strLabel, strMeasure As String
-                strConn = "Provider=MSOLAP.2;Data Source=" & strSrv & ";Initial Catalog=" & strDb & ";"
+                strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strSrv) & ";Initial Catalog=" & QuoteConnValue(strDb) & ";"
                 Try
                     catalog.ActiveConnection = strConn
                 Catch ex As Exception

@@ -38,7 +38,7 @@ Public Class frmExpand
         'Put user code to initialize the page here
         Dim strRows() As String, strValues As String, strConnect As String, strDims() As String, strDim As String, strDb As String, strCube As String
         Dim i As Integer, str As String, ary() As String, strExpand As String, strExpandable() As String, lp As Integer
-        str = Request.QueryString("srv").Replace("\", "\\")
+        str = Request.QueryString("srv")
         strDb = Replace(Request.QueryString("db"), "_", " ")
         txtMDX.Value = Replace(Request.QueryString("mdx"), "___", "&")
         strCube = Request.QueryString("cube")
@@ -46,7 +46,7 @@ Public Class frmExpand
         Response.Write("var strDb='" & JsEncode(strDb) & "';" & vbCrLf)
         Response.Write("var strCube='" & JsEncode(strCube) & "';" & vbCrLf & "</script>")
         If Not Page.IsPostBack Then
-            strConnect = "Datasource=" & str & "; Provider=msolap; Initial Catalog=" & strDb & ";"
+            strConnect = "Datasource=" & QuoteConnValue(str) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDb) & ";"
             Response.Write("<script language=" & Chr(34) & "javascript" & Chr(34) & ">" & vbCrLf & "strMdx = '';" & vbCrLf & "</script>")
             If txtMDX.Value.ToLower.IndexOf("on rows") <> -1 And txtMDX.Value.ToLower.IndexOf("{}") = -1 Then
                 str = "" : strDim = "" : strValues = ""

@@ -28,7 +28,7 @@ Public Class frmIsolate
         Dim sdb, sMDX, sServer, sCube, fldNames, sFlds As String
 
 
-        sServer = CType(Request.QueryString("srv"), String).Replace("\", "\\")
+        sServer = CType(Request.QueryString("srv"), String)
         sdb = Replace(Request.QueryString("db"), "_", " ")
         txtMDX.Value = Replace(Request.QueryString("mdx"), "___", "&")
 
@@ -36,14 +36,14 @@ Public Class frmIsolate
 
 
         Response.Write("<script language=""javascript"">" & vbCrLf & _
-                        " var strSrv='" & sServer & "';" & vbCrLf)
-        Response.Write("var strDb='" & sdb & "';" & vbCrLf)
-        Response.Write("var strCube='" & sCube & "';" & vbCrLf & _
+                        " var strSrv='" & HttpUtility.JavaScriptStringEncode(sServer) & "';" & vbCrLf)
+        Response.Write("var strDb='" & HttpUtility.JavaScriptStringEncode(sdb) & "';" & vbCrLf)
+        Response.Write("var strCube='" & HttpUtility.JavaScriptStringEncode(sCube) & "';" & vbCrLf & _
                         "</script>")
 
         If Not IsPostBack Then
             Dim sConnstring As String
-            sConnstring = "Datasource=" & sServer & "; Provider=msolap; Initial Catalog=" & sdb & ";"
+            sConnstring = "Datasource=" & QuoteConnValue(sServer) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(sdb) & ";"
             Response.Write("<script language=""javascript"">" & vbCrLf & _
                             "strMdx = '';" & vbCrLf & _
                             "</script>")
@@ -123,7 +123,7 @@ Public Class frmIsolate
             End If
             sResult = updateMDX(sOldRows, sResult)
             Response.Write("<script language=""javascript"">" & vbCrLf & _
-                            "strMdx = """ & sResult & """;" & vbCrLf & _
+                            "strMdx = """ & HttpUtility.JavaScriptStringEncode(sResult) & """;" & vbCrLf & _
                             "</script>")
         Else
             lblMessage.Text = "Please select items from the List."

@@ -29,16 +29,16 @@ Public Class frmSorting
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim strConn As String
-        strSrv = Request.QueryString("srv").Replace("\", "\\")
+        strSrv = Request.QueryString("srv")
         strDb = Replace(Request.QueryString("db"), "_", " ")
         strMDX = Replace(Request.QueryString("mdx"), "___", "&")
         strCube = Request.QueryString("cube")
 
         Response.Write("<script language=""javascript"">" & ControlChars.CrLf & _
-           " var strSrv='" & strSrv & "';" & ControlChars.CrLf)
-        Response.Write("var strDb='" & strDb & "';" & ControlChars.CrLf)
-        Response.Write("var strCube='" & strCube & "';" & ControlChars.CrLf & ControlChars.CrLf)
-        Response.Write("var strMdxx=""" & strMDX & """;" & ControlChars.CrLf & "</script>")
+           " var strSrv='" & HttpUtility.JavaScriptStringEncode(strSrv) & "';" & ControlChars.CrLf)
+        Response.Write("var strDb='" & HttpUtility.JavaScriptStringEncode(strDb) & "';" & ControlChars.CrLf)
+        Response.Write("var strCube='" & HttpUtility.JavaScriptStringEncode(strCube) & "';" & ControlChars.CrLf & ControlChars.CrLf)
+        Response.Write("var strMdxx=""" & HttpUtility.JavaScriptStringEncode(strMDX) & """;" & ControlChars.CrLf & "</script>")
 
         If Not Page.IsPostBack Then
 
@@ -46,7 +46,7 @@ Public Class frmSorting
             Dim strRows, strHierarchy, strAxis As String
             Dim strSplit, strSplitHierarchy, strAllSplit As String()
             Dim i As Integer
-            strConn = "Datasource=" & strSrv & "; Provider=msolap; Initial Catalog=" & strDb & ";"
+            strConn = "Datasource=" & QuoteConnValue(strSrv) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDb) & ";"
 
             Response.Write("<script language=""javascript"">" & ControlChars.CrLf & "strMdx = '';" & ControlChars.CrLf & "</script>")
 
@@ -103,6 +103,6 @@ Public Class frmSorting
             End If
             strQuery = strQuery.Substring(0, strQuery.LastIndexOf("{")) & "order(" & strQuery.Substring(strQuery.LastIndexOf("{"), strQuery.Length - strQuery.LastIndexOf("{")) & strPartAfterLastBrace
         End If
-        Response.Write("<script language=""javascript"">" & ControlChars.CrLf & "strMdx = """ & strQuery & """;" & ControlChars.CrLf & "</script>")
+        Response.Write("<script language=""javascript"">" & ControlChars.CrLf & "strMdx = """ & HttpUtility.JavaScriptStringEncode(strQuery) & """;" & ControlChars.CrLf & "</script>")
     End Sub
 End Class
