@@ -15,9 +15,9 @@ Public Class FrmMainTests
     Private PageUrl As String
 
     ' Default.aspx gives the session; frmSetSession sends on to frmMain.aspx?id=...
-    Private Function Open() As String
+    Private Function Open(Optional ByVal cube As String = "srv=localhost&db=Sales&cube=Sales") As String
         Web.GetPage("Default.aspx")
-        Web.GetPage("frmSetSession.aspx?srv=localhost&db=Sales&cube=Sales&time=2024-12-31")
+        Web.GetPage("frmSetSession.aspx?" & cube & "&time=2024-12-31")
         Assert.Equal(302, Web.Status)
         PageUrl = Web.Location
         Return Web.GetPage(PageUrl)
@@ -66,6 +66,30 @@ Public Class FrmMainTests
         stranger.GetPage(PageUrl)
         Assert.Equal(302, stranger.Status)
         Assert.EndsWith("Default.aspx", stranger.Location)
+    End Sub
+
+    <Fact>
+    Public Sub ALocalCubeInAFolderNamedWithAnApostropheOpensAndReopensFromASavedAnalysis()
+        Dim name = "t" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dir = IO.Path.Combine(OpenCubeTests.WebRoot(), "users", name & " O'Brien")
+        Dim cub = IO.Path.Combine(dir, "Demo.cub")
+        IO.Directory.CreateDirectory(dir)
+        IO.File.Copy(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", "LocalCubes", "Demo.cub"), cub)
+        Try
+            Dim page = Open("srv=" & Uri.EscapeDataString(cub) & "&db=Demo&cube=Demo")
+            Assert.Contains("var strSvr='" & cub.Replace("'", "\u0027") & "';", page)
+            Assert.Contains("var dataList = new Array('0=Time','1=Product','2=Measures');", page)
+            ' Saved and opened again, the analysis gives its script the same names.
+            Assert.True(CBool(Ajax("saveAnalysisOK", cub, "Demo", "Demo", "q", "2", "0", "", "[Product].[O'Brien],", "0", name, "", False, "", "", "")))
+            Dim js = CStr(Ajax("Open_File", "users\" & name & ".max"))
+            Assert.Contains("strSvr='" & cub.Replace("'", "\u0027") & "';", js)
+            Assert.Contains(" curTDimension = '[Product].[O\u0027Brien],';", js)
+            Dim id = RegularExpressions.Regex.Match(CStr(Ajax("showOpenAnalysis")), name & "\.max','(\d+)'").Groups(1).Value
+            Assert.True(CBool(Ajax("Delete_File", "users\" & name & ".max", CInt(id))))
+        Finally
+            IO.Directory.Delete(dir, True)
+            IO.File.Delete(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", name & ".max"))
+        End Try
     End Sub
 
     <Fact>
@@ -219,18 +243,23 @@ Public Class FrmMainTests
     Public Sub AnalysisIsSavedOpenedAndDeleted()
         Open()
         Dim name = "t" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim args = New Object() {"localhost", "Sales", "Sales", Years, "3", "0", "", "[Time].[2023],|[Region].[All Regions],", "0", name, "test", False, "", ",[measures].[m]", "with member [measures].[m] as '1'"}
+        Dim args = New Object() {"localhost", "Sales", "Sales", Years, "3", "0", "", "[Time].[2023],|[Region].[All Regions],", "0", name & " O'Brien", "test", False, "", ",[measures].[m]", "with member [measures].[m] as '1'"}
         Assert.True(CBool(Ajax("saveAnalysisOK", args)))
         Assert.False(CBool(Ajax("saveAnalysisOK", args)))
+        args(9) = "Q1/Q2 " & name    ' no plain file name: refused
+        Assert.False(CBool(Ajax("saveAnalysisOK", args)))
+        ' The list's links hold the path as a script string.
         Dim list = CStr(Ajax("showOpenAnalysis"))
-        Dim m = RegularExpressions.Regex.Match(list, "delFile\('([^']*" & name & "\.max)','(\d+)'\)")
+        Dim m = RegularExpressions.Regex.Match(list, "delFile\('((?:[^'\\]|\\.)*" & name & "(?:[^'\\]|\\.)*)','(\d+)'\)")
         Assert.True(m.Success, list)
-        Dim path = m.Groups(1).Value.Replace("\\", "\")
+        Dim path = Json.Deserialize(Of String)("""" & m.Groups(1).Value & """")
         Dim js = CStr(Ajax("Open_File", path))
         Assert.Contains(" strMdx = """ & Years & """;", js)
         Assert.Contains(" jsWithCls = ""with member [measures].[m] as '1'"";", js)
         Assert.Contains("document.getElementById(""txtCols"").value = '3';", js)
         Assert.Contains(" curTDimension = '[Time].[2023],|[Region].[All Regions],';", js)
+        ' A page whose session has ended deletes nothing.
+        Assert.False(CBool(New WebClient().Ajax("DataCompass.frmMain,DataCompass", "Delete_File", path, CInt(m.Groups(2).Value))("value")))
         Assert.True(CBool(Ajax("Delete_File", path, CInt(m.Groups(2).Value))))
         Assert.DoesNotContain(name, CStr(Ajax("showOpenAnalysis")))
     End Sub

@@ -166,7 +166,7 @@ function exceptionOK() {
 function saveOK() {
     $('txtActiveDimension').value = strLevels.join('|');
     frmMain.saveAnalysisOK(strSvr, strDB, strCube, strMdx, $('txtCols').value, $('txtRows').value, $('txtSlic').value, $('txtActiveDimension').value, sTDimension, $('txtName').value, $('txtDescription').value, $('chkShared').checked, iHierarchy, jsAddCls, jsWithCls,
-        function (r) { if (ok(r)) { if (r.value) hide('dlgSave'); else alert('An analysis of that name exists already.'); } });
+        function (r) { if (ok(r)) { if (r.value) hide('dlgSave'); else alert('An analysis of that name exists already, or the name is not a plain file name.'); } });
 }
 function showOpenAnalysis() { frmMain.showOpenAnalysis(function (r) { if (ok(r)) { $('lstFiles').innerHTML = r.value; show('dlgOpen'); } }); }
 function OpenFile(p) { frmMain.Open_File(p, function (r) { if (!ok(r)) return; eval(r.value); hide('dlgOpen'); reloaded(); }); }

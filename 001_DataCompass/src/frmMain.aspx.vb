@@ -141,7 +141,7 @@ Partial Public Class frmMain
             End If
             arKey = arQuery(3).Split("=")
             If arKey.Length = 2 Then
-                lblUpdateDate.Text = "As Of " + arKey(1)
+                lblUpdateDate.Text = "As Of " + Server.HtmlEncode(arKey(1))
             End If
         End If
 
@@ -149,9 +149,9 @@ Partial Public Class frmMain
         dtDimensions = cdb.getDimensions(sDB, sCube)
         sSQLDims = ""
         sSQLDims = sSQLDims & "<SCRIPT language=javascript>" & vbCr & _
-                     "  var strCube='" & sCube & "';" & vbCr & _
-                     "  var strSvr='" & sMDX & "';" & vbCr & _
-                     "  var strDB='" & sDB & "';" & vbCr & _
+                     "  var strCube='" & HttpUtility.JavaScriptStringEncode(sCube.Replace("\\", "\")) & "';" & vbCr & _
+                     "  var strSvr='" & HttpUtility.JavaScriptStringEncode(sMDX.Replace("\\", "\")) & "';" & vbCr & _
+                     "  var strDB='" & HttpUtility.JavaScriptStringEncode(sDB.Replace("\\", "\")) & "';" & vbCr & _
                      "  var strLevels = new Array();" & vbCr & _
                      "  var strResetLevels = new Array();" & vbCr & _
                      "  var strDims = new Array();" & vbCr
@@ -227,9 +227,9 @@ Partial Public Class frmMain
             sMeasureDimID = ""
             dtDimensions = cdb.getDimensions(strDB, strCube)
             sSQLDims = ""
-            sSQLDims = sSQLDims & "  strCube='" & strCube & "';" & vbCr & _
-                         "  strSvr='" & strSvr.Replace("\", "\\") & "';" & vbCr & _
-                         "  strDB='" & strDB & "';" & vbCr & _
+            sSQLDims = sSQLDims & "  strCube='" & HttpUtility.JavaScriptStringEncode(strCube) & "';" & vbCr & _
+                         "  strSvr='" & HttpUtility.JavaScriptStringEncode(strSvr) & "';" & vbCr & _
+                         "  strDB='" & HttpUtility.JavaScriptStringEncode(strDB) & "';" & vbCr & _
                          "  strLevels = new Array();" & vbCr & _
                          "  strResetLevels = new Array();" & vbCr & _
                          "  strDims = new Array();" & vbCr
@@ -295,8 +295,8 @@ Partial Public Class frmMain
             sSQLDims = sSQLDims & " document.getElementById(""txtCols"").value = '" & strCols & "';" & vbCr
             sSQLDims = sSQLDims & " document.getElementById(""txtRows"").value = '" & strRows & "';" & vbCr
             sSQLDims = sSQLDims & " document.getElementById(""txtSlic"").value = '" & strSlics & "';" & vbCr
-            sSQLDims = sSQLDims & " document.getElementById(""txtActiveDimension"").value = '" & strLevs & "';" & vbCr
-            sSQLDims = sSQLDims & " curTDimension = '" & strLevs & "';" & vbCr
+            sSQLDims = sSQLDims & " document.getElementById(""txtActiveDimension"").value = '" & HttpUtility.JavaScriptStringEncode(strLevs) & "';" & vbCr
+            sSQLDims = sSQLDims & " curTDimension = '" & HttpUtility.JavaScriptStringEncode(strLevs) & "';" & vbCr
 
             cdb.CloseConn()
             Return sSQLDims
@@ -1022,30 +1022,34 @@ Partial Public Class frmMain
         Dim blnValid As Boolean = False
         Dim sDimList As String = ""
         catMDX.Open()
-        If strQuery <> "" Then
-            strCrosstab = strQuery.Substring(0, strQuery.ToLower.IndexOf("columns"))
-            strQuery = strQuery.Substring(strQuery.ToLower.IndexOf("columns"))
-            strCrosstab = strCrosstab.ToLower.Replace(".children", "")
-            strQuery = strCrosstab & strQuery
-        End If
-        cmd = catMDX.CreateCommand
-        cmd.CommandText = strQuery
-        cstMDX = cmd.ExecuteCellSet
-        iTotalMem = cstMDX.Axes(1).Set.Hierarchies.Count
+        Try
+            If strQuery <> "" Then
+                strCrosstab = strQuery.Substring(0, strQuery.ToLower.IndexOf("columns"))
+                strQuery = strQuery.Substring(strQuery.ToLower.IndexOf("columns"))
+                strCrosstab = strCrosstab.ToLower.Replace(".children", "")
+                strQuery = strCrosstab & strQuery
+            End If
+            cmd = catMDX.CreateCommand
+            cmd.CommandText = strQuery
+            cstMDX = cmd.ExecuteCellSet
+            iTotalMem = cstMDX.Axes(1).Set.Hierarchies.Count
 
-        iLimit = iTotalMem
-        i = iTotalMem
+            iLimit = iTotalMem
+            i = iTotalMem
 
-        If CheckValid(iLimit, cstMDX) = True Then
-            Try
-                strTreeView = CreateGridNew4(0, cstMDX, iLimit, i)
-            Catch ex As Exception
-                strTreeView = "Tree View is not possible"
-            End Try
-        Else
-            Return "Tree View is not possible"
-        End If
-        Return strTreeView
+            If CheckValid(iLimit, cstMDX) = True Then
+                Try
+                    strTreeView = CreateGridNew4(0, cstMDX, iLimit, i)
+                Catch ex As Exception
+                    strTreeView = "Tree View is not possible"
+                End Try
+            Else
+                Return "Tree View is not possible"
+            End If
+            Return strTreeView
+        Finally
+            catMDX.Close()
+        End Try
     End Function
 
     Function CheckValid(ByRef iTotalMem As Integer, ByRef Cset As CellSet) As Boolean
@@ -1900,7 +1904,7 @@ Partial Public Class frmMain
             System.IO.Directory.CreateDirectory(strFolder)
         End If
         strPath = strFolder & "\" & Replace(strFilename, "'", "''") & ".max"
-        If FileExists(strPath) = False Then
+        If FileExists(strPath) = False AndAlso System.IO.Path.GetFileName(strFilename) = strFilename Then
             Dim sw As StreamWriter = New StreamWriter(strPath)
             sw.WriteLine(strSrv)
             sw.WriteLine(strDB)
@@ -1971,6 +1975,7 @@ Partial Public Class frmMain
 
         objConn.Connect()
         dt = objConn.ExecQuery(strTemp, "dt").Tables(0)
+        objConn.DisConnect()
         For i = 0 To dt.Rows.Count - 1
             If (i Mod 2 = 0) Then
                 s = "tdalttext"
@@ -1996,19 +2001,19 @@ Partial Public Class frmMain
                 strRow = strRow & "<td class=""" & s & """>" & iCounter & "</td>"
                 strRow = strRow & "<td class=""" & s & """><center><img src=""image/page-icon.gif""></center></td>"
                 strRow = strRow & "<td class=""" & s & """><a href=""javascript:OpenFile('" & _
-                    strFilePath.Replace("\", "\\") & "');"" title=""Open " & _
-                    Replace(dt.Rows(i)("FileName"), "'", "''") & """>" & _
-                    Replace(dt.Rows(i)("FileName"), "'", "''") & "</a></td>"
+                    HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(strFilePath)) & "');"" title=""Open " & _
+                    Server.HtmlEncode(Replace(dt.Rows(i)("FileName"), "'", "''")) & """>" & _
+                    Server.HtmlEncode(Replace(dt.Rows(i)("FileName"), "'", "''")) & "</a></td>"
                 strRow = strRow & "<td class=""" & s & """>Analysis</td>"
                 strRow = strRow & "<td class=""" & s & """>" & _
                     CDate(dt.Rows(i)("CreationDate")) & "</td>"
                 strRow = strRow & "<td class=""" & s & """>" & _
-                    dt.Rows(i)("CreatedBy") & "</td>"
+                    Server.HtmlEncode(dt.Rows(i)("CreatedBy")) & "</td>"
                 If CStr(dt.Rows(i)("CreatedBy")) = CStr(Session("User_Name")) Then
                     strRow = strRow & "<td class=""" & s & """>" & _
-                        "<a href=""javascript:delFile('" & strFilePath.Replace("\", "\\") & _
+                        "<a href=""javascript:delFile('" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(strFilePath)) & _
                         "','" & dt.Rows(i)("FileId") & "');"" title=""Delete " & _
-                        Replace(dt.Rows(i)("FileName"), "'", "''") & """>Delete</a></td>"
+                        Server.HtmlEncode(Replace(dt.Rows(i)("FileName"), "'", "''")) & """>Delete</a></td>"
                 Else
                     strRow = strRow & "<td class=""" & s & """>&nbsp;</td>"
                 End If
@@ -2024,12 +2029,18 @@ Partial Public Class frmMain
     Public Function Delete_File(ByVal sFile As String, ByVal id As Integer) As Boolean
         Dim objConn As New clsDBConnect
         Dim strFullPath As String
+        Dim dt As DataTable
+        If Session("User_Name") Is Nothing Then Return False
         Try
             strFullPath = GetUsersFilePath(sFile)
         Catch ex As Exception
             Return False
         End Try
         Try
+            dt = objConn.ExecQuery("SELECT FileName, IsShared FROM ST_Files WHERE FileId = ? AND CreatedBy = ?", "dt", New System.Data.Odbc.OdbcParameter() { _
+                New System.Data.Odbc.OdbcParameter("FileId", id), New System.Data.Odbc.OdbcParameter("CreatedBy", CStr(Session("User_Name")))}).Tables(0)
+            If dt.Rows.Count = 0 Then Return False
+            If Not String.Equals(strFullPath, GetUsersFilePath("users\" & IIf(dt.Rows(0)("IsShared"), "Shared", CStr(Session("User_Name")).Replace("'", "''")) & "\" & Replace(dt.Rows(0)("FileName"), "'", "''")), StringComparison.OrdinalIgnoreCase) Then Return False
             Dim strQuery As String = "DELETE FROM ST_Files WHERE FileId = " & id
             objConn.Connect()
             objConn.ExecUpdate(strQuery)
@@ -2104,6 +2115,7 @@ Partial Public Class frmMain
 
         strPath = Server.MapPath("..") & "\users\"
         strPath = strPath & Session("User_Name") & "\"
+        If System.IO.Path.GetFileName(strCube) <> strCube Then Return "ERROR Invalid cube name."
         If Not System.IO.Directory.Exists(strPath) Then
             System.IO.Directory.CreateDirectory(strPath)
         End If
@@ -2132,6 +2144,7 @@ Partial Public Class frmMain
         Next
 
         sSQL = sSQL & " )"
+        cdb.CloseConn()
 
         Conn = New AdomdConnection("Provider=MSOLAP;Data Source=" & strSrv & ";Initial Catalog=" & strDB & ";")
 
