@@ -1904,7 +1904,7 @@ Partial Public Class frmMain
             System.IO.Directory.CreateDirectory(strFolder)
         End If
         strPath = strFolder & "\" & Replace(strFilename, "'", "''") & ".max"
-        If FileExists(strPath) = False AndAlso System.IO.Path.GetFileName(strFilename) = strFilename Then
+        If FileExists(strPath) = False AndAlso strFilename.IndexOfAny(New Char() {"\"c, "/"c}) < 0 Then
             Dim sw As StreamWriter = New StreamWriter(strPath)
             sw.WriteLine(strSrv)
             sw.WriteLine(strDB)
@@ -2115,7 +2115,7 @@ Partial Public Class frmMain
 
         strPath = Server.MapPath("..") & "\users\"
         strPath = strPath & Session("User_Name") & "\"
-        If System.IO.Path.GetFileName(strCube) <> strCube Then Return "ERROR Invalid cube name."
+        If strCube.IndexOfAny(New Char() {"\"c, "/"c}) >= 0 Then Return "ERROR Invalid cube name."
         If Not System.IO.Directory.Exists(strPath) Then
             System.IO.Directory.CreateDirectory(strPath)
         End If
