@@ -117,7 +117,7 @@ Public Class OutputsTests
         Dim range As String = Nothing
         Do Until range = Regex.Match(web.Body, "id=""lblRange"">([^<]*)").Groups(1).Value
             range = Regex.Match(web.Body, "id=""lblRange"">([^<]*)").Groups(1).Value
-            Dim m = Regex.Match(web.Body, "href=""([^""]+)"" title=""" & link & " " & file & """")
+            Dim m = Regex.Match(web.Body, "href=""([^""]+)"" title=""" & link & " " & WebUtility.HtmlEncode(file) & """")
             If m.Success Then Return WebUtility.HtmlDecode(m.Groups(1).Value)
             PostBack(web, "frmOpenAnalysis.aspx", "__EVENTTARGET", "btnNext", "__EVENTARGUMENT", "", "txtPage", web.InputValue("txtPage"))
         Loop
@@ -155,6 +155,19 @@ Public Class OutputsTests
             Assert.EndsWith("frmOpenAnalysis.aspx", web.Location)
             Assert.Null(Find(web, "Open", n & ".max"))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub AnalysisNamedWithAnApostropheIsListedAsNamedAndItsQueryWithAQuoteOpensWhole()
+        Dim web = Session()
+        Dim query = "select {[Measures].[Units]} on columns, {[Product].[All Products].[Tools].[12"" Saw]} on rows from [Sales]"
+        Keep(web, "mdxx", query, "strCols", "[Measures]", "strRows", "[Product]", "strSlic", "", "strLevs", "0")
+        Dim name = "O'Hara" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Analysis saved successfully", Save(web, name, False))
+        web.GetPage(Find(web, "Open", name & ".max").Replace("\", "%5C"))
+        Assert.Equal(query, Regex.Unescape(Regex.Match(web.Body, "strMdx = ""((?:[^""\\]|\\.)*)"";").Groups(1).Value))
+        web.GetPage(Find(web, "Delete", name & ".max").Replace("\", "%5C"))
+        Assert.Null(Find(web, "Open", name & ".max"))
     End Sub
 
     <Fact>
@@ -208,6 +221,12 @@ Public Class OutputsTests
         web.PostFile("frmLoadCUBFile.aspx", New Dictionary(Of String, String) From {{"__VIEWSTATE", web.InputValue("__VIEWSTATE")}, {"drpServers", "xCUBFILES"}, {"btnAddCUBFile", "Add cube file"}}, "fileCUB", "C:\cubes\" & name & ".cub", cub)
         web.GetPage("frmLoadCUBFile.aspx")
         Assert.Contains("javascript:SetAction('download','" & name & ".cub')", web.Body)
+        ' Only cube files are added.
+        web.PostFile("frmLoadCUBFile.aspx", New Dictionary(Of String, String) From {{"__VIEWSTATE", web.InputValue("__VIEWSTATE")}, {"drpServers", "xCUBFILES"}, {"btnAddCUBFile", "Add cube file"}}, "fileCUB", "C:\cubes\" & name & ".txt", cub)
+        Dim txt = IO.Path.Combine(OpenCubeTests.WebRoot(), "users", name & ".txt"), kept = IO.File.Exists(txt)
+        IO.File.Delete(txt)
+        Assert.False(kept)
+        web.GetPage("frmLoadCUBFile.aspx")
         PostBack(web, "frmLoadCUBFile.aspx", "drpServers", "xCUBFILES", "htxtFile", name & ".cub")
         Dim opened = Target(web.Location)
         Assert.Matches("^srv=\S+" & name & "\.cub&db=" & name & "&cube=Sales$", opened)
@@ -225,5 +244,28 @@ Public Class OutputsTests
         Dim demo = WebUtility.HtmlDecode(Regex.Match(web.Body, "<option value=""([^""]+)"">Demo Cube").Groups(1).Value)
         PostBack(web, "frmLoadCUBFile.aspx", "__EVENTTARGET", "drpServers", "__EVENTARGUMENT", "", "drpServers", demo, "htxtFile", "")
         Assert.EndsWith("/frmOpenCube.aspx?i=0", web.Location)
+    End Sub
+
+    <Fact>
+    Public Sub LocalCubeIsMadeFromACatalogAndCubeNamedWithAnApostropheAndASemicolon()
+        Dim db = "Bob's; Sales " & Guid.NewGuid().ToString("N").Substring(0, 6), cube = "Bob's; Cube"
+        Dim dir = IO.Path.Combine(OpenCubeTests.WebRoot(), "..", "..", "stubs", "olap", "localhost", db)
+        IO.Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Sales.cub"), IO.File.ReadAllText(IO.Path.Combine(dir, "..", "Sales", "Sales.cub")).Replace("cube | Sales |", "cube | " & cube & " |"))
+        Dim q = "srv=localhost&db=" & Uri.EscapeDataString(db) & "&cube=" & Uri.EscapeDataString(cube), web = Session()
+        Try
+            web.GetPage("frmCreateCube.aspx?" & q)
+            Assert.Contains("name=""DropDown2""", web.Body)
+            PostBack(web, "frmCreateCube.aspx?" & q, "DropDown0", "#,#", "ctl00.x", "1", "ctl00.y", "1")
+            Assert.Contains("javascript:DownloadCube();", web.Body)
+            IO.File.Delete(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", "LocalCubes", web.InputValue("txtFileName")))
+            web.GetPage("frmCreateCube2.aspx?" & q)
+            PostBack(web, "frmCreateCube2.aspx?" & q, "DropDown0", "#,#", "ctl00.x", "1", "ctl00.y", "1")
+            Assert.Contains("cube | " & cube, web.Body)
+            Assert.Contains("measure | Revenue | sum | #,#", web.Body)
+            IO.File.Delete(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", "LocalCubes", web.Headers("content-disposition").Split("="c)(1)))
+        Finally
+            IO.Directory.Delete(dir, True)
+        End Try
     End Sub
 End Class

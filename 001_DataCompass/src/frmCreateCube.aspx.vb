@@ -50,7 +50,7 @@ Public Class frmCreateCube
 
         strDbName = Replace(Request.QueryString("db"), "_", " ")
         strApp = Replace(Request.QueryString("cube"), "_", " ")
-        strConn = "Provider=MSOLAP.2;Data Source=" & strServerName & ";Initial Catalog=" & strDbName & ";"
+        strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServerName) & ";Initial Catalog=" & QuoteConnValue(strDbName) & ";"
 
         btnContinue = New ImageButton
 
@@ -160,13 +160,13 @@ Public Class frmCreateCube
 
         txtFileName.Value = Replace(Replace(Replace(System.DateTime.Now.ToString, "/", "-"), ":", ""), " ", "_") & ".cub"
         strLocation = "LOCATION=" & Server.MapPath("users\LocalCubes") & "\" & txtFileName.Value
-        strDSN = "SOURCE_DSN = """ & _
-        "Provider=MSOLAP;Data Source=" & strServerName & ";Initial Catalog=" & strDbName & """"
+        strDSN = "SOURCE_DSN = " & QuoteConnValue( _
+        "Provider=MSOLAP;Data Source=" & QuoteConnValue(strServerName) & ";Initial Catalog=" & QuoteConnValue(strDbName))
 
         Make_Query(Replace(Request.QueryString("cube"), "_", " "))
 
         strConn = strLocation & ";" & vbCrLf & _
-            strDSN & ";" & vbCrLf & strCreateCube & ";" & vbCrLf & strInsertInto
+            strDSN & ";" & vbCrLf & "CREATECUBE=" & QuoteConnValue(strCreateCube) & ";" & vbCrLf & "INSERTINTO=" & QuoteConnValue(strInsertInto)
 
         cnn.ConnectionString = strConn
         cnn.Provider = "MSOLAP"
@@ -191,13 +191,14 @@ Public Class frmCreateCube
         Dim strConn As String
         Dim strDbName As String
         Dim strServerName As String
+        Dim strName As String = strCube.Replace("]", "]]")
 
         strServerName = Request.QueryString("srv")
         strDbName = Replace(Request.QueryString("db"), "_", " ")
-        strConn = "Provider=MSOLAP.2;Data Source=" & strServerName & ";Initial Catalog=" & strDbName & ";"
+        strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServerName) & ";Initial Catalog=" & QuoteConnValue(strDbName) & ";"
 
-        strCreateCube = "CREATECUBE=Create CUBE [" & strCube & "]( "
-        strInsertInto = "INSERTINTO=INSERT INTO [" & strCube & "]( "
+        strCreateCube = "Create CUBE [" & strName & "]( "
+        strInsertInto = "INSERT INTO [" & strName & "]( "
         strSelect = "SELECT "
 
         Try
@@ -216,7 +217,7 @@ Public Class frmCreateCube
                         Else
                             strCreateCube = strCreateCube & "LEVEL [" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
                             strInsertInto = strInsertInto & "[" & objCatalog.CubeDefs(strCube).Dimensions(i).Name & "].[" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
-                            strSelect = strSelect & "[" & strCube & "].[" & objCatalog.CubeDefs(strCube).Dimensions(i).Name & ":" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
+                            strSelect = strSelect & "[" & strName & "].[" & objCatalog.CubeDefs(strCube).Dimensions(i).Name & ":" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
                         End If
                     Next
                 Next
@@ -231,9 +232,9 @@ Public Class frmCreateCube
                             If objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Properties(0).Value Is DBNull.Value Then
                                 strCreateCube = strCreateCube & "MEASURE [" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "] FUNCTION SUM FORMAT '" & DropDown1(h).SelectedValue & "', "
                                 strInsertInto = strInsertInto & "[Measures].[" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "], "
-                                strSelect = strSelect & "[" & strCube & "].[Measures:" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "], "
+                                strSelect = strSelect & "[" & strName & "].[Measures:" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "], "
                             Else
-                                strCreateCube = strCreateCube & "COMMAND ( CREATE MEMBER [" & strCube & "].[Measures].[" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "] AS '" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Properties(0).Value & " FORMAT '" & DropDown1(h).SelectedValue & "'), "
+                                strCreateCube = strCreateCube & "COMMAND ( CREATE MEMBER [" & strName & "].[Measures].[" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "] AS '" & objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Properties(0).Value & "' FORMAT '" & DropDown1(h).SelectedValue & "'), "
                             End If
                         Next
                     Next
@@ -243,7 +244,7 @@ Public Class frmCreateCube
 
         strCreateCube = strCreateCube.Substring(0, strCreateCube.Length - 2) & ")"
         strInsertInto = strInsertInto.Substring(0, strInsertInto.Length - 2) & ")"
-        strSelect = strSelect.Substring(0, strSelect.Length - 2) & " FROM [" & strCube & "];"
+        strSelect = strSelect.Substring(0, strSelect.Length - 2) & " FROM [" & strName & "];"
         strInsertInto = strInsertInto & vbCrLf & strSelect
 
         objCatalog = Nothing

@@ -37,7 +37,7 @@ Public Class frmCreateCube2
         strSrv = Request.QueryString("srv")
         strDB = Replace(Request.QueryString("db"), "_", " ")
         strCube = Replace(Request.QueryString("cube"), "_", " ")
-        strConn = "Provider=MSOLAP.2;Data Source=" & strSrv & ";Initial Catalog=" & strDB & ";"
+        strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strSrv) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";"
         btnContinue = New ImageButton
         btnCancel = New ImageButton
 
@@ -146,12 +146,12 @@ Public Class frmCreateCube2
         strFile = Replace(Replace(Replace(Date.Now.ToString, "/", "_"), ":", ""), " ", "_") & ".cub"
 
         strSource = "LOCATION=" & Server.MapPath("users\LocalCubes") & "\" & strFile
-        strConn = "SOURCE_DSN = ""Provider=MSOLAP;Data Source=" & strSrv & ";Initial Catalog=" & strDB & """"
+        strConn = "SOURCE_DSN = " & QuoteConnValue("Provider=MSOLAP;Data Source=" & QuoteConnValue(strSrv) & ";Initial Catalog=" & QuoteConnValue(strDB))
 
         'Create the Query Statments to Create the Cub.
         Make_Query(Replace(Request.QueryString("cube"), "_", " "))
 
-        strSource = strSource & ";" & vbCrLf & strConn & ";" & vbCrLf & strCreateCube & ";" & vbCrLf & strInsertInto
+        strSource = strSource & ";" & vbCrLf & strConn & ";" & vbCrLf & "CREATECUBE=" & QuoteConnValue(strCreateCube) & ";" & vbCrLf & "INSERTINTO=" & QuoteConnValue(strInsertInto)
 
         clsCommon.ConnectionString = strSource
         clsCommon.Provider = "MSOLAP"
@@ -175,12 +175,13 @@ Public Class frmCreateCube2
         Dim i, j, k, l As Integer
         Dim catalogOlap As New ADOMD.Catalog
         Dim strConn, strSrv, strDB As String
+        Dim strName As String = strCube.Replace("]", "]]")
         strSrv = Request.QueryString("srv")
         strDB = Replace(Request.QueryString("db"), "_", " ")
-        strConn = "Provider=MSOLAP.2;Data Source=" & strSrv & ";Initial Catalog=" & strDB & ";"
+        strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strSrv) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";"
 
-        strCreateCube = "CREATECUBE=Create CUBE [" & strCube & "]( "
-        strInsertInto = "INSERTINTO=INSERT INTO [" & strCube & "]( "
+        strCreateCube = "Create CUBE [" & strName & "]( "
+        strInsertInto = "INSERT INTO [" & strName & "]( "
         strSelect = "SELECT "
 
         Try
@@ -201,7 +202,7 @@ Public Class frmCreateCube2
                         Else
                             strCreateCube &= "LEVEL [" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
                             strInsertInto &= "[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Name & "]." & "[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
-                            strSelect = strSelect & "[" & strCube & "].[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Name & ":" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
+                            strSelect = strSelect & "[" & strName & "].[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Name & ":" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Name & "], "
                         End If
                     Next k
                 Next j
@@ -220,10 +221,10 @@ Public Class frmCreateCube2
                                 'Not a calculated measure
                                 strCreateCube = strCreateCube & "MEASURE [" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Name & "] FUNCTION SUM FORMAT '" & DropDown1(l).SelectedValue & "', "
                                 strInsertInto = strInsertInto & "[Measures]." & "[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Name & "], "
-                                strSelect = strSelect & "[" & strCube & "].[Measures:" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Name & "], "
+                                strSelect = strSelect & "[" & strName & "].[Measures:" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Name & "], "
                             Else
                                 'Calculated Member need to create member
-                                strCreateCube = strCreateCube & "COMMAND ( CREATE MEMBER [" & strCube & "].[Measures].[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Name & "] AS '" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Properties(0).Value & " FORMAT '" & DropDown1(l).SelectedValue & "'), "
+                                strCreateCube = strCreateCube & "COMMAND ( CREATE MEMBER [" & strName & "].[Measures].[" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Name & "] AS '" & catalogOlap.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Item(l).Properties(0).Value & "' FORMAT '" & DropDown1(l).SelectedValue & "'), "
                             End If
                         Next l
                     Next k
@@ -233,7 +234,7 @@ Public Class frmCreateCube2
 
         strCreateCube = strCreateCube.Substring(0, strCreateCube.Length - 2) & ")"
         strInsertInto = strInsertInto.Substring(0, strInsertInto.Length - 2) & ")"
-        strSelect = strSelect.Substring(0, strSelect.Length - 2) & " FROM [" & strCube & "];"
+        strSelect = strSelect.Substring(0, strSelect.Length - 2) & " FROM [" & strName & "];"
         strInsertInto = strInsertInto & vbCrLf & strSelect
 
         catalogOlap = Nothing

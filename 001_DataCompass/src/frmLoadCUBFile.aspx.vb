@@ -66,6 +66,10 @@ Public Class frmLoadCUBFile
             If oSTMDCatalogs.Count > 0 Then
                 oSTMDCubeDefs = oSTMDCatalogs.Item(0).CubeDefs
             End If
+            If oSTMDCubeDefs.Count = 0 Then
+                lblGrid.Text = "<b>No cube found in " & Server.HtmlEncode(htxtFile.Value) & "</b>"
+                Exit Sub
+            End If
             Session("Current_Server") = oSTMDServer.Name
             Session("ServerName") = oSTMDServer.Name
             Session("Current_Database") = Replace(oSTMDCatalogs.Item(0).Name, " ", "_")
@@ -166,7 +170,7 @@ Public Class frmLoadCUBFile
             sDir = Server.MapPath("users\" & Session("User_Name"))
             Dim sTarget As String
             sTarget = sDir & "\" & fileCUB.PostedFile.FileName.Substring(fileCUB.PostedFile.FileName.LastIndexOf("\") + 1)
-            If IsInsideFolder(sDir, sTarget) Then
+            If IsInsideFolder(sDir, sTarget) AndAlso sTarget.ToLower().EndsWith(".cub") Then
                 fileCUB.PostedFile.SaveAs(sTarget)
             End If
             Response.Redirect("frmLoadCUBFile.aspx")

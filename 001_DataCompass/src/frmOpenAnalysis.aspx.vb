@@ -102,14 +102,14 @@ Public Class frmOpenAnalysis
             Try
                 Dim ObjStreamReader As New StreamReader(MapUserFile(Request.QueryString("file")))
                 Response.Write("<script language=""javascript"">" & ControlChars.NewLine)
-                Response.Write("  strServer = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strDatabase = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strCube = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strMdx = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strCols = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strRows = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strSlic = """ & ObjStreamReader.ReadLine() & """;" & ControlChars.NewLine)
-                Response.Write("  strActiveDimension = '" & ObjStreamReader.ReadLine() & "';" & ControlChars.NewLine)
+                Response.Write("  strServer = """ & HttpUtility.JavaScriptStringEncode(Replace(ObjStreamReader.ReadLine(), "\\", "\")) & """;" & ControlChars.NewLine)
+                Response.Write("  strDatabase = """ & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & """;" & ControlChars.NewLine)
+                Response.Write("  strCube = """ & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & """;" & ControlChars.NewLine)
+                Response.Write("  strMdx = """ & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & """;" & ControlChars.NewLine)
+                Response.Write("  strCols = """ & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & """;" & ControlChars.NewLine)
+                Response.Write("  strRows = """ & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & """;" & ControlChars.NewLine)
+                Response.Write("  strSlic = """ & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & """;" & ControlChars.NewLine)
+                Response.Write("  strActiveDimension = '" & HttpUtility.JavaScriptStringEncode(ObjStreamReader.ReadLine()) & "';" & ControlChars.NewLine)
                 ObjStreamReader.Close()
             Catch ex As Exception
                 lblMessage.Text = ex.Message
@@ -158,14 +158,14 @@ Public Class frmOpenAnalysis
                 drRow.Item(0) = intCounter
                 drRow.Item(1) = "<center><img src=""images2/page-icon.gif""></center>"
                 drRow.Item(2) = "<a href=""frmOpenAnalysis.aspx?file=" & FolderName & """ title=""Open " _
-                                & Replace(CType(dr.Item("FileName"), String), "'", "''") & """>" & _
-                                Replace(CType(dr.Item("FileName"), String), "'", "''") & "</a>"
+                                & HttpUtility.HtmlAttributeEncode(CType(dr.Item("FileName"), String)) & """>" & _
+                                Server.HtmlEncode(CType(dr.Item("FileName"), String)) & "</a>"
                 drRow.Item(3) = "Analysis"
                 drRow.Item(4) = CType(dr.Item("CreationDate"), Date)
                 drRow.Item(5) = CType(dr.Item("CreatedBy"), String)
                 If CType(dr.Item("CreatedBy"), String) = CType(Session("User_Name"), String) Then
                     drRow.Item(6) = "<a href=""frmOpenAnalysis.aspx?del=" & FolderName & "&id=" & dr.Item("FileId") & """ title=""Delete " _
-                                    & Replace(CType(dr.Item("FileName"), String), "'", "''") & """>Delete</a>"
+                                    & HttpUtility.HtmlAttributeEncode(CType(dr.Item("FileName"), String)) & """>Delete</a>"
                 Else
                     drRow.Item(6) = String.Empty
                 End If
@@ -263,12 +263,18 @@ Public Class frmOpenAnalysis
         Dim db As New clsDBConnect
         Try
             Dim strSQL As String
+            '--ONLY THE CREATOR DELETES A FILE, AND ONLY THE FILE OF THAT RECORD
+            Dim dtFile As DataTable = db.ExecQuery("SELECT * FROM ST_Files WHERE FileId = ? AND CreatedBy = ?", "ST_Files", New OdbcParameter() { _
+                New OdbcParameter("FileId", CType(Request.QueryString("id"), Integer)), New OdbcParameter("CreatedBy", CType(Session("User_Name"), String))}).Tables(0)
+            If dtFile.Rows.Count = 0 OrElse Request.QueryString("del") <> "users\" & IIf(CType(dtFile.Rows(0)("IsShared"), Boolean), "Shared", CType(Session("User_Name"), String).Replace("'", "''")) _
+                & "\" & Replace(CType(dtFile.Rows(0)("FileName"), String), "'", "''") Then Exit Sub
             strSQL = "DELETE FROM ST_Files WHERE FileId = " & CType(Request.QueryString("id"), Integer)
             db.Connect()
             db.ExecUpdate(strSQL)
             db.DisConnect()
         Catch ex As Exception
             lblMessage.Text = ex.Message
+            Exit Sub
         End Try
         Try
             Kill(MapUserFile(Request.QueryString("del")))

@@ -40,7 +40,7 @@ Namespace ADODB
         End Property
 
         ' key=value parts split at the semicolons that lie outside quotes; keys upper case without
-        ' spaces, values without their outer double quotes.
+        ' spaces, values without their outer double quotes (a quote doubled inside them read as one).
         Private Shared Function SplitParts(ByVal s As String) As Dictionary(Of String, String)
             Dim d As New Dictionary(Of String, String)
             Dim q As Char = ControlChars.NullChar
@@ -58,7 +58,7 @@ Namespace ADODB
                     Dim iEq As Integer = sPart.IndexOf("="c)
                     If iEq < 0 Then Continue For
                     Dim sValue As String = sPart.Substring(iEq + 1).Trim
-                    If sValue.Length >= 2 AndAlso sValue.StartsWith("""") AndAlso sValue.EndsWith("""") Then sValue = sValue.Substring(1, sValue.Length - 2)
+                    If sValue.Length >= 2 AndAlso sValue.StartsWith("""") AndAlso sValue.EndsWith("""") Then sValue = sValue.Substring(1, sValue.Length - 2).Replace("""""", """")
                     d(sPart.Substring(0, iEq).Replace(" ", "").Trim.ToUpperInvariant) = sValue
                 End If
             Next
