@@ -221,12 +221,16 @@ Public Class OutputsTests
         web.PostFile("frmLoadCUBFile.aspx", New Dictionary(Of String, String) From {{"__VIEWSTATE", web.InputValue("__VIEWSTATE")}, {"drpServers", "xCUBFILES"}, {"btnAddCUBFile", "Add cube file"}}, "fileCUB", "C:\cubes\" & name & ".cub", cub)
         web.GetPage("frmLoadCUBFile.aspx")
         Assert.Contains("javascript:SetAction('download','" & name & ".cub')", web.Body)
-        ' Only cube files are added.
-        web.PostFile("frmLoadCUBFile.aspx", New Dictionary(Of String, String) From {{"__VIEWSTATE", web.InputValue("__VIEWSTATE")}, {"drpServers", "xCUBFILES"}, {"btnAddCUBFile", "Add cube file"}}, "fileCUB", "C:\cubes\" & name & ".txt", cub)
+        ' Only cube files are added; a name with an apostrophe is listed whole for the link's script.
+        For Each f In {name & ".txt", "O'" & name & ".cub"}
+            web.PostFile("frmLoadCUBFile.aspx", New Dictionary(Of String, String) From {{"__VIEWSTATE", web.InputValue("__VIEWSTATE")}, {"drpServers", "xCUBFILES"}, {"btnAddCUBFile", "Add cube file"}}, "fileCUB", "C:\cubes\" & f, cub)
+            web.GetPage("frmLoadCUBFile.aspx")
+        Next
         Dim txt = IO.Path.Combine(OpenCubeTests.WebRoot(), "users", name & ".txt"), kept = IO.File.Exists(txt)
         IO.File.Delete(txt)
+        IO.File.Delete(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", "O'" & name & ".cub"))
         Assert.False(kept)
-        web.GetPage("frmLoadCUBFile.aspx")
+        Assert.Contains("O'" & name & ".cub", Regex.Matches(web.Body, "SetAction\('download','((?:[^'\\]|\\.)*)'\)").Cast(Of Match).Select(Function(x) Regex.Unescape(WebUtility.HtmlDecode(x.Groups(1).Value))))
         PostBack(web, "frmLoadCUBFile.aspx", "drpServers", "xCUBFILES", "htxtFile", name & ".cub")
         Dim opened = Target(web.Location)
         Assert.Matches("^srv=\S+" & name & "\.cub&db=" & name & "&cube=Sales$", opened)

@@ -102,7 +102,7 @@ Public Class frmLoadCUBFile
                             "<TD width=15>&nbsp;</TD>" & _
                             "<TD class=contents width=15><img src='images2/databasesingle.gif'></TD>" & _
                             "<TD class=contents width=400>" & _
-                            "<A HREF=" & """javascript:SetAction('download','" & sFiles(iCntr) & "')""" & ">" & sFiles(iCntr) & "</A>" & _
+                            "<A HREF=" & """javascript:SetAction('download','" & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(sFiles(iCntr))) & "')""" & ">" & Server.HtmlEncode(sFiles(iCntr)) & "</A>" & _
                             "</TD>" & _
                             "</TR>"
 
