@@ -69,9 +69,9 @@ Public Class FrmMainTests
     End Sub
 
     <Fact>
-    Public Sub ALocalCubeInAFolderNamedWithAnApostropheOpensAndReopensFromASavedAnalysis()
+    Public Sub ALocalCubeInAFolderNamedWithAnApostropheAndASemicolonOpensAndReopensFromASavedAnalysis()
         Dim name = "t" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim dir = IO.Path.Combine(OpenCubeTests.WebRoot(), "users", name & " O'Brien")
+        Dim dir = IO.Path.Combine(OpenCubeTests.WebRoot(), "users", name & " O'Brien; Q1")
         Dim cub = IO.Path.Combine(dir, "Demo.cub")
         IO.Directory.CreateDirectory(dir)
         IO.File.Copy(IO.Path.Combine(OpenCubeTests.WebRoot(), "users", "LocalCubes", "Demo.cub"), cub)
@@ -79,6 +79,7 @@ Public Class FrmMainTests
             Dim page = Open("srv=" & Uri.EscapeDataString(cub) & "&db=Demo&cube=Demo")
             Assert.Contains("var strSvr='" & cub.Replace("'", "\u0027") & "';", page)
             Assert.Contains("var dataList = new Array('0=Time','1=Product','2=Measures');", page)
+            Assert.Contains("2023", Strs("LoadGrid", cub, "Demo", "Demo", Years.Replace("[sales]", "[demo]"), "[Time],[Product],[Measures]", "0")(0))
             ' Saved and opened again, the analysis gives its script the same names.
             Assert.True(CBool(Ajax("saveAnalysisOK", cub, "Demo", "Demo", "q", "2", "0", "", "[Product].[O'Brien],", "0", name, "", False, "", "", "")))
             Dim js = CStr(Ajax("Open_File", "users\" & name & ".max"))

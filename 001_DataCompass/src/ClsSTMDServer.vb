@@ -48,12 +48,12 @@ Public Class ClsSTMDServer
         dtbCatalogs = objDB.getDatabases()
         objDB.CloseConn()
         strConn = Me.mstrActiveConnection
-        If strConn = "" Then strConn = "Provider=MSOLAP.2;Data Source=" & Me.mstrName & ";"
+        If strConn = "" Then strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(Me.mstrName) & ";"
         For intRow = 0 To dtbCatalogs.Rows.Count - 1
             objCCollection = New ClsSTMDCatalog
             objCCollection.Name = CType(dtbCatalogs.Rows(intRow)(0), String)
             objCCollection.ServerName = Me.mstrName
-            objCCollection.ActiveConnection = strConn & "Initial Catalog=" & objCCollection.Name & ";"
+            objCCollection.ActiveConnection = strConn & "Initial Catalog=" & QuoteConnValue(objCCollection.Name) & ";"
             objCCollection.InitializaCubes()
             Me.mobjCatalogs.Add(objCCollection)
             objCCollection = Nothing

@@ -2,7 +2,7 @@ Imports System.Xml.XPath
 Public Class clsFunctions
     Public Sub parseMDX4Dims_Expand(ByVal strSrv As String, ByVal strDB As String, ByVal strMDX As String, ByRef strDimLabels As String, ByRef strDimValues As String, ByRef strDimBase As String, ByRef iDimCount As Integer, ByRef strDimExpandable As String)
 
-        Dim oConn As New Microsoft.AnalysisServices.AdomdClient.AdomdConnection("Datasource=" + strSrv.Replace("\\", "\") + "; Provider=msolap; Initial Catalog=" + strDB + ";")
+        Dim oConn As New Microsoft.AnalysisServices.AdomdClient.AdomdConnection("Datasource=" + QuoteConnValue(strSrv.Replace("\\", "\")) + "; Provider=msolap; Initial Catalog=" + QuoteConnValue(strDB) + ";")
         Dim oDatasetCommand As Microsoft.AnalysisServices.AdomdClient.AdomdCommand
 
         oConn.Open()

@@ -425,7 +425,7 @@ Partial Public Class frmMain
 
         Dim arrGrid(1) As String
 
-        catMDX = New AdomdConnection("Provider=MSOLAP;Data Source=" & sServer & ";Initial Catalog=" & sDB & ";")
+        catMDX = New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(sServer) & ";Initial Catalog=" & QuoteConnValue(sDB) & ";")
         Try
             catMDX.Open()
             ' CREATING THE GRID
@@ -1010,7 +1010,7 @@ Partial Public Class frmMain
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function LoadTreeView(ByVal sServer As String, ByVal sDB As String, ByVal sCube As String, ByVal strQuery As String) As String
         Dim cstMDX As CellSet
-        Dim catMDX As New AdomdConnection("Provider=MSOLAP;Data Source=" & sServer & ";Initial Catalog=" & sDB & ";")
+        Dim catMDX As New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(sServer) & ";Initial Catalog=" & QuoteConnValue(sDB) & ";")
         Dim cmd As AdomdCommand
         Dim strTreeView As String
         Dim strCrosstab As String
@@ -1317,7 +1317,7 @@ Partial Public Class frmMain
     End Sub
 
     Sub CreateChart(ByVal ServerName As String, ByVal DBName As String, ByVal strMDXQuery As String, ByRef PanelName As Anthem.Panel, ByRef ErrorDesc As String)
-        Dim conn As New AdomdConnection("Provider=MSOLAP;Data Source=" & ServerName & ";Initial Catalog=" & DBName & ";")
+        Dim conn As New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(ServerName) & ";Initial Catalog=" & QuoteConnValue(DBName) & ";")
         Dim cstMDX As CellSet
         Dim oCommand As AdomdCommand
         Try
@@ -1530,7 +1530,7 @@ Partial Public Class frmMain
         Dim cFunc As New clsFunctions
         Dim arrDimsEliminate(2) As String
 
-        sConn = "Datasource=" & strSrv.Replace("\\", "\") & "; Provider=msolap; Initial Catalog=" & strDB & ";"
+        sConn = "Datasource=" & QuoteConnValue(strSrv.Replace("\\", "\")) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDB) & ";"
 
         ' clear previous settings
         If Not ((strMDX.ToLower.IndexOf("on rows") = -1) Or (strMDX.ToLower.IndexOf("{}") <> -1)) Then
@@ -1614,7 +1614,7 @@ Partial Public Class frmMain
 
 
         Dim arDims(1) As String
-        sConn = "Datasource=" & strSvr.Replace("\\", "\") & "; Provider=msolap; Initial Catalog=" & strDB & ";"
+        sConn = "Datasource=" & QuoteConnValue(strSvr.Replace("\\", "\")) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDB) & ";"
 
         Dim cFunc As New clsFunctions
         If Not ((strMDX.ToLower.IndexOf("on columns") = -1) Or (strMDX.ToLower.IndexOf("{}") <> -1)) Then
@@ -1639,7 +1639,7 @@ Partial Public Class frmMain
         Dim sConn As String
 
         Dim arDims(1) As String
-        sConn = "Datasource=" & strSvr.Replace("\\", "\") & "; Provider=msolap; Initial Catalog=" & strDB & ";"
+        sConn = "Datasource=" & QuoteConnValue(strSvr.Replace("\\", "\")) & "; Provider=msolap; Initial Catalog=" & QuoteConnValue(strDB) & ";"
 
         Dim cFunc As New clsFunctions
         If Not ((strMDX.ToLower.IndexOf("on columns") = -1) Or (strMDX.ToLower.IndexOf("{}") <> -1)) Then
@@ -2146,7 +2146,7 @@ Partial Public Class frmMain
         sSQL = sSQL & " )"
         cdb.CloseConn()
 
-        Conn = New AdomdConnection("Provider=MSOLAP;Data Source=" & strSrv & ";Initial Catalog=" & strDB & ";")
+        Conn = New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(strSrv) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";")
 
         Try
             System.IO.File.Delete(strPath & strCube & ".cub")
@@ -2175,7 +2175,7 @@ Partial Public Class frmMain
         Dim bChildren As Boolean
 
         Dim cstMDX As CellSet
-        Dim catMDX As New AdomdConnection("Provider=MSOLAP;Data Source=" & strSvr & ";Initial Catalog=" & strDB & ";")
+        Dim catMDX As New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(strSvr) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";")
 
         Dim cmd As AdomdCommand
         Dim strHTML As String

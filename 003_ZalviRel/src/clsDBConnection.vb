@@ -13,9 +13,8 @@ Public Class clsDBConnection
     Dim objConnection As AdomdConnection
 
     Sub New(ByVal sServer As String)
-        ' The server name is placed in the connection string as given, so it may also carry extra
-        ' "key=value;" pairs.
-        objConnection = New AdomdConnection("Provider=MSOLAP;Data Source=" & sServer & ";")
+        ' The server name is quoted, so that it stays one value of the connection string.
+        objConnection = New AdomdConnection("Provider=MSOLAP;Data Source=""" & sServer.Replace("""", """""") & """;")
     End Sub
 
     Public Function getDatabases() As DataTable
