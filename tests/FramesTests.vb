@@ -46,6 +46,15 @@ Public Class FramesTests
         Return web.PostForm(url, f)
     End Function
 
+    ''' <summary>Posts the page back as a browser does: its hidden and text inputs and the given fields.</summary>
+    Private Shared Function PostBack(ByVal web As WebClient, ByVal url As String, ParamArray fields() As String) As String
+        Dim f = Regex.Matches(web.Body, "<input(?=[^>]*type=""(?:hidden|text)"")[^>]*name=""([^""]+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct.ToDictionary(Function(n) n, Function(n) web.InputValue(n))
+        For i = 0 To fields.Length - 1 Step 2
+            f(fields(i)) = fields(i + 1)
+        Next
+        Return web.PostForm(url, f)
+    End Function
+
     Private Shared Function Grid(ByVal mdx As String) As String
         Return "GridView.aspx?" & Cube & "&mdx=" & Uri.EscapeDataString(mdx.Replace("&", "___"))
     End Function
@@ -102,9 +111,15 @@ Public Class FramesTests
         PostGrid(web, url, "txtTotal", "0")
         Assert.Equal(";Units|East;3,254|West;2,123", Cells(web.Body))
 
-        ' Exceptions as frmException keeps them: measure & criterion & colour
-        SetSession(web, "First_Exception", "Units&>_3000&#FF0000")
-        SetSession(web, "Second_Exception", "Units&>2000 AND <2500&#00FF00")
+        ' Exceptions set in frmException: Units > 3000 red, between 2000 and 2500 green
+        Dim exc = "frmException.aspx?" & Cube & "&mdx=&sel_cols=" & Uri.EscapeDataString("[Measures].[Units]") & "&sel_rows=" & Uri.EscapeDataString("[Region].[All Regions].children")
+        web.GetPage(exc)
+        PostBack(web, exc, "__EVENTTARGET", "drpSCriteria", "drpSCriteria", "Bet")
+        PostBack(web, exc, "chkFirst", "on", "drpFMeasure", "Units", "drpFCriteria", ">", "txtFNumber1", "3000", "txtoColor", "#FF0000",
+                 "chkSecond", "on", "drpSMeasure", "Units", "drpSCriteria", "Bet", "txtSNumber1", "2000", "txtSNumber2", "2500", "txtpColor", "#00FF00", "btnSubmit.x", "1", "btnSubmit.y", "1")
+        Assert.Contains("strClose = 'Close'", web.Body)
+        ' The header's SetSession keeps only the query and axes, not the rules
+        SetSession(web, "First_Exception", "Units&>_3000&#0000FF")
         web.GetPage(url)
         Assert.Contains("bgcolor=#FF0000 class=""tdtext2"" nowrap>&nbsp;&nbsp;&nbsp;3,254", web.Body)
         Assert.Contains("bgcolor=#00FF00 class=""tdtext2"" nowrap>&nbsp;&nbsp;&nbsp;2,123", web.Body)
@@ -216,6 +231,33 @@ Public Class FramesTests
         Assert.Contains("id='Place_All_AllPlaces_A007'", web.Body)
         tags = Regex.Matches(web.Body, "tag=""(\[Place\][^""]*)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList
         Assert.Equal({"[Place].[A007]", "[Place].[A007].[A007x]", "[Place].[A007].[A007y]"}, tags.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub FramesOpenACubeFileWhoseNameHoldsASemicolonAndKeepNamesWithQuotes()
+        ' A local cube whose file (so catalog) name holds a semicolon, and a member name an apostrophe
+        Dim file = Path.Combine(Path.GetTempPath(), "Plan;2025.cub")
+        IO.File.WriteAllLines(file, {"cube | Plan | Test", "dimension | Place | other | All Places | Area | Town", "measure | Count | sum | #,##0", "facts | Place | Count", "Kid's Area/Kid's Town | 1", "North/Northtown | 2"})
+        Dim q = "srv=" & Uri.EscapeDataString(file) & "&db=" & Uri.EscapeDataString("Plan;2025") & "&cube=Plan"
+        Dim web = NewSession()
+        Try
+            Assert.Contains("strDims[0]='Place';", web.GetPage("frmTree3.aspx?" & q))
+            Assert.Contains("strDims[0]='Place';", web.GetPage("frmTree2.aspx?" & q))
+            Assert.Contains("As Of ", web.GetPage("frmGridHeader.aspx?" & q))
+            Assert.Contains("North &nbsp;&nbsp;&nbsp;2", web.GetPage("frmTreeView.aspx?" & q & "&mdx=" & Uri.EscapeDataString("select {[Measures].[Count]} on columns, {[Place].[All Places].children} on rows from [Plan]")))
+            Assert.Contains("tag=""[Place].[North]""", web.GetPage("frmControlTree.aspx?" & q & "&dimension=0"))
+            ' treeData answers the branch of the node asked for
+            web.GetPage("treeData.aspx?idx=0,0&nodeData=" & Uri.EscapeDataString("Place_All_AllPlaces_Kid'sArea") & "&dimension=0")
+            Assert.Contains("id='Place_All_AllPlaces_Kid&#39;sArea'", web.Body)
+            Assert.Contains("tag=""[Place].[Kid's Area].[Kid's Town]""", web.Body)
+            ' The way back keeps an axis whose dimension name holds a quote
+            web.GetPage("frmSetTree.aspx?" & q & "&cols=Measures&rows=" & Uri.EscapeDataString("Place,Size 1/2""") & "&slic=&Active=0")
+            web.PostForm(Net.WebUtility.HtmlDecode(Regex.Match(web.Body, "action=""([^""]+)""").Groups(1).Value), Regex.Matches(web.Body, "name=""?(\w+)""? value=""([^""]*)""").Cast(Of Match).ToDictionary(Function(m) m.Groups(1).Value, Function(m) Net.WebUtility.HtmlDecode(m.Groups(2).Value)))
+            Assert.Contains("var sRows = 'Place,Size 1/2\""';", web.Body)
+            Assert.Contains("strDims[0]='Place';", web.Body)
+        Finally
+            IO.File.Delete(file)
+        End Try
     End Sub
 
     <Fact>

@@ -56,6 +56,28 @@ Public Class OpenCubeTests
     End Sub
 
     <Fact>
+    Public Sub WithoutASessionNoServerIsOpened()
+        Dim web As New WebClient()
+        Assert.Equal("showResult(""svr_localhost"",""Unable to Connect"",0);", web.Ajax(OpenCube, "GetDatabases", "localhost", "Local")("value"))
+        Assert.Equal("showResult(""Sales_localhost"",""Unable to load cubes"",1);", web.Ajax(OpenCube, "GetCubes", "localhost", "Sales")("value"))
+    End Sub
+
+    <Fact>
+    Public Sub CubeNameAndDescriptionWithQuotesKeepTheScriptWhole()
+        Dim cub = Path.Combine(Path.GetTempPath(), "Pipes.cub")
+        File.WriteAllLines(cub, {"cube | Pipe 1/2"" | 12"" pipes & <fittings>", "dimension | Size | other | All Sizes | Size", "measure | Count | sum | #,##0", "facts | Size | Count", "Small | 1"})
+        Try
+            Dim cubes = CStr(Session().Ajax(OpenCube, "GetCubes", cub, "Pipes")("value"))
+            Assert.Matches("^showResult\(""(?:[^""\\]|\\.)*"",""(?:[^""\\\r\n]|\\.)*"",1\);$", cubes)
+            Assert.Contains("&db=Pipes&cube=Pipe%201%2F2%22&time=", cubes)
+            Assert.Contains(">Pipe 1/2&quot;</a>", cubes)
+            Assert.Contains("nowrap >12&quot; pipes &amp; &lt;fittings&gt;</td>", cubes)
+        Finally
+            File.Delete(cub)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ServerExceptionComesBackAsAnError()
         Dim web = Session()
         Dim res = web.Ajax(OpenCube, "Upload")

@@ -39,8 +39,8 @@ Public Class frmControlTree
             strServer = Request("srv").Replace("\", "\\").ToString
             strDb = Replace(Request("db"), "_", " ").ToString
             strCube = Replace(Request("cube"), "_", " ").ToString
-            oConn.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & strServer & ";Initial Catalog=" & strDb & ";"
-            Session("MDXConnectionString") = "Provider=MSOLAP.2;Data Source=" & strServer & ";Initial Catalog=" & strDb & ";"
+            oConn.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServer) & ";Initial Catalog=" & QuoteConnValue(strDb) & ";"
+            Session("MDXConnectionString") = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServer) & ";Initial Catalog=" & QuoteConnValue(strDb) & ";"
             Session("Current_Cube") = strCube
         Catch ex As Exception
             Try

@@ -78,7 +78,7 @@ Public Class frmGridHeader
         strDB = Replace(Request("db"), "_", " ")
         strCube = Replace(Request("cube"), "_", " ")
         Try
-            Cat.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & strSrv & ";Initial Catalog=" & strDB & ";"
+            Cat.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strSrv) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";"
         Catch ex As Exception
             Response.Write(ex.Message)
             Exit Sub
@@ -103,7 +103,8 @@ Public Class frmGridHeader
 
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
      Public Sub SetSession(ByVal strName As String, ByVal strVal As String)
-        Session(strName) = strVal
+        ' Only the query, the axes and the way back that the frames keep
+        If Array.IndexOf(New String() {"mdxx", "strCols", "strRows", "strSlic", "strLevs", "back"}, strName) >= 0 Then Session(strName) = strVal
     End Sub
 
     '--------------------- Access Rights ---------------------

@@ -84,6 +84,7 @@ Public Sub Upload()
     End Sub
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function GetDatabases(ByVal svr As String, ByVal strDname As String) As String
+        If Session("User_Name") Is Nothing Then Return "showResult(""svr_" & svr.Replace("\", "\\") & """,""Unable to Connect"",0);"
         Dim objclsCLaps As New ZalviRel.clsDBConnection(svr)
 
         Try
@@ -104,6 +105,7 @@ Public Sub Upload()
     End Function
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function GetCubes(ByVal svr As String, ByVal sDB As String) As String
+        If Session("User_Name") Is Nothing Then Return "showResult(""" & HttpUtility.JavaScriptStringEncode(sDB.Replace(" ", "_") & "_" & svr) & """,""Unable to load cubes"",1);"
         Dim objclsCLaps As New ZalviRel.clsDBConnection(svr)
 
         Try
@@ -128,21 +130,21 @@ Public Sub Upload()
                 blnTr = Not blnTr
 
                 str = str & "<tr><td class=" & Style & " nowrap ><img src='image/databasesingle.gif' alt='' width='12' height='13' align='absmiddle' class='menuicon' /> <a href='frmSetSession.aspx?srv=" _
-                & svr.Replace("\", "\\") & "&db=" & dt.Rows(i)(0) & "&cube=" & dt.Rows(i)(2) & "&time=" _
+                & Uri.EscapeDataString(svr) & "&db=" & Uri.EscapeDataString(chkNull(dt.Rows(i)(0))) & "&cube=" & Uri.EscapeDataString(chkNull(dt.Rows(i)(2))) & "&time=" _
                 & chkNull(dt.Rows(i)(6)).Replace("\", "\\") & "'>" & _
-                chkNull(dt.Rows(i)(2)) & "</a></td>" & _
-                            "<td class=" & Style & " nowrap >" & chkNull(dt.Rows(i)(0)) & "</td>" & _
-                            "<td class=" & Style & " nowrap >" & chkNull(dt.Rows(i)(10)) & "</td>" & _
+                HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(chkNull(dt.Rows(i)(2)))) & "</a></td>" & _
+                            "<td class=" & Style & " nowrap >" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(chkNull(dt.Rows(i)(0)))) & "</td>" & _
+                            "<td class=" & Style & " nowrap >" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(chkNull(dt.Rows(i)(10)))) & "</td>" & _
                             "<td class=" & Style & " nowrap >" & chkNull(dt.Rows(i)(6)) & "</td>" & _
-                            "<td class=" & Style & " nowrap >" & chkNull(dt.Rows(i)(3)) & "</td>" & _
+                            "<td class=" & Style & " nowrap >" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(chkNull(dt.Rows(i)(3)))) & "</td>" & _
                           "</tr>"
             Next
             str = str & "</TABLE>"
             objclsCLaps.CloseConn()
-            Return "showResult(""" & sDB.Replace(" ", "_") & "_" & svr.Replace("\", "\\") & """,""" & str & """,1);"
+            Return "showResult(""" & HttpUtility.JavaScriptStringEncode(sDB.Replace(" ", "_") & "_" & svr) & """,""" & str & """,1);"
         Catch ex As Exception
             objclsCLaps.CloseConn()
-            Return "showResult(""" & sDB.Replace(" ", "_") & "_" & svr.Replace("\", "\\") & """,""Unable to load cubes"",1);"
+            Return "showResult(""" & HttpUtility.JavaScriptStringEncode(sDB.Replace(" ", "_") & "_" & svr) & """,""Unable to load cubes"",1);"
         End Try
     End Function
     Private Function chkNull(ByVal obj As Object) As String

@@ -32,11 +32,11 @@ Public Class frmSetTree
         Response.Write("<html>" & ControlChars.Cr & _
                         "<head>" & strHead & "</head>" & ControlChars.Cr & _
                         "<body onload=""Set_Tree()"">" & ControlChars.Cr)
-        Response.Write("<form name=""form1"" method=""post"" action=""frmTree3.aspx?srv=" & Request.QueryString("srv").Replace("\", "\\") & "&db=" & Request.QueryString("db") & "&cube=" & Request.QueryString("cube") & """>" & ControlChars.Cr)
-        Response.Write("<input type=""hidden"" name=""txtActiveDimension"" value=""" & Request.QueryString("Active") & """>" & ControlChars.Cr)
-        Response.Write("<Input type=hidden name=txtCols value=""" & Request.QueryString("cols") & """>")
-        Response.Write("<Input type=hidden name=txtRows value=""" & Request.QueryString("rows") & """>")
-        Response.Write("<Input type=hidden name=txtSlic value=""" & Request.QueryString("slic") & """>")
+        Response.Write("<form name=""form1"" method=""post"" action=""frmTree3.aspx?srv=" & HttpUtility.UrlEncode(Request.QueryString("srv").Replace("\", "\\")) & "&db=" & HttpUtility.UrlEncode(Request.QueryString("db")) & "&cube=" & HttpUtility.UrlEncode(Request.QueryString("cube")) & """>" & ControlChars.Cr)
+        Response.Write("<input type=""hidden"" name=""txtActiveDimension"" value=""" & HttpUtility.HtmlAttributeEncode(Request.QueryString("Active")) & """>" & ControlChars.Cr)
+        Response.Write("<Input type=hidden name=txtCols value=""" & HttpUtility.HtmlAttributeEncode(Request.QueryString("cols")) & """>")
+        Response.Write("<Input type=hidden name=txtRows value=""" & HttpUtility.HtmlAttributeEncode(Request.QueryString("rows")) & """>")
+        Response.Write("<Input type=hidden name=txtSlic value=""" & HttpUtility.HtmlAttributeEncode(Request.QueryString("slic")) & """>")
         Response.Write("</form>" & ControlChars.Cr)
         Response.Write("</body></html>")
     End Sub

@@ -53,7 +53,7 @@ Public Class frmTree3
         Dim ex As Exception
         Try
             ' Open a new connection to the OLAP database.
-            catalog.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & strServer & ";Initial Catalog=" & strCatalog & ";"
+            catalog.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServer) & ";Initial Catalog=" & QuoteConnValue(strCatalog) & ";"
 
         Catch ex
             ' Exit if any errors on connection.

@@ -54,7 +54,7 @@ Partial Public Class frmTreeView
         strServer = Request.QueryString("srv").Replace("\", "\\")
         strCatalog = Replace(Request.QueryString("db"), "_", " ")
         strCube = Replace(Request.QueryString("cube"), "_", " ")
-        strConnection = "Provider=MSOLAP.2;Data Source=" & strServer & ";Initial Catalog=" & strCatalog & ";"
+        strConnection = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServer) & ";Initial Catalog=" & QuoteConnValue(strCatalog) & ";"
         Dim ex As Exception
         strTemp = ""
         strTemp2 = ""

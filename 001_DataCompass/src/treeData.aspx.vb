@@ -89,8 +89,8 @@ Public Class treeData
         sNodeName = sNodeName.Replace("]", String.Empty)
         sNodeName = sNodeName.Replace(" ", String.Empty)
 
-        sb.Insert(0, "<DIV idx='" + String.Join(",", idxColl) + "' class=trigger onclick=""showBranch('" & sNodeName & "');swapFolder('img" & sNodeName & "')""><IMG id=img" & sNodeName & " src='images2/addsymbol.gif' border=0><input type=checkbox tag=""" & sTagVal & """ onClick='boxChecked(event)'> " & arrMembers(0).Parent.Name & "</DIV>")
-        sb.Append("<table border=0 cellpadding=0 tag=" & nodeToFind & " cellspacing=0 class=branch id='" & nodeToFind & "'><tr><td nowrap=true>")
+        sb.Insert(0, "<DIV idx='" + HttpUtility.HtmlAttributeEncode(String.Join(",", idxColl)) + "' class=trigger onclick=""showBranch('" & sNodeName & "');swapFolder('img" & sNodeName & "')""><IMG id=img" & sNodeName & " src='images2/addsymbol.gif' border=0><input type=checkbox tag=""" & sTagVal & """ onClick='boxChecked(event)'> " & arrMembers(0).Parent.Name & "</DIV>")
+        sb.Append("<table border=0 cellpadding=0 tag='" & HttpUtility.HtmlAttributeEncode(nodeToFind) & "' cellspacing=0 class=branch id='" & HttpUtility.HtmlAttributeEncode(nodeToFind) & "'><tr><td nowrap=true>")
         ReDim Preserve idxColl(idxColl.Length)
 
         For iCount = 0 To arrMembers.Count - 1
@@ -104,7 +104,7 @@ Public Class treeData
             sNodeName = sNodeName.Replace(" ", String.Empty)
 
             If arrMembers(iCount).Children.Count > 0 Then
-                sb.Append("<DIV idx='" + String.Join(",", idxColl) + "' tag='" & sNodeName & "' style='COLOR: red' class=trigger onClick='changeFrame(event)'><IMG id=img" & sNodeName & " src='images2/addsymbol.gif' border=0><input type=checkbox tag=""" & arrMembers(iCount).UniqueName & """ onClick='boxChecked(event)'> " & arrMembers(iCount).Name & "</DIV>")
+                sb.Append("<DIV idx='" + HttpUtility.HtmlAttributeEncode(String.Join(",", idxColl)) + "' tag='" & sNodeName & "' style='COLOR: red' class=trigger onClick='changeFrame(event)'><IMG id=img" & sNodeName & " src='images2/addsymbol.gif' border=0><input type=checkbox tag=""" & arrMembers(iCount).UniqueName & """ onClick='boxChecked(event)'> " & arrMembers(iCount).Name & "</DIV>")
             Else
                 sb.Append("<IMG src='images2/dotsymbol.gif'><input type=checkbox tag=""" & arrMembers(iCount).UniqueName & """ onClick='boxChecked(event)'>" & arrMembers(iCount).Name & "<BR>")
             End If
