@@ -112,6 +112,24 @@ Public Class DbTests
     End Sub
 
     <Fact>
+    Public Sub PreferencesOfTwoUsersWithThePageOpenAtOnceAreEachStoredOnce()
+        Dim a = NewName(), b = NewName()
+        Sql("INSERT INTO ST_Preferences(CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) VALUES (?,1,1,2)", a)
+        Dim webA As New WebClient(), webB As New WebClient()
+        webA.GetPage("SetSession.aspx?uid=" & NewLogin(a, 0))
+        webB.GetPage("SetSession.aspx?uid=" & NewLogin(b, 0))
+        ' A (with a row) opens the page, then B (without one); each saves while the other's page is open.
+        webA.GetPage("frmPreferences.aspx")
+        webB.GetPage("frmPreferences.aspx")
+        Post(webA, "frmPreferences.aspx", "chkEmptyCol", "on", "txtDecimal", "3", "btnSave.x", "4", "btnSave.y", "4")
+        webA.GetPage("frmPreferences.aspx")
+        Post(webB, "frmPreferences.aspx", "chkEmptyRow", "on", "txtDecimal", "5", "btnSave.x", "4", "btnSave.y", "4")
+        Assert.Equal("False,True,3", Shown(webA))
+        Assert.Equal("True,False,5", Shown(webB))
+        Assert.Equal(2L, CLng(Sql("SELECT COUNT(*) FROM ST_Preferences WHERE CreatedBy IN (?,?)", a, b)))
+    End Sub
+
+    <Fact>
     Public Sub RegisterStoresAServerAndListsTheOpenOnesAndTheUsersOwn()
         Dim n = NewName()
         Sql("INSERT INTO ST_Servers(ServerName, DisplayName, EveryoneAllowed, CreatedBy) VALUES (?,?,1,'other')", n & "pub", n & "Pub")

@@ -75,8 +75,7 @@ Public Class RegisterServer
             txtOLAPServer.Text = ""
             chkAccess.Checked = False
         Catch ex As Exception
-            ' Every exception gets this one message.
-            lblMessage.Text = "Error registering server, seems like account accessing application does not have Write permissions on Merlin DataCompass folders LIC and DB"
+            lblMessage.Text = "Error registering server: " & Server.HtmlEncode(ex.Message)
         End Try
     End Sub
 

@@ -49,6 +49,7 @@ Public Class SetSession
                 Response.Redirect("default.aspx?val=1")
             Else
                 orc.Close()
+                ocon.DisConnect()
             End If
 
         End If

@@ -27,6 +27,8 @@ Public Class clsBOLogins
         If DBReader.Read() AndAlso DBReader.GetBoolean(0) = True Then
             Con = True
         End If
+        DBReader.Close()
+        DBConnection.DisConnect()
         Return Con
 
     End Function
@@ -42,6 +44,7 @@ Public Class clsBOLogins
         Tran = DBConnection.BeginTran
         records = DBConnection.ExecUpdate(strSql)
         DBConnection.Commit(Tran)
+        DBConnection.DisConnect()
 
     End Sub
     Private Sub LockAccount(ByVal LoginId As Integer)
@@ -54,6 +57,7 @@ Public Class clsBOLogins
         Tran = DBConnection.BeginTran
         records = DBConnection.ExecUpdate(strSql)
         DBConnection.Commit(Tran)
+        DBConnection.DisConnect()
 
     End Sub
     Private Sub OpenAccount(ByVal LoginId As Integer)
@@ -66,6 +70,7 @@ Public Class clsBOLogins
         Tran = DBConnection.BeginTran
         records = DBConnection.ExecUpdate(strSql)
         DBConnection.Commit(Tran)
+        DBConnection.DisConnect()
 
     End Sub
     Private Function GetServerList(ByVal OlapUserId As String) As Collection
@@ -94,6 +99,8 @@ Public Class clsBOLogins
         DBReader = DbConnection.ExecQueryReader(strSql)
         DBReader.Read()
         Records = DBReader.Item(0)
+        DBReader.Close()
+        DbConnection.DisConnect()
 
         If Records = 0 Then
             result = False

@@ -39,6 +39,7 @@ Public Class clsDBConnect
     End Property
 
     Private IsActive_Transaction As Boolean
+    Private DB_Transaction As OdbcTransaction
     Property IsActiveTransaction() As Boolean
         Get
             Return IsActive_Transaction
@@ -62,6 +63,7 @@ Public Class clsDBConnect
     Public Function BeginTran() As OdbcTransaction
 
         BeginTran = DB_Connectoin.BeginTransaction
+        DB_Transaction = BeginTran
 
     End Function
 
@@ -128,6 +130,7 @@ Public Class clsDBConnect
         End If
 
         oCommand = New Odbc.OdbcCommand(strSql, DB_Connectoin)
+        oCommand.Transaction = DB_Transaction
 
         iRecCount = oCommand.ExecuteNonQuery()
 

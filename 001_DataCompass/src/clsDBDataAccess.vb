@@ -10,8 +10,7 @@ Public Class clsDBDataAccess
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim DBReader As Odbc.OdbcDataReader
         DBConnection.Connect()
-        DBReader = DBConnection.ExecQueryReader(strSql)
-        DBConnection.DisConnect()
+        DBReader = New Odbc.OdbcCommand(strSql, DBConnection.DBConnection).ExecuteReader(CommandBehavior.CloseConnection)
         Return DBReader
 
     End Function
@@ -35,7 +34,7 @@ Public Class clsDBDataAccess
     Private Function DeleteRecord(ByVal Query As String) As Integer
 
         Dim deletedRecords As Integer
-        Me.SaveRecord(Query)
+        deletedRecords = Me.SaveRecord(Query)
         Return deletedRecords
 
     End Function
@@ -57,6 +56,8 @@ Public Class clsDBDataAccess
         If records = 0 Then
             Valid = False
         End If
+        DBReader.Close()
+        DBConnection.DisConnect()
         Return Valid
 
     End Function

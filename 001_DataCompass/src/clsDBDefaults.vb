@@ -129,13 +129,14 @@ Public Class clsDBDefaults
             Return False
         Else
             strSql = "Select * from ST_Defaults  WHERE DefaultId =" & Me.DefaultId
+            dbconnection.Connect()
             Dim reader As Odbc.OdbcDataReader = dbconnection.ExecQueryReader(strSql)
             If reader.Read Then
                 strSql = "UPDATE ST_Defaults SET DefaultName='" & _
                 Replace(Me.DefaultName, "'", "''") & "',DefaultValue='" & _
                 Replace(Me.DefaultValue, "'", "''") & "',DefaultDescription='" & _
                 Replace(Me.DefaultDescription, "'", "''") & "',LastUpdateDate='" & _
-                CStr(UpdateDate) & "',Updatedby='" & CStr(UpdatedBy) & " 'WHERE DefaultId =" & CStr(DefaultId)
+                UpdateDate.ToString("s") & "',Updatedby='" & CStr(UpdatedBy) & " 'WHERE DefaultId =" & CStr(DefaultId)
             Else
                 strSql = "Insert Into  ST_Defaults( DefaultId,DefaultName,DefaultValue," & _
                          " DefaultDescription,CreationDate,CreatedBy," & _
@@ -144,13 +145,13 @@ Public Class clsDBDefaults
                          Replace(DefaultName, "'", "''") & "','" & _
                          Replace(DefaultValue, "'", "''") & "','" & _
                          Replace(DefaultDescription, "'", "''") & "','" & _
-                        CStr(CreationDate) & "'," & CStr(CreatedBy) & _
-                         ",'" & (CStr(UpdateDate)) & "'," & (CStr(UpdatedBy)) & ")"
+                        CreationDate.ToString("s") & "'," & CStr(CreatedBy) & _
+                         ",'" & (UpdateDate.ToString("s")) & "'," & (CStr(UpdatedBy)) & ")"
             End If
             'Closing open reader
             reader.Close()
             ' insering the record into database
-            Call dbconnection.Connect()
+            Call dbconnection.DisConnect()
             dbconnection.ExecQuery(strSql, "ST_Logins")
             Return True
         End If
@@ -182,6 +183,8 @@ Public Class clsDBDefaults
             UpdatedBy = Reader.Item("UpdatedBy")
 
         End If
+        Reader.Close()
+        dbconnection.DisConnect()
 
     End Sub
 #End Region

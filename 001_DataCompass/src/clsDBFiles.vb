@@ -134,7 +134,7 @@ Public Class clsDBFiles
         Dim FolderId As Integer
 
         '*************Finding FolderId******************
-        strSql = "Select FolderId from ST_Folder where FolderName = '" + Replace(Me.FolderName, "'", "''") + "'"
+        strSql = "Select FolderId from ST_Folders where FolderName = '" + Replace(Me.FolderName, "'", "''") + "'"
         dbconnection.Connect()
         Dim reader As Odbc.OdbcDataReader = dbconnection.ExecQueryReader(strSql)
 
@@ -145,8 +145,9 @@ Public Class clsDBFiles
         End If
         '*************************************************
         '**************Reading File********************
+        FMode = "max"
         Dim sr As StreamReader = New StreamReader(Me.DispalyPath + Me.FileName + "." + FMode)
-        Str = sr.ReadLine()
+        Str = sr.ReadToEnd()
         sr.Close()
         '***********************************************
         '**************Checking Data type**************
@@ -171,7 +172,7 @@ Public Class clsDBFiles
                 " SET FileName='" + Replace(Me.FileName, "'", "''") + "',FolderId='" + CStr(FolderId) + _
                 "',fileContents='" + Replace(Str, "'", "''") + "',FileDescription='" + Replace(Me.FileDescription, "'", "''") + _
                 "',DisplayPath='" + Replace(Me.DispalyPath, "'", "''") + "',LastUpdateDate='" + _
-                CStr(UpdateDate) + "',UpdatedBy='" + _
+                UpdateDate.ToString("s") + "',UpdatedBy='" + _
                 CStr(Me.UpdatedBy) + "' WHERE FileId= " + CStr(Me.FileId)
 
             Else
@@ -180,13 +181,13 @@ Public Class clsDBFiles
                 " FileId,FileName,FolderId,fileContents,FileDescription,DisplayPath,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy" +
                 ")Values (" + CStr(Me.FileId) + ",'" + Replace(Me.FileName, "'", "''") + "'," + CStr(FolderId) + _
                 ",'" + Replace(Str, "'", "''") + "','" + Replace(Me.FileDescription, "'", "''") + "','" + Replace(Me.DispalyPath, "'", "''") + "','" + _
-                CStr(Me.CreationDate) + "'," + CStr(Me.CreatedBy) + ",'" + _
-                CStr(Me.UpdateDate) + "'," + CStr(Me.UpdatedBy) + ")"
+                Me.CreationDate.ToString("s") + "'," + CStr(Me.CreatedBy) + ",'" + _
+                Me.UpdateDate.ToString("s") + "'," + CStr(Me.UpdatedBy) + ")"
 
             End If
                 sr.Close()
             ' insering the record into database
-            Call dbconnection.Connect()
+            Call dbconnection.DisConnect()
 
                 dbconnection.ExecQuery(strSql, "ST_Files")
                 Return True
@@ -224,7 +225,7 @@ Public Class clsDBFiles
         End If
 
         strSql = " Select FolderName from St_Folders where FolderId=" + CStr(FolderId)
-        dbconnection.Connect()
+        Reader.Close()
         Reader = dbconnection.ExecQueryReader(strSql)
 
         If Reader.Read Then
@@ -232,6 +233,7 @@ Public Class clsDBFiles
             FolderName = Reader.Item("FolderName")
 
         End If
+        dbconnection.DisConnect()
     End Sub
 #End Region
 End Class

@@ -98,7 +98,7 @@ Public Class clsDBFolders
 
     Function SetValues()
         Dim objDBConnect As New clsDBConnect
-        Dim sQuery As String = "Insert into ST_Folders(FolderName,ParentFolderId,FolderDescription,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)Values('" & Replace(FolderName, "'", "''") & "'," & ParentFolderId & ",'" & Replace(FolderDescription, "'", "''") & "','" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+        Dim sQuery As String = "Insert into ST_Folders(FolderName,ParentFolderId,FolderDescription,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)Values('" & Replace(FolderName, "'", "''") & "'," & ParentFolderId & ",'" & Replace(FolderDescription, "'", "''") & "','" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         objDBConnect.Connect()
         objDBConnect.ExecUpdate(sQuery)
         objDBConnect.DisConnect()

@@ -88,7 +88,7 @@ Public Class clsDBLoginAccess
     End Property
     Function SetValues() As Boolean
         Dim objDBConnect As New clsDBConnect
-        Dim sSaveQuery = "Insert into ST_LoginAccess( LoginId,AccessId,CreationDate,CreatedBy,LastUpdateDate,Updatedby)values(" & Me.LoginId & "," & Me.AccessId & ",'" & Me.CreationDate & "'," & Me.CreatedBy & ",'" & Me.UpdateDate & "'," & Me.UpdatedBy & ")"
+        Dim sSaveQuery = "Insert into ST_LoginAccess( LoginId,AccessId,CreationDate,CreatedBy,LastUpdateDate,Updatedby)values(" & Me.LoginId & "," & Me.AccessId & ",'" & Me.CreationDate.ToString("s") & "'," & Me.CreatedBy & ",'" & Me.UpdateDate.ToString("s") & "'," & Me.UpdatedBy & ")"
         objDBConnect.Connect()
         objDBConnect.ExecUpdate(sSaveQuery)
         objDBConnect.DisConnect()
@@ -96,7 +96,7 @@ Public Class clsDBLoginAccess
     End Function
     Function SetValues(ByVal L_Id As Integer) As Boolean
         Dim objDBConnect As New clsDBConnect
-        Dim sQuery As String = "Update ST_LoginAccess Set LastUpdateDate='" & Me.UpdateDate & "', UpdatedBy=" & Me.UpdatedBy & " where LoginAccessId=" & L_Id
+        Dim sQuery As String = "Update ST_LoginAccess Set LastUpdateDate='" & Me.UpdateDate.ToString("s") & "', UpdatedBy=" & Me.UpdatedBy & " where LoginAccessId=" & L_Id
         objDBConnect.Connect()
         objDBConnect.ExecUpdate(sQuery)
         objDBConnect.DisConnect()
@@ -111,10 +111,10 @@ Public Class clsDBLoginAccess
         If oDataReader.Read() Then
             Me.LoginAccessId = oDataReader("LoginAccessId")
             Me.LoginId = oDataReader("LoginId")
-
+            Me.AccessId = oDataReader("AccessId")
             Me.CreationDate = oDataReader("CreationDate")
             Me.CreatedBy = oDataReader("CreatedBy")
-            Me.UpdateDate = oDataReader("LastUpdatedDate")
+            Me.UpdateDate = oDataReader("LastUpdateDate")
             Me.UpdatedBy = oDataReader("Updatedby")
 
         End If

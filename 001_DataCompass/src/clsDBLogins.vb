@@ -174,7 +174,7 @@ Public Class clsDBLogins
             intIsPwdChangeRequired = 1
         Else : intIsPwdChangeRequired = 0
         End If
-        Dim sSaveQuery = "Insert into ST_Logins(LoginName, Password, FirstName, MiddleName, LastName, IsAccountLocked, IsPwdChangeRequired, RoleId, FolderId, CreationDate, CreatedBy, LastUpdateDate, UpdatedBy, CompanyName) values ('" & Replace(LoginName, "'", "''") & "','" & Replace(Me.Password, "'", "''") & "', '" & Replace(Me.FirstName, "'", "''") & "','" & Replace(Me.MiddleName, "'", "''") & "','" & Replace(Me.LastName, "'", "''") & "', " & intIsAccountLocked & ", " & intIsPwdChangeRequired & "," & Me.RoleId & " ," & Me.FolderId & ",'" & Me.CreationDate & "'," & Me.CreatedBy & ",'" & Me.UpdateDate & "'," & Me.UpdatedBy & ",'" & Replace(Me.CompanyName, "'", "''") & "')"
+        Dim sSaveQuery = "Insert into ST_Logins(LoginName, Password, FirstName, MiddleName, LastName, IsAccountLocked, IsPwdChangeRequired, RoleId, FolderId, CreationDate, CreatedBy, LastUpdateDate, UpdatedBy, CompanyName) values ('" & Replace(LoginName, "'", "''") & "','" & Replace(Me.Password, "'", "''") & "', '" & Replace(Me.FirstName, "'", "''") & "','" & Replace(Me.MiddleName, "'", "''") & "','" & Replace(Me.LastName, "'", "''") & "', " & intIsAccountLocked & ", " & intIsPwdChangeRequired & "," & Me.RoleId & " ," & Me.FolderId & ",'" & Me.CreationDate.ToString("s") & "'," & Me.CreatedBy & ",'" & Me.UpdateDate.ToString("s") & "'," & Me.UpdatedBy & ",'" & Replace(Me.CompanyName, "'", "''") & "')"
         objDBConnect.Connect()
         objDBConnect.ExecQuery(sSaveQuery, "ST_Logins")
         objDBConnect.DisConnect()
@@ -192,7 +192,7 @@ Public Class clsDBLogins
         If Me.Password <> "" Then
             sQuery = sQuery & ", Password='" & Replace(Me.Password, "'", "''") & "'"
         End If
-        sQuery = sQuery & ", RoleId=" & Me.RoleId & ", LastUpdateDate='" & Me.UpdateDate & "', UpdatedBy=" & Me.UpdatedBy & " where LoginId=" & L_Id
+        sQuery = sQuery & ", RoleId=" & Me.RoleId & ", LastUpdateDate='" & Me.UpdateDate.ToString("s") & "', UpdatedBy=" & Me.UpdatedBy & " where LoginId=" & L_Id
         objDbConnect.Connect()
         objDbConnect.ExecUpdate(sQuery)
         objDbConnect.DisConnect()

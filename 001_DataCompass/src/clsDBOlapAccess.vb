@@ -150,7 +150,7 @@ Public Class clsDBOlapAccess
             End If
             Me.CreationDate = oDataReader("CreationDate")
             Me.CreatedBy = oDataReader("Createdby")
-            Me.UpdateDate = oDataReader("LastUpdatedDate")
+            Me.UpdateDate = oDataReader("LastUpdateDate")
             Me.UpdatedBy = oDataReader("Updatedby")
             Me.AccessId = oDataReader("AccessId")
         End If
@@ -171,7 +171,7 @@ Public Class clsDBOlapAccess
             IsSvrInternet = 1
         Else : IsSvrInternet = 0
         End If
-        Dim sSaveQuery = "Insert into ST_OlapAccess(OlapUserId,OlapPassword,OlapServername,IsServerOnInternet,IsSqlServer,CreationDate,Createdby,LastUpdateDate,Updatedby,ServerIPAddress) values('" & Replace(Me.OlapUserId, "'", "''") & "','" & Replace(Me.OlapPassword, "'", "''") & "','" & Replace(Me.OlapServerName, "'", """") & "'," & IsSvrInternet & "," & IsSqlSvr & ",'" & Me.CreationDate & "'," & Me.CreatedBy & ",'" & Me.UpdateDate & "'," & Me.UpdatedBy & ",'" & Replace(Me.ServerIPAddress, "'", "''") & "')"
+        Dim sSaveQuery = "Insert into ST_OlapAccess(OlapUserId,OlapPassword,OlapServername,IsServerOnInternet,IsSqlServer,CreationDate,Createdby,LastUpdateDate,Updatedby,ServerIPAddress) values('" & Replace(Me.OlapUserId, "'", "''") & "','" & Replace(Me.OlapPassword, "'", "''") & "','" & Replace(Me.OlapServerName, "'", "''") & "'," & IsSvrInternet & "," & IsSqlSvr & ",'" & Me.CreationDate.ToString("s") & "'," & Me.CreatedBy & ",'" & Me.UpdateDate.ToString("s") & "'," & Me.UpdatedBy & ",'" & Replace(Me.ServerIPAddress, "'", "''") & "')"
         objDBConnect.Connect()
 
         objDBConnect.ExecUpdate(sSaveQuery)
@@ -194,7 +194,7 @@ Public Class clsDBOlapAccess
         End If
         Dim sQuery As String = "UPDATE ST_OlapAccess set OlapUserId='" & Replace(Me.OlapUserId, "'", "''") & "',OlapPassword='" & Replace(Me.OlapPassword, "'", "''") _
         & "', OlapServername='" & Replace(Me.OlapServerName, "'", "''") & "',IsServerOnInternet= " & IsSvrInternet & ",IsSqlServer=" _
-             & IsSqlSvr & ",LastUpdateDate='" & UpdateDate & "',Updatedby='" & UpdatedBy & "',ServerIPAddress= '" & Replace(Me.ServerIPAddress, "'", "''") & "' WHERE AccessId =" + A_Id.ToString
+             & IsSqlSvr & ",LastUpdateDate='" & UpdateDate.ToString("s") & "',Updatedby='" & UpdatedBy & "',ServerIPAddress= '" & Replace(Me.ServerIPAddress, "'", "''") & "' WHERE AccessId =" + A_Id.ToString
         objDbConnect.Connect()
         objDbConnect.ExecUpdate(sQuery)
         objDbConnect.DisConnect()

@@ -115,9 +115,9 @@ Public Class clsDBRights
         If RightDescription <> "" Then
             ' RightConstant, which SetRights and GetRights in clsDBRoles match on, is not written
             ' by this insert.
-            SQL = "Insert into ST_Rights(RightName,RightDescription,CreationDate,CreatedBy,LastUpdateDate,Updatedby)values('" & Replace(RightName, "'", "''") & "','" & Replace(RightDescription, "'", "''") & "','" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+            SQL = "Insert into ST_Rights(RightName,RightDescription,CreationDate,CreatedBy,LastUpdateDate,Updatedby)values('" & Replace(RightName, "'", "''") & "','" & Replace(RightDescription, "'", "''") & "','" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         Else
-            SQL = "Insert into ST_Rights(RightName,RightDescription,CreationDate,CreatedBy,LastUpdateDate,Updatedby)values('" & Replace(RightName, "'", "''") & "','" & "-1" & "','" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+            SQL = "Insert into ST_Rights(RightName,RightDescription,CreationDate,CreatedBy,LastUpdateDate,Updatedby)values('" & Replace(RightName, "'", "''") & "','" & "-1" & "','" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         End If
         objConn.Connect()
         objConn.ExecUpdate(SQL)
@@ -133,9 +133,9 @@ Public Class clsDBRights
         ' RightName is never changed by this update. Only the description, LastUpdateDate and
         ' Updatedby of the row with RightId = Ri_Id are written.
         If RightDescription <> "" Then
-            SQL = "UPDATE ST_Rights SET RightDescription= '" & Replace(RightDescription, "'", "''") & "',LastUpdateDate= '" & UpdateDate & "' ,Updatedby= " & UpdatedBy & " WHERE RightId =" & Ri_Id
+            SQL = "UPDATE ST_Rights SET RightDescription= '" & Replace(RightDescription, "'", "''") & "',LastUpdateDate= '" & UpdateDate.ToString("s") & "' ,Updatedby= " & UpdatedBy & " WHERE RightId =" & Ri_Id
         Else
-            SQL = "UPDATE ST_Rights SET RightDescription= '" & "-1" & "',LastUpdateDate= '" & UpdateDate & "' ,Updatedby= " & UpdatedBy & " WHERE RightId =" & Ri_Id
+            SQL = "UPDATE ST_Rights SET RightDescription= '" & "-1" & "',LastUpdateDate= '" & UpdateDate.ToString("s") & "' ,Updatedby= " & UpdatedBy & " WHERE RightId =" & Ri_Id
         End If
         objConn.Connect()
         objConn.ExecUpdate(SQL)
@@ -168,6 +168,7 @@ Public Class clsDBRights
             UpdatedBy = dtrLoop("Updatedby")
 
         End If
+        dtrLoop.Close()
 
         objConn.DisConnect()
         objConn = Nothing

@@ -117,9 +117,9 @@ Public Class clsDBRoles
             ' Single quotes in the name and description are doubled so they stay inside the SQL
             ' string literal, e.g. ab'c is sent as 'ab''c'. RoleId is not supplied and is not read
             ' back after the insert.
-            SQL = "Insert into ST_Roles( RoleName,RoleDescription,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values('" & Replace(RoleName, "'", "''") & "','" & Replace(RoleDescription, "'", "''") & "','" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+            SQL = "Insert into ST_Roles( RoleName,RoleDescription,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values('" & Replace(RoleName, "'", "''") & "','" & Replace(RoleDescription, "'", "''") & "','" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         Else
-            SQL = "Insert into ST_Roles( RoleName,RoleDescription,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values('" & Replace(RoleName, "'", "''") & "','-1" & "','" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+            SQL = "Insert into ST_Roles( RoleName,RoleDescription,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values('" & Replace(RoleName, "'", "''") & "','-1" & "','" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         End If
         objConn.Connect()
         objConn.ExecUpdate(SQL)
@@ -136,9 +136,9 @@ Public Class clsDBRoles
         ' written, for the row with RoleId = R_Id. An empty description follows the same -1 rule
         ' as the insert.
         If RoleDescription <> "" Then
-            SQL = "UPDATE ST_Roles SET RoleDescription= '" & Replace(RoleDescription, "'", "''") & "',LastUpdateDate= '" & UpdateDate & "' ,Updatedby= " & UpdatedBy & " WHERE RoleId =" & R_Id
+            SQL = "UPDATE ST_Roles SET RoleDescription= '" & Replace(RoleDescription, "'", "''") & "',LastUpdateDate= '" & UpdateDate.ToString("s") & "' ,Updatedby= " & UpdatedBy & " WHERE RoleId =" & R_Id
         Else
-            SQL = "UPDATE ST_Roles SET RoleDescription= '" & "-1" & "',LastUpdateDate= '" & UpdateDate & "' ,Updatedby= " & UpdatedBy & " WHERE RoleId =" & R_Id
+            SQL = "UPDATE ST_Roles SET RoleDescription= '" & "-1" & "',LastUpdateDate= '" & UpdateDate.ToString("s") & "' ,Updatedby= " & UpdatedBy & " WHERE RoleId =" & R_Id
         End If
         objConn.Connect()
         objConn.ExecUpdate(SQL)
@@ -361,14 +361,15 @@ Public Class clsDBRoles
 
             ' One INSERT ... SELECT adds a link for every ST_Rights row whose RightConstant,
             ' lowercased, is in the list. A text with no matching row adds nothing and raises no
-            ' error, and two rows with the same constant give two links. GetDate() takes
+            ' error, and two rows with the same constant give two links. CURRENT_TIMESTAMP takes
             ' CreationDate from the database clock; LastUpdateDate is not written.
             strSQL = "INSERT INTO ST_RoleRights (RoleId, RightId, CreationDate,CreatedBy,UpdatedBy) " & _
-            "SELECT " & Role_Id.ToString & ",RightId,GetDate()," & UserID.ToString & "," & UserID.ToString & " FROM ST_Rights  WHERE LOWER(RightConstant) IN (" & strRights & ")"
+            "SELECT " & Role_Id.ToString & ",RightId,CURRENT_TIMESTAMP," & UserID.ToString & "," & UserID.ToString & " FROM ST_Rights  WHERE LOWER(RightConstant) IN (" & strRights & ")"
 
             objDB.ExecUpdate(strSQL)
         End If
         objDB.DisConnect()
+        Return True
     End Function
 
     ''' <summary>

@@ -113,9 +113,9 @@ Public Class clsDBRolesRights
         Dim objConn As New clsDBConnect
         ' RightRoleId is left out of the column list, so the database must assign it. It is not
         ' read back, so the RightRoleId property keeps whatever it held. Dates go in as quoted
-        ' text in the current culture's format, which the database must accept.
+        ' text in the sortable ISO form, whatever the current culture.
         SQL = "Insert into ST_RoleRights(RoleId,RightId,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values(" & _
-        RoleId & "," & RightId & ",'" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+        RoleId & "," & RightId & ",'" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         objConn.Connect()
         objConn.ExecUpdate(SQL)
 
@@ -131,7 +131,7 @@ Public Class clsDBRolesRights
         Dim objConn As New clsDBConnect
         ' Only the audit fields change; a row's RoleId and RightId stay as inserted. RR_Id selects
         ' the row, not the RightRoleId property.
-        SQL = "Update ST_RoleRights Set LastUpdateDate='" & UpdateDate & "', UpdatedBy=" & UpdatedBy & " where RightRoleId=" & RR_Id
+        SQL = "Update ST_RoleRights Set LastUpdateDate='" & UpdateDate.ToString("s") & "', UpdatedBy=" & UpdatedBy & " where RightRoleId=" & RR_Id
 
         objConn.Connect()
         objConn.ExecUpdate(SQL)

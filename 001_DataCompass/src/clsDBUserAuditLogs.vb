@@ -92,7 +92,7 @@ Public Class clsDBUserAuditLogs
         ' Single quotes in the text values are doubled, so they stay inside the SQL string
         ' literals. AuditId and LoginId are not written. The brackets quote the Counter column
         ' name. CreationDate is concatenated in its current-culture string form.
-        strQuery = "Insert into ST_UserAuditLogs( UserName,ErrorString,UserIp,CreationDate,[Counter])values('" & Replace(UserName, "'", "''") & "','" & Replace(ErrorString, "'", "''") & "','" & Replace(UserIp, "'", "''") & "','" & CreationDate & "'," & Counter & ")"
+        strQuery = "Insert into ST_UserAuditLogs( UserName,ErrorString,UserIp,CreationDate,[Counter])values('" & Replace(UserName, "'", "''") & "','" & Replace(ErrorString, "'", "''") & "','" & Replace(UserIp, "'", "''") & "','" & CreationDate.ToString("s") & "'," & Counter & ")"
         S_AuditLog.Connect()
         S_AuditLog.ExecUpdate(strQuery)
         S_AuditLog.DisConnect()

@@ -70,14 +70,14 @@ Public Class clsDBUserServer
     End Property
 
     ''' <summary>
-    ''' Inserts a new link row. UserServerId is left out of the insert. Dates are concatenated in
-    ''' their default string form, which follows the current culture. No Return is set, so the
-    ''' result is always False.
+    ''' Inserts a new link row. UserServerId is left out of the insert. Dates are written in the
+    ''' sortable ISO form, whatever the current culture. No Return is set, so the result is
+    ''' always False.
     ''' </summary>
     Public Function SetValues() As Boolean
         Dim S_Object As New clsDBConnect
         Dim strQuery As String
-        strQuery = "Insert into ST_UserServer(UserId,ServerId,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values(" & UserId & "," & ServerId & ",'" & CreationDate & "'," & CreatedBy & ",'" & UpdateDate & "'," & UpdatedBy & ")"
+        strQuery = "Insert into ST_UserServer(UserId,ServerId,CreationDate,CreatedBy,LastUpdateDate,UpdatedBy)values(" & UserId & "," & ServerId & ",'" & CreationDate.ToString("s") & "'," & CreatedBy & ",'" & UpdateDate.ToString("s") & "'," & UpdatedBy & ")"
         S_Object.Connect()
         S_Object.ExecQuery(strQuery, "ST_UserServer")
 
@@ -89,10 +89,10 @@ Public Class clsDBUserServer
         Dim S_Object As New clsDBConnect
         Dim strQuery As String
         Dim smReader As System.Data.Odbc.OdbcDataReader
-        ' The select has no filter, and only the first row returned is loaded. If there are no
-        ' rows, the properties keep their previous values. A NULL column throws when converted to
-        ' Integer or Date.
-        strQuery = "Select * from ST_UserServer"
+        ' Loads the link whose id is in UserServerId, so that property must be set before the
+        ' call. If there is no such row, the properties keep their previous values. A NULL column
+        ' throws when converted to Integer or Date.
+        strQuery = "Select * from ST_UserServer where UserServerId=" & UserServerId
         S_Object.Connect()
         smReader = S_Object.ExecQueryReader(strQuery)
         If smReader.Read Then

@@ -33,7 +33,6 @@ End Sub
        Protected WithEvents txtDecimal As System.Web.UI.WebControls.TextBox
        Protected sVersion As String
 
-       Private Shared bExist As Boolean = False
        Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
            Dim mobjCommonLib As clsCommonLib = New clsCommonLib
            If Not mobjCommonLib.ValidateLicense(Server, Response, User.Identity.Name, Session) Then
@@ -56,12 +55,12 @@ End Sub
 
                dtPref = objDB.ExecQuery(strQuery, "Pref").Tables(0)
                If dtPref.Rows.Count > 0 Then
-                   bExist = True
+                   ViewState("bExist") = True
                    chkEmptyRow.Checked = CBool(dtPref.Rows(0).Item(0))
                    chkEmptyCol.Checked = CBool(dtPref.Rows(0).Item(1))
                    txtDecimal.Text = CStr(dtPref.Rows(0).Item(2))
                Else
-                   bExist = False
+                   ViewState("bExist") = False
                    chkEmptyRow.Checked = True
                    chkEmptyCol.Checked = True
                    txtDecimal.Text = "2"
@@ -76,7 +75,7 @@ End Sub
            Dim objDB As New clsDBConnect
            Dim strQuery As String = ""
            objDB.Connect()
-           If bExist = False Then
+           If ViewState("bExist") = False Then
                strQuery = "INSERT into ST_Preferences (CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) " & _
                        "VALUES('" & Replace(CStr(Session("User_Name")), "'", "''") & "', " & chkEmptyRow.Checked & ", " & chkEmptyCol.Checked & ", " & IIf(txtDecimal.Text.Length = 0, "2", Val(txtDecimal.Text).ToString(System.Globalization.CultureInfo.InvariantCulture)) & ")"
            Else
