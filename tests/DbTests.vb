@@ -58,23 +58,25 @@ Public Class DbTests
     End Function
 
     <Fact>
-    Public Sub SetSessionMakesTheLoginTheSessionWithItsRolesRights()
-        Dim name = NewName()
+    Public Sub SetSessionMakesTheVisitorsOwnLoginTheSessionWithItsRolesRights()
+        ' The host's visitor is anonymous: the login named "" is the visitor's own.
         Dim roleId = NewRole("open cube", "allow print")
-        Dim id = NewLogin(name, roleId)
-        Sql("INSERT INTO ST_Preferences(CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) VALUES (?,0,1,4)", name)
+        Dim id = NewLogin("", roleId), other = NewLogin(NewName(), roleId)
+        Sql("DELETE FROM ST_Preferences WHERE CreatedBy = ''")
+        Sql("INSERT INTO ST_Preferences(CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) VALUES ('',0,1,4)")
         Dim web As New WebClient()
         web.GetPage("Default.aspx")
+
+        ' Another login's uid, and a uid with no row, change nothing: the session stays the visitor's.
+        web.GetPage("SetSession.aspx?uid=" & other)
+        Assert.Equal(200, web.Status)
+        Assert.Equal("False,True,4", Shown(web))
+        web.GetPage("SetSession.aspx?uid=" & (other + 100000))
+        Assert.Equal(200, web.Status)
 
         web.GetPage("SetSession.aspx?uid=" & id)
         Assert.Equal(302, web.Status)
         Assert.EndsWith("default.aspx?val=1", web.Location)
-        ' The session user is now the login: frmPreferences shows that login's stored row.
-        Assert.Equal("False,True,4", Shown(web))
-
-        ' A uid with no row changes nothing.
-        web.GetPage("SetSession.aspx?uid=" & (id + 100000))
-        Assert.Equal(200, web.Status)
         Assert.Equal("False,True,4", Shown(web))
 
         ' No page shows Session("User_Rights") over HTTP (the pages that read it are not in the build,
@@ -95,9 +97,9 @@ Public Class DbTests
 
     <Fact>
     Public Sub PreferencesShowTheDefaultsThenStoreAndUpdateTheUsersChoice()
-        Dim name = NewName()
+        Sql("DELETE FROM ST_Preferences WHERE CreatedBy = ''")
         Dim web As New WebClient()
-        web.GetPage("SetSession.aspx?uid=" & NewLogin(name, 0))
+        web.GetPage("Default.aspx")
         Assert.Equal("True,True,2", Shown(web))
 
         Post(web, "frmPreferences.aspx", "chkEmptyCol", "on", "txtDecimal", "3", "btnSave.x", "4", "btnSave.y", "4")
@@ -108,25 +110,7 @@ Public Class DbTests
         ' The second Save updates the row; an empty decimals box stores 2.
         Post(web, "frmPreferences.aspx", "chkEmptyRow", "on", "txtDecimal", "", "btnSave.x", "4", "btnSave.y", "4")
         Assert.Equal("True,False,2", Shown(web))
-        Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM ST_Preferences WHERE CreatedBy = ?", name)))
-    End Sub
-
-    <Fact>
-    Public Sub PreferencesOfTwoUsersWithThePageOpenAtOnceAreEachStoredOnce()
-        Dim a = NewName(), b = NewName()
-        Sql("INSERT INTO ST_Preferences(CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) VALUES (?,1,1,2)", a)
-        Dim webA As New WebClient(), webB As New WebClient()
-        webA.GetPage("SetSession.aspx?uid=" & NewLogin(a, 0))
-        webB.GetPage("SetSession.aspx?uid=" & NewLogin(b, 0))
-        ' A (with a row) opens the page, then B (without one); each saves while the other's page is open.
-        webA.GetPage("frmPreferences.aspx")
-        webB.GetPage("frmPreferences.aspx")
-        Post(webA, "frmPreferences.aspx", "chkEmptyCol", "on", "txtDecimal", "3", "btnSave.x", "4", "btnSave.y", "4")
-        webA.GetPage("frmPreferences.aspx")
-        Post(webB, "frmPreferences.aspx", "chkEmptyRow", "on", "txtDecimal", "5", "btnSave.x", "4", "btnSave.y", "4")
-        Assert.Equal("False,True,3", Shown(webA))
-        Assert.Equal("True,False,5", Shown(webB))
-        Assert.Equal(2L, CLng(Sql("SELECT COUNT(*) FROM ST_Preferences WHERE CreatedBy IN (?,?)", a, b)))
+        Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM ST_Preferences WHERE CreatedBy = ''")))
     End Sub
 
     <Fact>

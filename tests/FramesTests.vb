@@ -71,8 +71,10 @@ Public Class FramesTests
     <Fact>
     Public Sub StartSessionOpensTheFramesetWithAllFiveFramesFilled()
         Dim name = "f" & Guid.NewGuid().ToString("N").Substring(0, 10)
-        Dim id = Sql("INSERT INTO ST_Logins(LoginName, FirstName, LastName, RoleId, CompanyName, FolderId) VALUES (?,?,?,?,?,?)", name, "F", "L", 1, "Acme " & name, 1)
-        Sql("INSERT INTO ST_Preferences(CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) VALUES (?,1,0,3)", name)
+        ' The visitor's own login: the host's visitor is anonymous (name "").
+        Dim id = Sql("INSERT INTO ST_Logins(LoginName, FirstName, LastName, RoleId, CompanyName, FolderId) VALUES ('',?,?,?,?,?)", "F", "L", 1, "Acme " & name, 1)
+        Sql("DELETE FROM ST_Preferences WHERE CreatedBy = ''")
+        Sql("INSERT INTO ST_Preferences(CreatedBy, IsEmptyRow, IsEmptyCol, RoundToDecimal) VALUES ('',1,0,3)")
         Dim web = NewSession()
         web.GetPage("SetSession.aspx?uid=" & id)
 

@@ -32,7 +32,8 @@ Public Class SetSession
 
 
             Dim orc As System.Data.Odbc.OdbcDataReader = ocon.ExecQueryReader(strQuery)
-            If orc.Read() Then
+            ' Only the visitor's own login, named as Default.aspx names the signed-in user.
+            If orc.Read() AndAlso CStr(orc("LoginName")) = User.Identity.Name.Substring(User.Identity.Name.IndexOf("\") + 1) Then
                 Session("User_Id") = orc("LoginId")
                 Session("User_Name") = orc("LoginName")
                 Session("First_Name") = orc("FirstName")
