@@ -135,7 +135,7 @@ Public Class OutputsTests
         Assert.Equal("Analysis saved successfully", Save(web, name & "s", True))
         Assert.Equal("File name '..\" & name & "' is not valid", Save(web, "..\" & name, False))
 
-        Assert.Equal("frmOpenAnalysis.aspx?file=users\Shared\" & name & "s.max", Find(web, "Open", name & "s.max"))
+        Assert.Equal("frmOpenAnalysis.aspx?file=users\Shared\" & name & "s.max", System.Web.HttpUtility.UrlDecode(Find(web, "Open", name & "s.max")))
         Dim file = Find(web, "Open", name & ".max")
 
         ' Opening writes the saved analysis for the page's script, which keeps it in the session and posts the cube on.
@@ -158,11 +158,11 @@ Public Class OutputsTests
     End Sub
 
     <Fact>
-    Public Sub AnalysisNamedWithAnApostropheIsListedAsNamedAndItsQueryWithAQuoteOpensWhole()
+    Public Sub AnalysisNamedWithAnApostropheAndAnAmpersandIsListedAsNamedAndItsQueryWithAQuoteOpensWhole()
         Dim web = Session()
         Dim query = "select {[Measures].[Units]} on columns, {[Product].[All Products].[Tools].[12"" Saw]} on rows from [Sales]"
         Keep(web, "mdxx", query, "strCols", "[Measures]", "strRows", "[Product]", "strSlic", "", "strLevs", "0")
-        Dim name = "O'Hara" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim name = "O'Hara & Co" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Equal("Analysis saved successfully", Save(web, name, False))
         web.GetPage(Find(web, "Open", name & ".max").Replace("\", "%5C"))
         Assert.Equal(query, Regex.Unescape(Regex.Match(web.Body, "strMdx = ""((?:[^""\\]|\\.)*)"";").Groups(1).Value))

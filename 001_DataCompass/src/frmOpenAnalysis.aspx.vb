@@ -157,14 +157,14 @@ Public Class frmOpenAnalysis
                 drRow = dtData.NewRow
                 drRow.Item(0) = intCounter
                 drRow.Item(1) = "<center><img src=""images2/page-icon.gif""></center>"
-                drRow.Item(2) = "<a href=""frmOpenAnalysis.aspx?file=" & FolderName & """ title=""Open " _
+                drRow.Item(2) = "<a href=""frmOpenAnalysis.aspx?file=" & HttpUtility.UrlEncode(FolderName) & """ title=""Open " _
                                 & HttpUtility.HtmlAttributeEncode(CType(dr.Item("FileName"), String)) & """>" & _
                                 Server.HtmlEncode(CType(dr.Item("FileName"), String)) & "</a>"
                 drRow.Item(3) = "Analysis"
                 drRow.Item(4) = CType(dr.Item("CreationDate"), Date)
                 drRow.Item(5) = CType(dr.Item("CreatedBy"), String)
                 If CType(dr.Item("CreatedBy"), String) = CType(Session("User_Name"), String) Then
-                    drRow.Item(6) = "<a href=""frmOpenAnalysis.aspx?del=" & FolderName & "&id=" & dr.Item("FileId") & """ title=""Delete " _
+                    drRow.Item(6) = "<a href=""frmOpenAnalysis.aspx?del=" & HttpUtility.UrlEncode(FolderName) & "&id=" & dr.Item("FileId") & """ title=""Delete " _
                                     & HttpUtility.HtmlAttributeEncode(CType(dr.Item("FileName"), String)) & """>Delete</a>"
                 Else
                     drRow.Item(6) = String.Empty
