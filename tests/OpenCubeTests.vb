@@ -64,12 +64,14 @@ Public Class OpenCubeTests
 
     <Fact>
     Public Sub CubeNameAndDescriptionWithQuotesKeepTheScriptWhole()
-        Dim cub = Path.Combine(Path.GetTempPath(), "Pipes.cub")
+        Dim cub = Path.Combine(Path.GetTempPath(), "O'Neil Pipes.cub")
         File.WriteAllLines(cub, {"cube | Pipe 1/2"" | 12"" pipes & <fittings>", "dimension | Size | other | All Sizes | Size", "measure | Count | sum | #,##0", "facts | Size | Count", "Small | 1"})
         Try
-            Dim cubes = CStr(Session().Ajax(OpenCube, "GetCubes", cub, "Pipes")("value"))
+            ' The catalog's name reaches getCubes whole, once the answer and then the click are evaluated.
+            Assert.Contains("~,~O\\u0027Neil Pipes~,~", CStr(Session().Ajax(OpenCube, "GetDatabases", cub, "Local")("value")))
+            Dim cubes = CStr(Session().Ajax(OpenCube, "GetCubes", cub, "O'Neil Pipes")("value"))
             Assert.Matches("^showResult\(""(?:[^""\\]|\\.)*"",""(?:[^""\\\r\n]|\\.)*"",1\);$", cubes)
-            Assert.Contains("&db=Pipes&cube=Pipe%201%2F2%22&time=", cubes)
+            Assert.Contains("&db=O%27Neil%20Pipes&cube=Pipe%201%2F2%22&time=", cubes)
             Assert.Contains(">Pipe 1/2&quot;</a>", cubes)
             Assert.Contains("nowrap >12&quot; pipes &amp; &lt;fittings&gt;</td>", cubes)
         Finally

@@ -93,7 +93,7 @@ Public Sub Upload()
             Dim str As String = "<TABLE border=0 cellpadding=2 cellspacing=0>"
 
             For i As Integer = 0 To dt.Rows.Count - 1
-                str = str & "<tr><td align='left'><img height=25 width=15 src='image/turn.gif' /></td><td><img align='absMiddle' height='20' src='image/databases.gif' width=19></td><td style='cursor:pointer' onclick=`javascript:getCubes(this,~" & svr.Replace("\", "\\\\") & "~,~" & dt.Rows(i)(0) & "~,~" & strDname & "~);`>" & dt.Rows(i)(0) & "</td></tr>"
+                str = str & "<tr><td align='left'><img height=25 width=15 src='image/turn.gif' /></td><td><img align='absMiddle' height='20' src='image/databases.gif' width=19></td><td style='cursor:pointer' onclick=`javascript:getCubes(this,~" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(svr)) & "~,~" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(dt.Rows(i)(0))) & "~,~" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(strDname)) & "~);`>" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(dt.Rows(i)(0))) & "</td></tr>"
             Next
             str = str & "</TABLE>"
             objclsCLaps.CloseConn()
