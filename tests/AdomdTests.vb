@@ -126,11 +126,11 @@ Public Class AdomdTests
         Dim sFile As String = Dir & "\15_12_2026_101500_PM.cub"
         Dim sConn As String = "LOCATION=" & sFile & ";" & vbCrLf &
             "SOURCE_DSN = ""Provider=MSOLAP;Data Source=localhost;Initial Catalog=Sales"";" & vbCrLf &
-            "CREATECUBE=Create CUBE [Sales]( DIMENSION [Time], LEVEL [ALL (All)] TYPE ALL, LEVEL [Year], LEVEL [Quarter], LEVEL [Month], " &
+            "CREATECUBE=""Create CUBE [Sales]( DIMENSION [Time], LEVEL [ALL (All)] TYPE ALL, LEVEL [Year], LEVEL [Quarter], LEVEL [Month], " &
             "DIMENSION [Region], LEVEL [ALL (All)] TYPE ALL, LEVEL [Area], LEVEL [City], " &
-            "MEASURE [Revenue] FUNCTION SUM FORMAT 'Standard', MEASURE [Units] FUNCTION SUM FORMAT '#,#');" & vbCrLf &
-            "INSERTINTO=INSERT INTO [Sales]( [Time].[Year], [Time].[Quarter], [Time].[Month], [Region].[Area], [Region].[City], [Measures].[Revenue], [Measures].[Units])" & vbCrLf &
-            "SELECT [Sales].[Time:Year], [Sales].[Time:Quarter], [Sales].[Time:Month], [Sales].[Region:Area], [Sales].[Region:City], [Sales].[Measures:Revenue], [Sales].[Measures:Units] FROM [Sales];"
+            "MEASURE [Revenue] FUNCTION SUM FORMAT 'Standard', MEASURE [Units] FUNCTION SUM FORMAT '#,#')"";" & vbCrLf &
+            "INSERTINTO=""INSERT INTO [Sales]( [Time].[Year], [Time].[Quarter], [Time].[Month], [Region].[Area], [Region].[City], [Measures].[Revenue], [Measures].[Units])" & vbCrLf &
+            "SELECT [Sales].[Time:Year], [Sales].[Time:Quarter], [Sales].[Time:Month], [Sales].[Region:Area], [Sales].[Region:City], [Sales].[Measures:Revenue], [Sales].[Measures:Units] FROM [Sales];"""
         Dim cnn As New ADODB.Connection
         cnn.ConnectionString = sConn
         cnn.Provider = "MSOLAP"
