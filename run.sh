@@ -4,7 +4,7 @@
 # DC_PORT (default 8080) is the port on 127.0.0.1.
 set -eu
 ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
-WEB=$ROOT/001_DataCompass/src
+WEB=$ROOT/DataCompass/src
 RUN=$ROOT/.run
 PORT=${DC_PORT:-8080}
 export MONO_IOMAP=all

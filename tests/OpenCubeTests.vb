@@ -8,10 +8,10 @@ Public Class OpenCubeTests
 
     Friend Shared Function WebRoot() As String
         Dim d As New DirectoryInfo(Path.GetDirectoryName(New Uri(GetType(OpenCubeTests).Assembly.CodeBase).LocalPath))
-        Do Until Directory.Exists(Path.Combine(d.FullName, "001_DataCompass", "src"))
+        Do Until Directory.Exists(Path.Combine(d.FullName, "DataCompass", "src"))
             d = d.Parent
         Loop
-        Return Path.Combine(d.FullName, "001_DataCompass", "src")
+        Return Path.Combine(d.FullName, "DataCompass", "src")
     End Function
 
     Private Shared Function Session() As WebClient
