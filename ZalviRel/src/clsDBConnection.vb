@@ -52,7 +52,7 @@ Public Class clsDBConnection
     Public Function getDimensions(ByVal sDB As String, ByVal sCube As String) As DataTable
 
         If objConnection.State = ConnectionState.Closed Then OpenConn()
-        Dim dtbDimessions As Object
+        Dim dtbDimensions As Object
         Dim restrictions(4) As String
         restrictions(0) = sDB
         restrictions(1) = Nothing
@@ -63,8 +63,8 @@ Public Class clsDBConnection
             objConnection.ChangeDatabase(sDB)
         Catch ex As Exception
         End Try
-        dtbDimessions = objConnection.GetSchemaDataSet(AdomdSchemaGuid.Dimensions, restrictions).Tables(0)
-        getDimensions = dtbDimessions
+        dtbDimensions = objConnection.GetSchemaDataSet(AdomdSchemaGuid.Dimensions, restrictions).Tables(0)
+        getDimensions = dtbDimensions
 
     End Function
 
