@@ -197,7 +197,7 @@ Public Class ClsSTMDHierarchy
     End Property
 
     Public Sub InitializeLevel()
-        Dim intWidget As Integer
+        Dim intLevel As Integer
         ' The collection is replaced before the server is contacted. If an ADOMD call throws,
         ' Levels keeps the empty or partly filled list instead of the earlier one.
         mobjLevels = New ClsSTMDLevels
@@ -208,13 +208,13 @@ Public Class ClsSTMDHierarchy
         objConn.ActiveConnection = Me.mstrActiveConnection
         ' Only the first hierarchy of the dimension is read. Cube, Dimension and ActiveConnection
         ' must be set first, because every lookup below goes through them by name.
-        For intWidget = 0 To objConn.CubeDefs(mstrCube).Dimensions(mstrDimension).Hierarchies(0).Levels.Count - 1
+        For intLevel = 0 To objConn.CubeDefs(mstrCube).Dimensions(mstrDimension).Hierarchies(0).Levels.Count - 1
             Dim objHCollection As ClsSTMDLevel
             objHCollection = New ClsSTMDLevel
             ' Member and Name both receive the level's plain name.
-            objHCollection.Member = objConn.CubeDefs(Me.mstrCube).Dimensions(Me.mstrDimension).Hierarchies(0).Levels(intWidget).Name
+            objHCollection.Member = objConn.CubeDefs(Me.mstrCube).Dimensions(Me.mstrDimension).Hierarchies(0).Levels(intLevel).Name
             objHCollection.ActiveConnection = Me.mstrActiveConnection
-            objHCollection.Name = objConn.CubeDefs(Me.mstrCube).Dimensions(Me.mstrDimension).Hierarchies(0).Levels(intWidget).Name
+            objHCollection.Name = objConn.CubeDefs(Me.mstrCube).Dimensions(Me.mstrDimension).Hierarchies(0).Levels(intLevel).Name
             ' This is the hierarchy's Name, while ClsSTMDDimension stores the same hierarchy's
             ' UniqueName in ClsSTMDHierarchy.Name. Callers that match levels to hierarchies must
             ' not compare the two directly.
@@ -224,12 +224,12 @@ Public Class ClsSTMDHierarchy
             ' are not read from the server.
             objHCollection.IsMemberKeysUnique = True
             objHCollection.IsMemberNamesUnique = True
-            objHCollection.Description = objConn.CubeDefs(Me.mstrCube).Dimensions(Me.mstrDimension).Hierarchies(0).Levels(intWidget).Description
+            objHCollection.Description = objConn.CubeDefs(Me.mstrCube).Dimensions(Me.mstrDimension).Hierarchies(0).Levels(intLevel).Description
             objHCollection.MemberCount = 1
             ' Gives each level an empty member set of its own.
             objHCollection.InitializeMembers()
             mobjLevels.Add(objHCollection)
-        Next intWidget
+        Next intLevel
     End Sub
 End Class
 
