@@ -288,7 +288,7 @@ Public Class ClsSTMDDimension
     Protected mobjHierarchies As ClsSTMDHierarchies
     Protected mstrActiveConnection As String
     Protected mstrName As String
-    Protected mstrType As Integer
+    Protected mintType As Integer
     Protected mstrDescription As String
     Protected mstrCube As String
 
@@ -318,10 +318,10 @@ Public Class ClsSTMDDimension
 
     Public Property Type() As Integer
         Get
-            Return Me.mstrType
+            Return Me.mintType
         End Get
         Set(ByVal Value As Integer)
-            Me.mstrType = Value
+            Me.mintType = Value
         End Set
     End Property
 
