@@ -440,11 +440,9 @@ Public Class GridView
                     lblFilter.Text = CType(Session("Filter_Criteria"), String)
                 End If
                 cstMDX.Source = strQuery
-                Dim _init_catalog As String
                 Try
 
-                    _init_catalog = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(Request.QueryString.Item("srv")) & ";Initial Catalog=" & QuoteConnValue(Replace(Request.QueryString.Item("db"), "_", " ")) & ";"
-                    catMDX.ActiveConnection = _init_catalog
+                    catMDX.ActiveConnection = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(Request.QueryString.Item("srv")) & ";Initial Catalog=" & QuoteConnValue(Replace(Request.QueryString.Item("db"), "_", " ")) & ";"
                     cstMDX.ActiveConnection = catMDX.ActiveConnection
                     cstMDX.Open()
 
