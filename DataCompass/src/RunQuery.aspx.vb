@@ -285,16 +285,16 @@ Public Class GridView
             Dim arFirst() As String = Session("First_Exception").Split("&")
             If arFirst(0) = "Measure" Then
                 If arFirst(1).IndexOf("AND") <> -1 Then
-                    If Bet_Eval(strValue, arFirst(1)) Then Set_Color = CType(arFirst(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                    If Bet_Eval(strValue, arFirst(1)) Then Set_Color = arFirst(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                 Else
-                    If My_Eval(strValue, arFirst(1).Substring(0, arFirst(1).IndexOf("_")), arFirst(1).Substring(arFirst(1).IndexOf("_") + 1, arFirst(1).Length - arFirst(1).IndexOf("_") - 1)) Then Set_Color = CType(arFirst(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                    If My_Eval(strValue, arFirst(1).Substring(0, arFirst(1).IndexOf("_")), arFirst(1).Substring(arFirst(1).IndexOf("_") + 1, arFirst(1).Length - arFirst(1).IndexOf("_") - 1)) Then Set_Color = arFirst(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                 End If
             Else
                 If arFirst(0) = strColumn Or 1 = 1 Then
                     If arFirst(1).IndexOf("AND") <> -1 Then
-                        If Bet_Eval(strValue, arFirst(1)) Then Set_Color = CType(arFirst(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                        If Bet_Eval(strValue, arFirst(1)) Then Set_Color = arFirst(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                     Else
-                        If My_Eval(strValue, arFirst(1).Substring(0, arFirst(1).IndexOf("_")), arFirst(1).Substring(arFirst(1).IndexOf("_") + 1, arFirst(1).Length - arFirst(1).IndexOf("_") - 1)) Then Set_Color = CType(arFirst(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                        If My_Eval(strValue, arFirst(1).Substring(0, arFirst(1).IndexOf("_")), arFirst(1).Substring(arFirst(1).IndexOf("_") + 1, arFirst(1).Length - arFirst(1).IndexOf("_") - 1)) Then Set_Color = arFirst(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                     End If
                 Else
                     Set_Color = Default_Color(intRow)
@@ -306,16 +306,16 @@ Public Class GridView
                 Dim arSecond() As String = Session("Second_Exception").split("&")
                 If arSecond(0) = "Measure" Then
                     If arSecond(1).IndexOf("AND") <> -1 Then
-                        If Bet_Eval(strValue, arSecond(1)) Then Set_Color = CType(arSecond(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                        If Bet_Eval(strValue, arSecond(1)) Then Set_Color = arSecond(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                     Else
-                        If My_Eval(strValue, arSecond(1).Substring(0, arSecond(1).IndexOf("_")), arSecond(1).Substring(arSecond(1).IndexOf("_") + 1, arSecond(1).Length - arSecond(1).IndexOf("_") - 1)) Then Set_Color = CType(arSecond(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                        If My_Eval(strValue, arSecond(1).Substring(0, arSecond(1).IndexOf("_")), arSecond(1).Substring(arSecond(1).IndexOf("_") + 1, arSecond(1).Length - arSecond(1).IndexOf("_") - 1)) Then Set_Color = arSecond(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                     End If
                 Else
                     If arSecond(0) = strColumn Or 1 = 1 Then
                         If arSecond(1).IndexOf("AND") <> -1 Then
-                            If Bet_Eval(strValue, arSecond(1)) Then Set_Color = CType(arSecond(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                            If Bet_Eval(strValue, arSecond(1)) Then Set_Color = arSecond(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                         Else
-                            If My_Eval(strValue, arSecond(1).Substring(0, arSecond(1).IndexOf("_")), arSecond(1).Substring(arSecond(1).IndexOf("_") + 1, arSecond(1).Length - arSecond(1).IndexOf("_") - 1)) Then Set_Color = CType(arSecond(2), String) : blnMatched = True Else Set_Color = Default_Color(intRow)
+                            If My_Eval(strValue, arSecond(1).Substring(0, arSecond(1).IndexOf("_")), arSecond(1).Substring(arSecond(1).IndexOf("_") + 1, arSecond(1).Length - arSecond(1).IndexOf("_") - 1)) Then Set_Color = arSecond(2) : blnMatched = True Else Set_Color = Default_Color(intRow)
                         End If
                     Else
                         Set_Color = Default_Color(intRow)
@@ -325,16 +325,16 @@ Public Class GridView
                     Dim arThird() As String = Session("Third_Exception").split("&")
                     If arThird(0) = "Measure" Then
                         If arThird(1).IndexOf("AND") <> -1 Then
-                            If Bet_Eval(strValue, arThird(1)) Then Set_Color = CType(arThird(2), String) Else Set_Color = Default_Color(intRow)
+                            If Bet_Eval(strValue, arThird(1)) Then Set_Color = arThird(2) Else Set_Color = Default_Color(intRow)
                         Else
-                            If My_Eval(strValue, arThird(1).Substring(0, arThird(1).IndexOf("_")), arThird(1).Substring(arThird(1).IndexOf("_") + 1, arThird(1).Length - arThird(1).IndexOf("_") - 1)) Then Set_Color = CType(arThird(2), String) Else Set_Color = Default_Color(intRow)
+                            If My_Eval(strValue, arThird(1).Substring(0, arThird(1).IndexOf("_")), arThird(1).Substring(arThird(1).IndexOf("_") + 1, arThird(1).Length - arThird(1).IndexOf("_") - 1)) Then Set_Color = arThird(2) Else Set_Color = Default_Color(intRow)
                         End If
                     Else
                         If arThird(0) = strColumn Or 1 = 1 Then
                             If arThird(1).IndexOf("AND") <> -1 Then
-                                If Bet_Eval(strValue, arThird(1)) Then Set_Color = CType(arThird(2), String) Else Set_Color = Default_Color(intRow)
+                                If Bet_Eval(strValue, arThird(1)) Then Set_Color = arThird(2) Else Set_Color = Default_Color(intRow)
                             Else
-                                If My_Eval(strValue, arThird(1).Substring(0, arThird(1).IndexOf("_")), arThird(1).Substring(arThird(1).IndexOf("_") + 1, arThird(1).Length - arThird(1).IndexOf("_") - 1)) Then Set_Color = CType(arThird(2), String) Else Set_Color = Default_Color(intRow)
+                                If My_Eval(strValue, arThird(1).Substring(0, arThird(1).IndexOf("_")), arThird(1).Substring(arThird(1).IndexOf("_") + 1, arThird(1).Length - arThird(1).IndexOf("_") - 1)) Then Set_Color = arThird(2) Else Set_Color = Default_Color(intRow)
                             End If
                         Else
                             Set_Color = Default_Color(intRow)
