@@ -111,7 +111,7 @@ Partial Public Class frmMain
         Dim strSQL As String = ""
         Dim sMeasureDimension As String = ""
         Dim sTimeDimension As String = ""
-        Dim sMDX As String
+        Dim sSvr As String
         Dim sDB As String
         Dim sCube As String
 
@@ -129,7 +129,7 @@ Partial Public Class frmMain
         If arQuery.Length = 4 Then
             arKey = arQuery(0).Split("=")
             If arKey.Length = 2 Then
-                sMDX = arKey(1)
+                sSvr = arKey(1)
             End If
             arKey = arQuery(1).Split("=")
             If arKey.Length = 2 Then
@@ -145,12 +145,12 @@ Partial Public Class frmMain
             End If
         End If
 
-        cdb = New ZalviRel.clsDBConnection(sMDX.Replace("\\", "\"))
+        cdb = New ZalviRel.clsDBConnection(sSvr.Replace("\\", "\"))
         dtDimensions = cdb.getDimensions(sDB, sCube)
         sSQLDims = ""
         sSQLDims = sSQLDims & "<SCRIPT language=javascript>" & vbCr & _
                      "  var strCube='" & HttpUtility.JavaScriptStringEncode(sCube.Replace("\\", "\")) & "';" & vbCr & _
-                     "  var strSvr='" & HttpUtility.JavaScriptStringEncode(sMDX.Replace("\\", "\")) & "';" & vbCr & _
+                     "  var strSvr='" & HttpUtility.JavaScriptStringEncode(sSvr.Replace("\\", "\")) & "';" & vbCr & _
                      "  var strDB='" & HttpUtility.JavaScriptStringEncode(sDB.Replace("\\", "\")) & "';" & vbCr & _
                      "  var strLevels = new Array();" & vbCr & _
                      "  var strResetLevels = new Array();" & vbCr & _
