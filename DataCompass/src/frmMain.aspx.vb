@@ -120,7 +120,7 @@ Partial Public Class frmMain
         Dim arKey() As String
         Dim sTempQuery As String
         Try
-            sTempQuery = Convert.ToString(System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(Request.QueryString("id"))))
+            sTempQuery = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(Request.QueryString("id")))
         Catch ex As Exception
             sTempQuery = ""
         End Try
@@ -1338,7 +1338,7 @@ Partial Public Class frmMain
             chtReport.Legends("Default").Font = New Font("Arial", 7, FontStyle.Bold)
 
             chtReport.ChartAreas.Add("MDXChartArea")
-            DirectCast(chtReport.ChartAreas("MDXChartArea"), Dundas.Charting.WebControl.ChartArea3D).Area3DStyle.Enable3D = True
+            chtReport.ChartAreas("MDXChartArea").Area3DStyle.Enable3D = True
             chtReport.ChartAreas("MDXChartArea").AxisX.LabelsAutoFit = True
             chtReport.ChartAreas("MDXChartArea").AxisX.LabelsAutoFitStyle = Dundas.Charting.WebControl.LabelsAutoFitStyle.IncreaseFont Or Dundas.Charting.WebControl.LabelsAutoFitStyle.LabelsAngleStep30
 
@@ -1361,7 +1361,7 @@ Partial Public Class frmMain
                 dNewSeries.Name = strLabel
                 dNewSeries.ChartArea = "MDXChartArea"
                 dNewSeries.Type = Dundas.Charting.WebControl.SeriesChartType.StackedBar
-                DirectCast(dNewSeries, Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 3
+                dNewSeries.BorderWidth = 3
                 dNewSeries.ShadowOffset = 2
                 For i = 0 To cstMDX.Axes(0).Positions.Count - 1
                     strLabel = strLabel & " - "
