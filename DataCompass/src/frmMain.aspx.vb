@@ -1550,8 +1550,7 @@ Partial Public Class frmMain
 
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function IsolateonOK(ByVal strMDX As String, ByVal strMDXRaw As String) As String
-        strMDX = updateMDX(strMDXRaw, strMDX)
-        Return strMDX
+        Return updateMDX(strMDXRaw, strMDX)
     End Function
 
     Function getDimsFromMDX(ByVal sMDX As String) As String
@@ -2178,7 +2177,6 @@ Partial Public Class frmMain
         Dim catMDX As New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(strSvr) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";")
 
         Dim cmd As AdomdCommand
-        Dim strHTML As String
         Dim intTotalCol As Integer
         Dim strGrid As String
         Dim blnColTotal As Boolean
@@ -2444,8 +2442,7 @@ Partial Public Class frmMain
             catMDX = Nothing
         Catch
         End Try
-        strHTML = strGrid
-        Return strHTML
+        Return strGrid
     End Function
 
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
@@ -2474,7 +2471,6 @@ Partial Public Class frmMain
     Public Function PreferenceOK(ByVal bRow As Boolean, ByVal bCol As Boolean, ByVal txtDecimal As String) As String
         Dim objConn As New clsDBConnect
         Dim strSQL As String = ""
-        Dim strRtn As String = ""
         Dim sUser As String = Replace(CStr(Session("User_Name")), "'", "''")
         Dim iDecimal As Integer
         If Not Integer.TryParse(txtDecimal, iDecimal) Then iDecimal = 2
@@ -2486,9 +2482,8 @@ Partial Public Class frmMain
                     iDecimal & ")"
         objConn.ExecUpdate(strSQL)
         objConn.DisConnect()
-        strRtn = "setPreferences(" & IIf(bRow = True, "true", "false") & "," & _
+        Return "setPreferences(" & IIf(bRow = True, "true", "false") & "," & _
         IIf(bCol = True, "true", "false") & "," & iDecimal & ");"
-        Return strRtn
     End Function
 
     Private Sub setCaptions(ByRef dt As DataTable)
