@@ -649,14 +649,14 @@ Partial Public Class frmMain
                     If Session("First_Exception") <> "" Then
                         If Session("Measure_Exist") <> "" Then
                             'Handle same measure
-                            Dim x1 As String
-                            Dim y1 As Integer
-                            x1 = Session("Measure_Exist")
-                            y1 = Session("Measure_Position")
-                            If x1 = "row" Then
-                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, y1)
-                            ElseIf x1 = "col" Then
-                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, y1)
+                            Dim strMeasureAxis As String
+                            Dim iMeasurePosition As Integer
+                            strMeasureAxis = Session("Measure_Exist")
+                            iMeasurePosition = Session("Measure_Position")
+                            If strMeasureAxis = "row" Then
+                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, iMeasurePosition)
+                            ElseIf strMeasureAxis = "col" Then
+                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, iMeasurePosition)
                             End If
                         Else
                             'Handle both copy
@@ -2356,10 +2356,10 @@ Partial Public Class frmMain
                 If Session("First_Exception") <> "" Then
                     If Session("Measure_Exist") <> "" Then
                         'Handle same measure
-                        Dim x1 As String
-                        Dim y1 As Integer
-                        x1 = Session("Measure_Exist")
-                        y1 = Session("Measure_Position")
+                        Dim strMeasureAxis As String
+                        Dim iMeasurePosition As Integer
+                        strMeasureAxis = Session("Measure_Exist")
+                        iMeasurePosition = Session("Measure_Position")
                     Else
                         'Handle both copy
                         strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, 0)
