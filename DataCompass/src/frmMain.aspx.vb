@@ -111,7 +111,7 @@ Partial Public Class frmMain
         Dim strSQL As String = ""
         Dim sMeasureDimension As String = ""
         Dim sTimeDimension As String = ""
-        Dim sMDX As String
+        Dim sSvr As String
         Dim sDB As String
         Dim sCube As String
 
@@ -120,7 +120,7 @@ Partial Public Class frmMain
         Dim arKey() As String
         Dim sTempQuery As String
         Try
-            sTempQuery = Convert.ToString(System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(Request.QueryString("id"))))
+            sTempQuery = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(Request.QueryString("id")))
         Catch ex As Exception
             sTempQuery = ""
         End Try
@@ -129,7 +129,7 @@ Partial Public Class frmMain
         If arQuery.Length = 4 Then
             arKey = arQuery(0).Split("=")
             If arKey.Length = 2 Then
-                sMDX = arKey(1)
+                sSvr = arKey(1)
             End If
             arKey = arQuery(1).Split("=")
             If arKey.Length = 2 Then
@@ -145,12 +145,12 @@ Partial Public Class frmMain
             End If
         End If
 
-        cdb = New ZalviRel.clsDBConnection(sMDX.Replace("\\", "\"))
+        cdb = New ZalviRel.clsDBConnection(sSvr.Replace("\\", "\"))
         dtDimensions = cdb.getDimensions(sDB, sCube)
         sSQLDims = ""
         sSQLDims = sSQLDims & "<SCRIPT language=javascript>" & vbCr & _
                      "  var strCube='" & HttpUtility.JavaScriptStringEncode(sCube.Replace("\\", "\")) & "';" & vbCr & _
-                     "  var strSvr='" & HttpUtility.JavaScriptStringEncode(sMDX.Replace("\\", "\")) & "';" & vbCr & _
+                     "  var strSvr='" & HttpUtility.JavaScriptStringEncode(sSvr.Replace("\\", "\")) & "';" & vbCr & _
                      "  var strDB='" & HttpUtility.JavaScriptStringEncode(sDB.Replace("\\", "\")) & "';" & vbCr & _
                      "  var strLevels = new Array();" & vbCr & _
                      "  var strResetLevels = new Array();" & vbCr & _
@@ -649,14 +649,14 @@ Partial Public Class frmMain
                     If Session("First_Exception") <> "" Then
                         If Session("Measure_Exist") <> "" Then
                             'Handle same measure
-                            Dim x1 As String
-                            Dim y1 As Integer
-                            x1 = Session("Measure_Exist")
-                            y1 = Session("Measure_Position")
-                            If x1 = "row" Then
-                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, y1)
-                            ElseIf x1 = "col" Then
-                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, y1)
+                            Dim strMeasureAxis As String
+                            Dim iMeasurePosition As Integer
+                            strMeasureAxis = Session("Measure_Exist")
+                            iMeasurePosition = Session("Measure_Position")
+                            If strMeasureAxis = "row" Then
+                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, iMeasurePosition)
+                            ElseIf strMeasureAxis = "col" Then
+                                strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, iMeasurePosition)
                             End If
                         Else
                             'Handle both copy
@@ -1338,7 +1338,7 @@ Partial Public Class frmMain
             chtReport.Legends("Default").Font = New Font("Arial", 7, FontStyle.Bold)
 
             chtReport.ChartAreas.Add("MDXChartArea")
-            DirectCast(chtReport.ChartAreas("MDXChartArea"), Dundas.Charting.WebControl.ChartArea3D).Area3DStyle.Enable3D = True
+            chtReport.ChartAreas("MDXChartArea").Area3DStyle.Enable3D = True
             chtReport.ChartAreas("MDXChartArea").AxisX.LabelsAutoFit = True
             chtReport.ChartAreas("MDXChartArea").AxisX.LabelsAutoFitStyle = Dundas.Charting.WebControl.LabelsAutoFitStyle.IncreaseFont Or Dundas.Charting.WebControl.LabelsAutoFitStyle.LabelsAngleStep30
 
@@ -1361,7 +1361,7 @@ Partial Public Class frmMain
                 dNewSeries.Name = strLabel
                 dNewSeries.ChartArea = "MDXChartArea"
                 dNewSeries.Type = Dundas.Charting.WebControl.SeriesChartType.StackedBar
-                DirectCast(dNewSeries, Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 3
+                dNewSeries.BorderWidth = 3
                 dNewSeries.ShadowOffset = 2
                 For i = 0 To cstMDX.Axes(0).Positions.Count - 1
                     strLabel = strLabel & " - "
@@ -1550,8 +1550,7 @@ Partial Public Class frmMain
 
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function IsolateonOK(ByVal strMDX As String, ByVal strMDXRaw As String) As String
-        strMDX = updateMDX(strMDXRaw, strMDX)
-        Return strMDX
+        Return updateMDX(strMDXRaw, strMDX)
     End Function
 
     Function getDimsFromMDX(ByVal sMDX As String) As String
@@ -2178,7 +2177,6 @@ Partial Public Class frmMain
         Dim catMDX As New AdomdConnection("Provider=MSOLAP;Data Source=" & QuoteConnValue(strSvr) & ";Initial Catalog=" & QuoteConnValue(strDB) & ";")
 
         Dim cmd As AdomdCommand
-        Dim strHTML As String
         Dim intTotalCol As Integer
         Dim strGrid As String
         Dim blnColTotal As Boolean
@@ -2358,10 +2356,10 @@ Partial Public Class frmMain
                 If Session("First_Exception") <> "" Then
                     If Session("Measure_Exist") <> "" Then
                         'Handle same measure
-                        Dim x1 As String
-                        Dim y1 As Integer
-                        x1 = Session("Measure_Exist")
-                        y1 = Session("Measure_Position")
+                        Dim strMeasureAxis As String
+                        Dim iMeasurePosition As Integer
+                        strMeasureAxis = Session("Measure_Exist")
+                        iMeasurePosition = Session("Measure_Position")
                     Else
                         'Handle both copy
                         strBGColor = Set_Color(j + 1, "", cstMDX.Item(i, j).FormattedValue, 0)
@@ -2444,8 +2442,7 @@ Partial Public Class frmMain
             catMDX = Nothing
         Catch
         End Try
-        strHTML = strGrid
-        Return strHTML
+        Return strGrid
     End Function
 
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
@@ -2474,7 +2471,6 @@ Partial Public Class frmMain
     Public Function PreferenceOK(ByVal bRow As Boolean, ByVal bCol As Boolean, ByVal txtDecimal As String) As String
         Dim objConn As New clsDBConnect
         Dim strSQL As String = ""
-        Dim strRtn As String = ""
         Dim sUser As String = Replace(CStr(Session("User_Name")), "'", "''")
         Dim iDecimal As Integer
         If Not Integer.TryParse(txtDecimal, iDecimal) Then iDecimal = 2
@@ -2486,9 +2482,8 @@ Partial Public Class frmMain
                     iDecimal & ")"
         objConn.ExecUpdate(strSQL)
         objConn.DisConnect()
-        strRtn = "setPreferences(" & IIf(bRow = True, "true", "false") & "," & _
+        Return "setPreferences(" & IIf(bRow = True, "true", "false") & "," & _
         IIf(bCol = True, "true", "false") & "," & iDecimal & ");"
-        Return strRtn
     End Function
 
     Private Sub setCaptions(ByRef dt As DataTable)
