@@ -3,10 +3,10 @@ Imports System.Data.Odbc
 Imports CyvaNex
 
 Public Class clsDBConnect
-    Protected DB_Connectoin As OdbcConnection
+    Protected DB_Connection As OdbcConnection
     Public Sub New()
         'create new database connection
-        DB_Connectoin = New System.Data.Odbc.OdbcConnection
+        DB_Connection = New System.Data.Odbc.OdbcConnection
     End Sub
 
 
@@ -31,10 +31,10 @@ Public Class clsDBConnect
     Property DBConnection() As OdbcConnection
 
         Get
-            Return DB_Connectoin
+            Return DB_Connection
         End Get
         Set(ByVal value As System.Data.Odbc.OdbcConnection)
-            DB_Connectoin = value
+            DB_Connection = value
         End Set
     End Property
 
@@ -49,20 +49,20 @@ Public Class clsDBConnect
         End Set
     End Property
     Public Function Connect() As OdbcConnection
-        DB_Connectoin.ConnectionString = Me.GetDSN()
-        DB_Connectoin.Open()
-        Return DB_Connectoin
+        DB_Connection.ConnectionString = Me.GetDSN()
+        DB_Connection.Open()
+        Return DB_Connection
     End Function
 
     Public Sub DisConnect()
         'close opened connection
-        DB_Connectoin.Close()
-        DB_Connectoin = Nothing
+        DB_Connection.Close()
+        DB_Connection = Nothing
     End Sub
 
     Public Function BeginTran() As OdbcTransaction
 
-        BeginTran = DB_Connectoin.BeginTransaction
+        BeginTran = DB_Connection.BeginTransaction
         DB_Transaction = BeginTran
 
     End Function
@@ -110,7 +110,7 @@ Public Class clsDBConnect
         Dim oDC As Odbc.OdbcCommand
         Dim oDR As Odbc.OdbcDataReader
 
-        oDC = DB_Connectoin.CreateCommand()
+        oDC = DB_Connection.CreateCommand()
         oDC.CommandText = strSql
         oDR = oDC.ExecuteReader
 
@@ -125,11 +125,11 @@ Public Class clsDBConnect
         Dim iRecCount As Integer
         Dim oCommand As Odbc.OdbcCommand
 
-        If DB_Connectoin.State <> ConnectionState.Open Then
-            DB_Connectoin.Open()
+        If DB_Connection.State <> ConnectionState.Open Then
+            DB_Connection.Open()
         End If
 
-        oCommand = New Odbc.OdbcCommand(strSql, DB_Connectoin)
+        oCommand = New Odbc.OdbcCommand(strSql, DB_Connection)
         oCommand.Transaction = DB_Transaction
 
         iRecCount = oCommand.ExecuteNonQuery()
