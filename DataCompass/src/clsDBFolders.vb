@@ -113,9 +113,9 @@ Public Class clsDBFolders
         objDBConnect = Nothing
     End Function
 
-    Sub getValues(ByVal F_Id As String)
+    Sub getValues(ByVal F_Name As String)
         Dim objDBConnect As New clsDBConnect
-        Dim sQuery As String = "Select * from St_Folders where FolderName='" & Replace(F_Id, "'", "''") & "'"
+        Dim sQuery As String = "Select * from St_Folders where FolderName='" & Replace(F_Name, "'", "''") & "'"
         Dim oDataReader As OdbcDataReader
         objDBConnect.Connect()
         oDataReader = objDBConnect.ExecQueryReader(sQuery)

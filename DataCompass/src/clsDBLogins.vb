@@ -232,9 +232,9 @@ Public Class clsDBLogins
         objDBConnect.DisConnect()
         objDBConnect = Nothing
     End Sub
-    Sub LockUser(ByVal L_Id As String)
+    Sub LockUser(ByVal L_Name As String)
         Dim objDBConnect As New clsDBConnect
-        Dim sQuery As String = "Update St_Logins set IsAccountLocked=1 where LoginName='" & Replace(L_Id, "'", "''") & "'"
+        Dim sQuery As String = "Update St_Logins set IsAccountLocked=1 where LoginName='" & Replace(L_Name, "'", "''") & "'"
         objDBConnect.Connect()
         objDBConnect.ExecUpdate(sQuery)
         objDBConnect.DisConnect()
