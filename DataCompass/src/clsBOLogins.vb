@@ -19,17 +19,17 @@ Public Class clsBOLogins
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
         Dim DBReader As Odbc.OdbcDataReader
-        Dim Con As Boolean = False
+        Dim Locked As Boolean = False
 
         Dim strSql As String = "Select IsAccountLocked from ST_logins where LoginId=" & LoginId
         DBConnection.Connect()
         DBReader = DBConnection.ExecQueryReader(strSql)
         If DBReader.Read() AndAlso DBReader.GetBoolean(0) = True Then
-            Con = True
+            Locked = True
         End If
         DBReader.Close()
         DBConnection.DisConnect()
-        Return Con
+        Return Locked
 
     End Function
     Private Sub LogLoginFailure(ByVal UserName As Integer, ByVal LoginId As Integer)
