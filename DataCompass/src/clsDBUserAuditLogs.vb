@@ -87,37 +87,37 @@ Public Class clsDBUserAuditLogs
         End Set
     End Property
     Public Function SetValues()
-        Dim S_AuditLog As New clsDBConnect
+        Dim S_DBConnect As New clsDBConnect
         Dim strQuery As String
         ' Single quotes in the text values are doubled, so they stay inside the SQL string
         ' literals. AuditId and LoginId are not written. The brackets quote the Counter column
         ' name. CreationDate is concatenated in its current-culture string form.
         strQuery = "Insert into ST_UserAuditLogs( UserName,ErrorString,UserIp,CreationDate,[Counter])values('" & Replace(UserName, "'", "''") & "','" & Replace(ErrorString, "'", "''") & "','" & Replace(UserIp, "'", "''") & "','" & CreationDate.ToString("s") & "'," & Counter & ")"
-        S_AuditLog.Connect()
-        S_AuditLog.ExecUpdate(strQuery)
-        S_AuditLog.DisConnect()
-        S_AuditLog = Nothing
+        S_DBConnect.Connect()
+        S_DBConnect.ExecUpdate(strQuery)
+        S_DBConnect.DisConnect()
+        S_DBConnect = Nothing
         ' True is returned once ExecUpdate comes back. A failing insert surfaces as an exception,
         ' not as False.
         Return True
     End Function
     Public Function SetValues(ByVal A_Id As Integer)
-        Dim S_AuditLog As New clsDBConnect
-        S_AuditLog.Connect()
+        Dim S_DBConnect As New clsDBConnect
+        S_DBConnect.Connect()
         Dim strQuery As String
-        S_AuditLog.ExecUpdate(strQuery)
-        S_AuditLog.DisConnect()
-        S_AuditLog = Nothing
+        S_DBConnect.ExecUpdate(strQuery)
+        S_DBConnect.DisConnect()
+        S_DBConnect = Nothing
     End Function
     Public Sub GetValue(ByVal A_Id As Integer)
-        Dim S_AuditLog As New clsDBConnect
+        Dim S_DBConnect As New clsDBConnect
         Dim strQuery As String
         Dim smReader As Odbc.OdbcDataReader
         ' Loads the entry with the given AuditId. If it is not found, the properties keep their
         ' previous values. A NULL column, such as LoginId, throws on conversion.
         strQuery = "Select * from ST_UserAuditLogs where AuditId=" & A_Id
-        S_AuditLog.Connect()
-        smReader = S_AuditLog.ExecQueryReader(strQuery)
+        S_DBConnect.Connect()
+        smReader = S_DBConnect.ExecQueryReader(strQuery)
         If smReader.Read Then
             AuditId = smReader("AuditId")
             LoginId = smReader("LoginId")
@@ -127,17 +127,17 @@ Public Class clsDBUserAuditLogs
             CreationDate = smReader("CreationDate")
             Count = smReader("Counter")
         End If
-        S_AuditLog.DisConnect()
-        S_AuditLog = Nothing
+        S_DBConnect.DisConnect()
+        S_DBConnect = Nothing
     End Sub
     Public Sub Delete(ByVal A_Id As Integer)
-        Dim S_AuditLog As New clsDBConnect
+        Dim S_DBConnect As New clsDBConnect
         Dim strQuery As String
         ' Deletes the single audit entry with the given AuditId.
         strQuery = "Delete from St_UserAuditLogs where AuditId=" & A_Id
-        S_AuditLog.Connect()
-        S_AuditLog.ExecUpdate(strQuery)
-        S_AuditLog.DisConnect()
-        S_AuditLog = Nothing
+        S_DBConnect.Connect()
+        S_DBConnect.ExecUpdate(strQuery)
+        S_DBConnect.DisConnect()
+        S_DBConnect = Nothing
     End Sub
 End Class
