@@ -108,21 +108,16 @@ Public Class clsDBConnect
     Public Function ExecQueryReader(ByVal strSql As String) As OdbcDataReader
 
         Dim oDC As Odbc.OdbcCommand
-        Dim oDR As Odbc.OdbcDataReader
 
         oDC = DB_Connection.CreateCommand()
         oDC.CommandText = strSql
-        oDR = oDC.ExecuteReader
-
-
-        Return oDR
+        Return oDC.ExecuteReader
 
     End Function
 
     Public Function ExecUpdate(ByVal strSql As String) As Integer
         'use specific sql statement to update data
         'return num. of records updated
-        Dim iRecCount As Integer
         Dim oCommand As Odbc.OdbcCommand
 
         If DB_Connection.State <> ConnectionState.Open Then
@@ -132,18 +127,13 @@ Public Class clsDBConnect
         oCommand = New Odbc.OdbcCommand(strSql, DB_Connection)
         oCommand.Transaction = DB_Transaction
 
-        iRecCount = oCommand.ExecuteNonQuery()
-
-        Return iRecCount
+        Return oCommand.ExecuteNonQuery()
 
     End Function
 
 
     Private Function GetDSN() As String
-        Dim sDSN As String
-
-        sDSN = ConfigurationManager.AppSettings("ConnectionString")
-        Return sDSN
+        Return ConfigurationManager.AppSettings("ConnectionString")
     End Function
 
 End Class

@@ -8,10 +8,8 @@ Public Class clsDBDataAccess
     Private Function ReadRecord(ByVal strSql As String) As Odbc.OdbcDataReader
 
         Dim DBConnection As clsDBConnect = New clsDBConnect
-        Dim DBReader As Odbc.OdbcDataReader
         DBConnection.Connect()
-        DBReader = New Odbc.OdbcCommand(strSql, DBConnection.DBConnection).ExecuteReader(CommandBehavior.CloseConnection)
-        Return DBReader
+        Return New Odbc.OdbcCommand(strSql, DBConnection.DBConnection).ExecuteReader(CommandBehavior.CloseConnection)
 
     End Function
     '<<<<<<<<<<<<<<<<<<<<<<<<SaveRecord>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
@@ -33,9 +31,7 @@ Public Class clsDBDataAccess
     '<<<<<<<<<<<<<<<<<<<<<<<<DeleteRecord>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
     Private Function DeleteRecord(ByVal Query As String) As Integer
 
-        Dim deletedRecords As Integer
-        deletedRecords = Me.SaveRecord(Query)
-        Return deletedRecords
+        Return Me.SaveRecord(Query)
 
     End Function
     '<<<<<<<<<<<<<<<<<<<<<<<<IsValids>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
