@@ -31,8 +31,7 @@ Public Class FileDownload
             strFirstHalfFileName = strFirstHalfFileName.Replace(" ", "_")
             ' "true" in any case gives .xls, and anything else gives .ppt. A missing hdnCheck
             ' throws here.
-            Dim strLowerCheckPrint As String = checkprint.ToLower()
-            If (strLowerCheckPrint = "true") Then
+            If (checkprint.ToLower() = "true") Then
                 strFirstHalfFileName = strFirstHalfFileName & ".xls"
             Else
                 strFirstHalfFileName = strFirstHalfFileName & ".ppt"

@@ -42,11 +42,9 @@ Public Class SetSession
                 Session("Company_Name") = orc("CompanyName")
                 Session("Folder_Id") = orc("FolderId")
                 ocon.DisConnect()
-                Dim objRights As clsUserRight
                 Dim objRole As New clsDBRoles
                 objRole.RoleId = Session("Role_Id")
-                objRights = objRole.GetRights()
-                Session("User_Rights") = objRights
+                Session("User_Rights") = objRole.GetRights()
                 Response.Redirect("default.aspx?val=1")
             Else
                 orc.Close()
