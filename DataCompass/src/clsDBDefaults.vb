@@ -152,7 +152,7 @@ Public Class clsDBDefaults
             reader.Close()
             ' insering the record into database
             Call dbconnection.DisConnect()
-            dbconnection.ExecQuery(strSql, "ST_Logins")
+            dbconnection.ExecQuery(strSql, "ST_Defaults")
             Return True
         End If
 
