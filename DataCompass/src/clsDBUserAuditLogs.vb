@@ -91,7 +91,7 @@ Public Class clsDBUserAuditLogs
         Dim strQuery As String
         ' Single quotes in the text values are doubled, so they stay inside the SQL string
         ' literals. AuditId and LoginId are not written. The brackets quote the Counter column
-        ' name. CreationDate is concatenated in its current-culture string form.
+        ' name. CreationDate is written in the sortable ISO form.
         strQuery = "Insert into ST_UserAuditLogs( UserName,ErrorString,UserIp,CreationDate,[Counter])values('" & Replace(UserName, "'", "''") & "','" & Replace(ErrorString, "'", "''") & "','" & Replace(UserIp, "'", "''") & "','" & CreationDate.ToString("s") & "'," & Counter & ")"
         S_DBConnect.Connect()
         S_DBConnect.ExecUpdate(strQuery)
