@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports DundasWebChart.WebControl
+Imports Dundas.Charting.WebControl
 Imports System.Web
 Imports System
 Imports System.Data.DataSet
