@@ -85,34 +85,34 @@ Public Sub Upload()
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function GetDatabases(ByVal svr As String, ByVal strDname As String) As String
         If Session("User_Name") Is Nothing Then Return "showResult(""svr_" & svr.Replace("\", "\\") & """,""Unable to Connect"",0);"
-        Dim objclsCLaps As New ZalviRel.clsDBConnection(svr)
+        Dim objclsDBConnection As New ZalviRel.clsDBConnection(svr)
 
         Try
             Dim dt As DataTable
-            dt = objclsCLaps.getDatabases()
+            dt = objclsDBConnection.getDatabases()
             Dim str As String = "<TABLE border=0 cellpadding=2 cellspacing=0>"
 
             For i As Integer = 0 To dt.Rows.Count - 1
                 str = str & "<tr><td align='left'><img height=25 width=15 src='image/turn.gif' /></td><td><img align='absMiddle' height='20' src='image/databases.gif' width=19></td><td style='cursor:pointer' onclick=`javascript:getCubes(this,~" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(svr)) & "~,~" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(dt.Rows(i)(0))) & "~,~" & HttpUtility.JavaScriptStringEncode(HttpUtility.JavaScriptStringEncode(strDname)) & "~);`>" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(dt.Rows(i)(0))) & "</td></tr>"
             Next
             str = str & "</TABLE>"
-            objclsCLaps.CloseConn()
+            objclsDBConnection.CloseConn()
             Return "showResult(""svr_" & svr.Replace("\", "\\") & """,""" & str & """,0);"
         Catch ex As Exception
-            objclsCLaps.CloseConn()
+            objclsDBConnection.CloseConn()
             Return "showResult(""svr_" & svr.Replace("\", "\\") & """,""Unable to Connect"",0);"
         End Try
     End Function
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.ReadWrite)> _
     Public Function GetCubes(ByVal svr As String, ByVal sDB As String) As String
         If Session("User_Name") Is Nothing Then Return "showResult(""" & HttpUtility.JavaScriptStringEncode(sDB.Replace(" ", "_") & "_" & svr) & """,""Unable to load cubes"",1);"
-        Dim objclsCLaps As New ZalviRel.clsDBConnection(svr)
+        Dim objclsDBConnection As New ZalviRel.clsDBConnection(svr)
 
         Try
             Dim blnTr As Boolean = True
             Dim Style As String
             Dim dt As DataTable
-            dt = objclsCLaps.getCubes(sDB)
+            dt = objclsDBConnection.getCubes(sDB)
             Dim str As String = "<table width='100%' border='0' align='center' cellspacing='1' cellpadding='1' bgcolor='#666666'>" & _
                   "<tr>" & _
                               "<th class='sectionboxhead' width=20%>Cube Name</th>" & _
@@ -140,10 +140,10 @@ Public Sub Upload()
                           "</tr>"
             Next
             str = str & "</TABLE>"
-            objclsCLaps.CloseConn()
+            objclsDBConnection.CloseConn()
             Return "showResult(""" & HttpUtility.JavaScriptStringEncode(sDB.Replace(" ", "_") & "_" & svr) & """,""" & str & """,1);"
         Catch ex As Exception
-            objclsCLaps.CloseConn()
+            objclsDBConnection.CloseConn()
             Return "showResult(""" & HttpUtility.JavaScriptStringEncode(sDB.Replace(" ", "_") & "_" & svr) & """,""Unable to load cubes"",1);"
         End Try
     End Function
