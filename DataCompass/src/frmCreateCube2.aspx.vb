@@ -139,7 +139,7 @@ Public Class frmCreateCube2
     End Sub
 
     Private Sub Create_Cube()
-        Dim clsCommon As New ADODB.Connection
+        Dim cnn As New ADODB.Connection
         Dim strConn, strSrv, strDB, strFile, strSource As String
         strSrv = Request.QueryString("srv").Replace("\", "\\")
         strDB = Replace(Request.QueryString("db"), "_", " ")
@@ -153,11 +153,11 @@ Public Class frmCreateCube2
 
         strSource = strSource & ";" & vbCrLf & strConn & ";" & vbCrLf & "CREATECUBE=" & QuoteConnValue(strCreateCube) & ";" & vbCrLf & "INSERTINTO=" & QuoteConnValue(strInsertInto)
 
-        clsCommon.ConnectionString = strSource
-        clsCommon.Provider = "MSOLAP"
+        cnn.ConnectionString = strSource
+        cnn.Provider = "MSOLAP"
 
         Try
-            clsCommon.Open()
+            cnn.Open()
             Response.ContentType = "application/cub"
             Response.AddHeader("content-disposition", "attachment; filename=" & strFile)
             Response.WriteFile("users\LocalCubes\" & strFile)
@@ -168,7 +168,7 @@ Public Class frmCreateCube2
             strFile = ""
         End Try
 
-        clsCommon = Nothing
+        cnn = Nothing
     End Sub
 
     Private Sub Make_Query(ByVal strCube As String)
