@@ -111,21 +111,21 @@ Partial Public Class frmExport
         Dim Conditions0() As String
         Dim Conditions1() As String
         Dim Conditions2() As String
-        Dim blo As Boolean = False
+        Dim isPicked As Boolean = False
         If Session("First_Exception") <> "" Then
             Conditions0 = Session("First_Exception").Split("&")
             If Conditions0(0) = "Measure" Then
                 If Conditions0(1).IndexOf("AND") <> -1 Then
                     If Bet_Eval(strValue, Conditions0(1)) Then
                         strResult = Conditions0(2)
-                        blo = True
+                        isPicked = True
                     Else
                         strResult = Default_Color(intRow)
                     End If
                 Else
                     If My_Eval(strValue, Conditions0(1).Substring(0, Conditions0(1).IndexOf("_")), Conditions0(1).Substring(Conditions0(1).IndexOf("_") + 1, Conditions0(1).Length - Conditions0(1).IndexOf("_") - 1)) Then
                         strResult = Conditions0(2)
-                        blo = True
+                        isPicked = True
                     Else
                         strResult = Default_Color(intRow)
                     End If
@@ -134,14 +134,14 @@ Partial Public Class frmExport
                 If Conditions0(1).IndexOf("AND") <> -1 Then
                     If Bet_Eval(strValue, Conditions0(1)) Then
                         strResult = Conditions0(2)
-                        blo = True
+                        isPicked = True
                     Else
                         strResult = Default_Color(intRow)
                     End If
                 Else
                     If My_Eval(strValue, Conditions0(1).Substring(0, Conditions0(1).IndexOf("_")), Conditions0(1).Substring(Conditions0(1).IndexOf("_") + 1, Conditions0(1).Length - Conditions0(1).IndexOf("_") - 1)) Then
                         strResult = Conditions0(2)
-                        blo = True
+                        isPicked = True
                     Else
                         strResult = Default_Color(intRow)
                     End If
@@ -149,21 +149,21 @@ Partial Public Class frmExport
             Else
                 strResult = Default_Color(intRow)
             End If
-            If Session("Second_Exception") <> "" And blo = False Then
+            If Session("Second_Exception") <> "" And isPicked = False Then
 
                 Conditions1 = Session("Second_Exception").split("&")
                 If Conditions1(0) = "Measure" Then
                     If Conditions1(1).IndexOf("AND") <> -1 Then
                         If Bet_Eval(strValue, Conditions1(1)) Then
                             strResult = Conditions1(2)
-                            blo = True
+                            isPicked = True
                         Else
                             strResult = Default_Color(intRow)
                         End If
                     Else
                         If My_Eval(strValue, Conditions1(1).Substring(0, Conditions1(1).IndexOf("_")), Conditions1(1).Substring(Conditions1(1).IndexOf("_") + 1, Conditions1(1).Length - Conditions1(1).IndexOf("_") - 1)) Then
                             strResult = Conditions1(2)
-                            blo = True
+                            isPicked = True
                         Else
                             strResult = Default_Color(intRow)
                         End If
@@ -172,14 +172,14 @@ Partial Public Class frmExport
                     If Conditions1(1).IndexOf("AND") <> -1 Then
                         If Bet_Eval(strValue, Conditions1(1)) Then
                             strResult = Conditions1(2)
-                            blo = True
+                            isPicked = True
                         Else
                             strResult = Default_Color(intRow)
                         End If
                     Else
                         If My_Eval(strValue, Conditions1(1).Substring(0, Conditions1(1).IndexOf("_")), Conditions1(1).Substring(Conditions1(1).IndexOf("_") + 1, Conditions1(1).Length - Conditions1(1).IndexOf("_") - 1)) Then
                             strResult = Conditions1(2)
-                            blo = True
+                            isPicked = True
                         Else
                             strResult = Default_Color(intRow)
                         End If
@@ -187,7 +187,7 @@ Partial Public Class frmExport
                 Else
                     strResult = Default_Color(intRow)
                 End If
-                If Session("Third_Exception") <> "" And blo = False Then
+                If Session("Third_Exception") <> "" And isPicked = False Then
 
                     Conditions2 = Session("Third_Exception").split("&")
                     If Conditions2(0) = "Measure" Then
