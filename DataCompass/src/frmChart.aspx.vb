@@ -42,7 +42,7 @@ Partial Public Class frmChart
         Dim strServer As String = Request.QueryString("srv").Replace("\", "\\").ToString
         Dim strDB As String = Replace(Request.QueryString("db"), "_", " ").ToString
         Dim strCube As String = Replace(Request.QueryString("cube"), "_", " ").ToString
-        Dim strHtml As String = ""
+        Dim strMDX As String = ""
         Dim strFilename As String = ""
         If Not Directory.Exists(Server.MapPath("users\Shared\ChartPreviewExport")) Then
             Directory.CreateDirectory(Server.MapPath("users\Shared\ChartPreviewExport"))
@@ -56,26 +56,26 @@ Partial Public Class frmChart
         Next
 
         If (Request.QueryString("mdx") <> "" And Request.Form("txtQuery") = "") Then 'isQuery not true mean will come from results
-            strHtml = Replace(Request.QueryString("mdx"), "___", "&")
+            strMDX = Replace(Request.QueryString("mdx"), "___", "&")
             txtQuery.Value = Replace(Request.QueryString("mdx"), "___", "&")
         Else
-            strHtml = Request.Form("txtQuery")
+            strMDX = Request.Form("txtQuery")
         End If
-        If strHtml <> "" Then
-            If strHtml.ToLower.IndexOf("on columns") <> -1 And strHtml.ToLower.IndexOf("on rows") <> -1 Then
+        If strMDX <> "" Then
+            If strMDX.ToLower.IndexOf("on columns") <> -1 And strMDX.ToLower.IndexOf("on rows") <> -1 Then
                 lblFilter.Text = ""
-                If strHtml.IndexOf("TopCount") <> -1 Or _
-                    strHtml.IndexOf("BottomCount") <> -1 Or _
-                    strHtml.IndexOf("TopPercent") <> -1 Or _
-                    strHtml.IndexOf("BottomPercent") <> -1 Or _
-                    strHtml.IndexOf("TopSum") <> -1 Or _
-                    strHtml.IndexOf("BottomSum") <> -1 Or _
-                    strHtml.IndexOf("Filter") <> -1 Then
+                If strMDX.IndexOf("TopCount") <> -1 Or _
+                    strMDX.IndexOf("BottomCount") <> -1 Or _
+                    strMDX.IndexOf("TopPercent") <> -1 Or _
+                    strMDX.IndexOf("BottomPercent") <> -1 Or _
+                    strMDX.IndexOf("TopSum") <> -1 Or _
+                    strMDX.IndexOf("BottomSum") <> -1 Or _
+                    strMDX.IndexOf("Filter") <> -1 Then
                     litFilter.Visible = True
                     lblFilter.Text = CStr(Session("Filter_Criteria"))
                 End If
                 Dim pnlAnthem As New Anthem.Panel : pnlChart.Controls.Add(pnlAnthem)
-                Call New frmMain().CreateChart(strServer, strDB, strHtml, pnlAnthem, strFilename)
+                Call New frmMain().CreateChart(strServer, strDB, strMDX, pnlAnthem, strFilename)
                 If strFilename <> "" Then
                     Response.Write(strFilename)
                 End If
