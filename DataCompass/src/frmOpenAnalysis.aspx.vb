@@ -132,7 +132,7 @@ Public Class frmOpenAnalysis
         End Try
         Dim intMarker As Integer = 3
         Dim UserName As String = ""
-        Dim FolderName As String = ""
+        Dim FilePath As String = ""
         While dr.Read
 
             If intMarker <> CType(dr.Item("IsShared"), Integer) Then
@@ -149,22 +149,22 @@ Public Class frmOpenAnalysis
                 UserName = IIf(CType(dr.Item("IsShared"), Boolean) = True, "Shared", CType(Session("User_Name"), String).Replace("'", "''"))
                 intCounter = 0
             End If
-            FolderName = "users\" & UserName & "\" & Replace(CType(dr.Item("FileName"), String), "'", "''")
-            If FileExists(Server.MapPath(FolderName)) = True Then
+            FilePath = "users\" & UserName & "\" & Replace(CType(dr.Item("FileName"), String), "'", "''")
+            If FileExists(Server.MapPath(FilePath)) = True Then
                 intCounter += 1
                 Row_Color(intCounter)
 
                 drRow = dtData.NewRow
                 drRow.Item(0) = intCounter
                 drRow.Item(1) = "<center><img src=""images2/page-icon.gif""></center>"
-                drRow.Item(2) = "<a href=""frmOpenAnalysis.aspx?file=" & HttpUtility.UrlEncode(FolderName) & """ title=""Open " _
+                drRow.Item(2) = "<a href=""frmOpenAnalysis.aspx?file=" & HttpUtility.UrlEncode(FilePath) & """ title=""Open " _
                                 & HttpUtility.HtmlAttributeEncode(CType(dr.Item("FileName"), String)) & """>" & _
                                 Server.HtmlEncode(CType(dr.Item("FileName"), String)) & "</a>"
                 drRow.Item(3) = "Analysis"
                 drRow.Item(4) = CType(dr.Item("CreationDate"), Date)
                 drRow.Item(5) = CType(dr.Item("CreatedBy"), String)
                 If CType(dr.Item("CreatedBy"), String) = CType(Session("User_Name"), String) Then
-                    drRow.Item(6) = "<a href=""frmOpenAnalysis.aspx?del=" & HttpUtility.UrlEncode(FolderName) & "&id=" & dr.Item("FileId") & """ title=""Delete " _
+                    drRow.Item(6) = "<a href=""frmOpenAnalysis.aspx?del=" & HttpUtility.UrlEncode(FilePath) & "&id=" & dr.Item("FileId") & """ title=""Delete " _
                                     & HttpUtility.HtmlAttributeEncode(CType(dr.Item("FileName"), String)) & """>Delete</a>"
                 Else
                     drRow.Item(6) = String.Empty
