@@ -28,7 +28,7 @@ Public Class frmIsolate
         Dim sdb, sMDX, sServer, sCube, fldNames, sFlds As String
 
 
-        sServer = CType(Request.QueryString("srv"), String)
+        sServer = Request.QueryString("srv")
         sdb = Replace(Request.QueryString("db"), "_", " ")
         txtMDX.Value = Replace(Request.QueryString("mdx"), "___", "&")
 
