@@ -163,7 +163,7 @@ Public Class frmLoadCUBFile
     End Sub
 
     Protected WithEvents btnAddCUBFile As System.Web.UI.WebControls.Button
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAddCUBFile.Click
+    Private Sub btnAddCUBFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAddCUBFile.Click
         Response.Write("here" & fileCUB.Value)
         If fileCUB.Value <> "" Then
             Dim sDir As String
