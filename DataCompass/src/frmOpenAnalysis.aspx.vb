@@ -184,7 +184,7 @@ Public Class frmOpenAnalysis
         End If
     End Sub
 
-    Private Function FOlderExists(ByVal FileFullPath As String) As Boolean
+    Private Function FolderExists(ByVal FileFullPath As String) As Boolean
         '--------------------------------------------------------------------------------------------------------
         'RETURN FALSE IF A FOLDER DOES NOT EXISTS OTHERWISE RETUTN TRUE
         'INPUT PARAMETERS: FileFullPath 
