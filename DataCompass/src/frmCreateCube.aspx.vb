@@ -41,7 +41,7 @@ Public Class frmCreateCube
 
         Dim objCatalog As New ADOMD.Catalog
         Dim strConn As String
-        Dim strApp As String
+        Dim strCube As String
         Dim i As Integer, j As Integer, k As Integer, h As Integer
         Dim strDbName As String
         Dim strServerName As String
@@ -49,7 +49,7 @@ Public Class frmCreateCube
         strServerName = Request.QueryString("srv")
 
         strDbName = Replace(Request.QueryString("db"), "_", " ")
-        strApp = Replace(Request.QueryString("cube"), "_", " ")
+        strCube = Replace(Request.QueryString("cube"), "_", " ")
         strConn = "Provider=MSOLAP.2;Data Source=" & QuoteConnValue(strServerName) & ";Initial Catalog=" & QuoteConnValue(strDbName) & ";"
 
         btnContinue = New ImageButton
@@ -63,17 +63,17 @@ Public Class frmCreateCube
 
         pnlMeasures.Controls.Add(New LiteralControl("<Table width=100%>"))
 
-        For i = 0 To objCatalog.CubeDefs(strApp).Dimensions.Count - 1
-            If objCatalog.CubeDefs(strApp).Dimensions(i).Name = "Measures" Then
-                For j = 0 To objCatalog.CubeDefs(strApp).Dimensions(i).Hierarchies.Count - 1
-                    For k = 0 To objCatalog.CubeDefs(strApp).Dimensions(i).Hierarchies(j).Levels.Count - 1
-                        ReDim Literal1(objCatalog.CubeDefs(strApp).Dimensions(i).Hierarchies(j).Levels(k).Members.Count - 1)
-                        ReDim DropDown1(objCatalog.CubeDefs(strApp).Dimensions(i).Hierarchies(j).Levels(k).Members.Count - 1)
-                        For h = 0 To objCatalog.CubeDefs(strApp).Dimensions(i).Hierarchies(j).Levels(k).Members.Count - 1
+        For i = 0 To objCatalog.CubeDefs(strCube).Dimensions.Count - 1
+            If objCatalog.CubeDefs(strCube).Dimensions(i).Name = "Measures" Then
+                For j = 0 To objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies.Count - 1
+                    For k = 0 To objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels.Count - 1
+                        ReDim Literal1(objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Count - 1)
+                        ReDim DropDown1(objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Count - 1)
+                        For h = 0 To objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members.Count - 1
                             pnlMeasures.Controls.Add(New LiteralControl("<tr><td valign=top>"))
                             Literal1(h) = New Literal
                             Literal1(h).ID = "Literal" & h
-                            Literal1(h).Text = objCatalog.CubeDefs(strApp).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "</td><td>"
+                            Literal1(h).Text = objCatalog.CubeDefs(strCube).Dimensions(i).Hierarchies(j).Levels(k).Members(h).Name & "</td><td>"
                             pnlMeasures.Controls.Add(Literal1(h))
                             DropDown1(h) = New DropDownList
                             DropDown1(h).ID = "DropDown" & h
