@@ -1099,8 +1099,8 @@ Partial Public Class frmMain
         Dim i As Integer
         Dim myMemCaption As String = ""
         Dim myPosCaption As String = ""
-        Dim iCnote As Integer = 0
-        Dim iTotalCnote As Integer
+        Dim iCellIndex As Integer = 0
+        Dim iTotalCells As Integer
         Dim iMin As Integer
 
         myPosCaption = ""
@@ -1140,7 +1140,7 @@ Partial Public Class frmMain
         strMem = ""
         strPos = ""
         myMemCaption = ""
-        iTotalCnote = 0
+        iTotalCells = 0
         For iStart = 0 To cset.Axes(1).Positions.Count - 1 Step iMin
             For iRow = 0 To iMin - 1
                 If cset.Item(0, iStart + iRow).FormattedValue <> "" Then
@@ -1152,7 +1152,7 @@ Partial Public Class frmMain
                 strDisplay = strDisplay & "<Table cellspacing=0 cellpadding=0><Tr><Td valign=top width='12'><img id='Img" & iMem & iStart & "' src='images2/subtractsymbol.gif'  width='9' height='9' onclick=""ob_wk('" & iMem & iStart & "', '')""></td><td valign=top width=300px>" & vbCr
                 strDisplay = strDisplay & "<Img src='images2/icon_user3.gif' width=12 height=14>" & vbCr & cset.Axes(1).Positions(iStart).Members(iMem).Caption & " &nbsp;&nbsp;&nbsp; " & dblTotal & "<Div id= 'Div" & iMem & iStart & "' style='display:block;'>" & vbCr
 
-                strDisplay = strDisplay & builtDBTree(iStart, 0, cset, iTotalMem, iInt, strMem, iCnote)
+                strDisplay = strDisplay & builtDBTree(iStart, 0, cset, iTotalMem, iInt, strMem, iCellIndex)
 
                 dblTotal = 0
                 strMem = ""
@@ -1164,7 +1164,7 @@ Partial Public Class frmMain
                     dblTotal1 = 0
                 End If
                 strDisplay = strDisplay & "<Table width=300px cellspacing=0 cellpadding=0><Tr><Td class=menu width='12'><img src='images2/dotsymbol.gif' width='9' height='9'></td><td class=menu nowrap valign=top width=300px><Img src='images2/icon_user3.gif' width=12 height=14>" & vbCr & cset.Axes(1).Positions(iStart).Members(iMem).Caption & " &nbsp;&nbsp;&nbsp;" & dblTotal1 & vbCr
-                iCnote = iCnote + 1
+                iCellIndex = iCellIndex + 1
                 strDisplay = strDisplay & "</td></tr></table>"
             End If
         Next
