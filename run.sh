@@ -72,7 +72,7 @@ tests() {
   trap stop EXIT
   export DC_URL=http://127.0.0.1:$PORT/
   local packages; packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
-  mono "$packages/xunit.runner.console/2.9.3/tools/net481/xunit.console.exe" "$ROOT/tests/bin/Tests.dll" -noshadow
+  mono "$packages/xunit.runner.console/2.9.3/tools/net481/xunit.console.exe" "$ROOT/tests/bin/Tests.dll" -noshadow -noappdomain
 }
 
 case "${1:-}" in
